@@ -228,7 +228,12 @@ Public Module KeyCodes
             Dim nSize As Integer = 256
             Dim pszName As New StringBuilder(nSize)
 
-            nSize = Win32API_GetKeyNameText(iScanCode, pszName, nSize)
+            Try
+                nSize = Win32API_GetKeyNameText(iScanCode, pszName, nSize)
+            Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+                ' Without user32 (not Windows) there is no Windows name, so GetKeyNameEx uses its table.
+                nSize = 0
+            End Try
             If 0 < nSize Then Name = pszName.ToString()
 
             Return Name
@@ -1657,6 +1662,11 @@ Public Module KeyCodes
         PS2Set2 = 2
         CodeTypeMask = 3
         ExchangeCtrlShift = &H100
+        ''' <summary>
+        ''' The device's language table: HID usages (the JIS106 keys have their own rows in
+        ''' m_tKeyTable) with flags in KB_FLAG_* order, the same as KeyCodeBox entries.
+        ''' </summary>
+        TYPE_JIS106 = HIDUsageID
     End Enum
 
     Public Enum KBCodeFormatConstants
@@ -1765,6 +1775,10 @@ Public Module KeyCodes
         Public Enum ToBytesType
             KeyCodeWithKeyFlag
             KeyFlagWithKeyCode
+            ''' <summary>
+            ''' The device's order: flags byte first, then the code, as in KeyCodeBox entries.
+            ''' </summary>
+            OEM = KeyFlagWithKeyCode
         End Enum
         ''' <summary>
         ''' Always returns 512 bytes, two per character code 0 to 255, with zeros for missing

@@ -17,4 +17,10 @@ Public Class KeyCodesTests
         Assert.Null(KeyCodes.GetASCIIName(200))
     End Sub
 
+    <Fact>
+    Public Sub KeyNamesFallBackToTheKeyTableWithoutWindows()
+        Assert.Equal("A", KeyCodes.GetKeyNameEx(&H1E))
+        Assert.Equal("Enter", KeyCodes.GetKeyName(&H1C, False))
+    End Sub
+
 End Class
