@@ -977,7 +977,7 @@ Public Class FrequencyLib
 		End Sub
 
 		Public Shadows Sub Add(ByVal dblStart As Double, ByVal dblEnd As Double, ByVal dblIncrement As Double)
-			Add(New FrequencyRange(dblStart, dblEnd, dblIncrement))
+			Add(New FrequencyRange(CInt(dblStart * 1000), CInt(dblEnd * 1000), CInt(dblIncrement * 1000)))
 		End Sub
 
 		Public Shadows Function Add(ByVal oRange As UM800LLibrary.FrequencyLib.FrequencyRange) As Boolean
@@ -1316,7 +1316,7 @@ Public Class FrequencyLib
 
 				With oProfileSet
 					.AddDefaultProfile(UHFFrequencyList.FrequencyProfileIDConstants.Europe)
-					.AddDefaultProfile(UHFFrequencyList.FrequencyProfileIDConstants.Japan)
+					.AddDefaultProfile(UHFFrequencyList.FrequencyProfileIDConstants.Japan_952_4)
 					.AddDefaultProfile(UHFFrequencyList.FrequencyProfileIDConstants.USA)
 					.AddDefaultProfile(UHFFrequencyList.FrequencyProfileIDConstants.China920)
 					.AddDefaultProfile(UHFFrequencyList.FrequencyProfileIDConstants.China840)
