@@ -146,6 +146,12 @@ Public Interface IMSComm
         comEvRemove = 0
         comEvPlugin = 1
         comEvRemoveClosed = 2
+        ''' <summary>
+        ''' The same three values under the names the NR800 program uses.
+        ''' </summary>
+        pwfAdded = comEvPlugin
+        pwfRemoved_ImmediateClose = comEvRemove
+        pwfRemoved_DelayedClose = comEvRemoveClosed
     End Enum
 
 #End Region
