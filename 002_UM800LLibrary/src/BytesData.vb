@@ -67,7 +67,7 @@ Public Class BytesData
     Public Function ToHexString() As String
         Return BitConverter.ToString(Bytes).Replace("-", "")
     End Function
-    Public Function ToLong() As Long
+    Public Overridable Function ToLong() As Long
         Dim iValue As Long
 
         Dim bBuffer = Bytes

@@ -156,7 +156,7 @@ Public Class MySettings
                 ' Eigenschaft für das Control auslesen, die als DefaultProperty
                 ' gekennzeichnet ist
                 Try
-                    Dim oAttribute As ComponentModel.DefaultPropertyAttribute = DirectCast(Attribute.GetCustomAttribute(oControlType, GetType(ComponentModel.DefaultPropertyAttribute)), ComponentModel.DefaultPropertyAttribute)
+                    Dim oAttribute As System.ComponentModel.DefaultPropertyAttribute = DirectCast(Attribute.GetCustomAttribute(oControlType, GetType(System.ComponentModel.DefaultPropertyAttribute)), System.ComponentModel.DefaultPropertyAttribute)
                     If oAttribute IsNot Nothing Then
                         szPropertyName = oAttribute.Name
                     End If

@@ -38,7 +38,7 @@
         Return bReturns
     End Function
 
-    Public Shared Function Parse(ByVal szXEPC As String) As TagInfo
+    Public Overloads Shared Function Parse(ByVal szXEPC As String) As TagInfo
 
         Dim oReturns As TagInfo
         oReturns = Nothing
@@ -54,7 +54,7 @@
         Return oReturns
 
     End Function
-    Public Shared Function Parse(ByVal szXEPC As String, ByVal szTID As String) As TagInfo
+    Public Overloads Shared Function Parse(ByVal szXEPC As String, ByVal szTID As String) As TagInfo
 
         Dim oReturns As TagInfo
         oReturns = Nothing
@@ -83,7 +83,7 @@
     ''' length. With no TID, bytes past that length become the TID: 16 bytes whose first byte
     ''' gives 14 yield a 14-byte EPC and a 2-byte TID. With a TID, extra EPC bytes are dropped.
     ''' </summary>
-    Public Shared Function Parse(ByVal bXEPCs() As Byte, ByVal bTIDs() As Byte) As TagInfo
+    Public Overloads Shared Function Parse(ByVal bXEPCs() As Byte, ByVal bTIDs() As Byte) As TagInfo
 
         Dim iEPCsLength As Integer
         Dim iLength As Object

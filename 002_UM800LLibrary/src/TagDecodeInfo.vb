@@ -293,7 +293,7 @@ Public Class TagDecodeInfo
     ''' falls back to the base type. TagDecodeInfo itself and types not derived from it go straight
     ''' to the fallback, whose exceptions reach the caller.
     ''' </summary>
-    Public Shared Function Parse(iAddress As Integer, bBuffer As Byte(), iOffset As Integer, oNewTagType As Type) As TagDecodeInfo
+    Public Overloads Shared Function Parse(iAddress As Integer, bBuffer As Byte(), iOffset As Integer, oNewTagType As Type) As TagDecodeInfo
         Dim oTag As TagDecodeInfo = Nothing
 
         Try
@@ -308,7 +308,7 @@ Public Class TagDecodeInfo
         End If
         Return oTag
     End Function
-    Public Shared Function Parse(iAddress As Integer, bBuffer As Byte(), iOffset As Integer) As TagDecodeInfo
+    Public Overloads Shared Function Parse(iAddress As Integer, bBuffer As Byte(), iOffset As Integer) As TagDecodeInfo
         Return Parse(iAddress, bBuffer, iOffset, Nothing)
     End Function
 #End Region

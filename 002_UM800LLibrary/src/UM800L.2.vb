@@ -8,10 +8,6 @@ Partial Public Class UM800L
 #End Region
 
 #Region "Declaration Variable"
-    ''' <summary>
-    ''' Upper limit for the EPC byte array passed to SelectTag.
-    ''' </summary>
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
 
 #End Region
 
@@ -251,10 +247,10 @@ Partial Public Class UM800L
 
     Public Property CurrentAddress() As Byte
         Get
-            Return m_oGNetPlus.CurrentAddress()
+            Return m_oGNetPlus.CurrentAddress
         End Get
         Set(ByVal Value As Byte)
-            m_oGNetPlus.CurrentAddress() = Value
+            m_oGNetPlus.CurrentAddress = Value
         End Set
     End Property
 

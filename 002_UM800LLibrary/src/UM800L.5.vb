@@ -4,7 +4,6 @@ Imports UM800LLibrary.GNetPlus
 Partial Public Class UM800L
     Inherits System.ComponentModel.Component
 
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
 
     Public Function SetFrequency(ByVal iStoreInMemory As UM800L.StoreInMemoryConstants, _
                                  ByVal bProfileID As UHFFrequencyList.FrequencyProfileIDConstants, _

@@ -5,7 +5,6 @@ Partial Public Class UM800L
 #End Region
 
 #Region "System Variables"
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH = 64
 
 #End Region
 
@@ -79,11 +78,11 @@ Partial Public Class UM800L
                        Reply IsNot Nothing AndAlso _
                        Reply.Length >= GPIO_DEFAULT_MAX_PINS Then
                         'Extract GPIO Config from reply
-                        GPIOConfig = New GPIOConfigItem(Reply.Length - 1) {}
+                        Dim oItems As GPIOConfigItem() = New GPIOConfigItem(Reply.Length - 1) {} : GPIOConfig = oItems
                         For i = 0 To Reply.Length - 1
                             ' The reply holds one configuration byte per pin, indexed by pin
                             ' number.
-                            GPIOConfig(i) = New GPIOConfigItem(i, Reply(i))
+                            oItems(i) = New GPIOConfigItem(i, Reply(i))
                         Next
 
                         'Default value
@@ -491,9 +490,9 @@ Partial Public Class UM800L
                         m_iTriggerMaxSourceCount = 2
                         'Extract trigger source config from reply
                         If Reply IsNot Nothing AndAlso Reply.Length >= 2 Then
-                            TriggerSourceConfig = New TriggerSourceConfigInfo(Reply.Length - 1) {}
+                            Dim oItems As TriggerSourceConfigInfo() = New TriggerSourceConfigInfo(Reply.Length - 1) {} : TriggerSourceConfig = oItems
                             For i = 0 To Reply.Length - 1
-                                TriggerSourceConfig(i) = New TriggerSourceConfigInfo(i, Reply(i))
+                                oItems(i) = New TriggerSourceConfigInfo(i, Reply(i))
                             Next
                             m_iTriggerMaxSourceCount = Reply.Length
                             bIsReturn = True
@@ -806,7 +805,7 @@ Partial Public Class UM800L
     Public Function WriteTagDataEx(ByVal szAccessPassword As String, _
                                    ByVal bDataType As TagDataTypeConstants, _
                                    ByVal bTagDatas As Byte()) As TagDataResult
-        WriteTagDataEx = WriteTagDataEx(szAccessPassword, Nothing, bDataType, bTagDatas)
+        WriteTagDataEx = WriteTagDataEx(szAccessPassword, CStr(Nothing), bDataType, bTagDatas)
     End Function
 
     Public Function WriteTagDataEx(ByVal szAccessPassword As String, _
@@ -819,7 +818,7 @@ Partial Public Class UM800L
     Public Function WriteTagDataEx(ByVal szAccessPassword As String, _
                                    ByVal bDataType As TagDataTypeConstants, _
                                    ByVal szTagData As String) As TagDataResult
-        WriteTagDataEx = WriteTagDataEx(szAccessPassword, Nothing, bDataType, szTagData)
+        WriteTagDataEx = WriteTagDataEx(szAccessPassword, CStr(Nothing), bDataType, szTagData)
     End Function
 
     Public Function WriteTagDataEx(ByVal szAccessPassword As String, _
@@ -857,7 +856,7 @@ Partial Public Class UM800L
     Public Function WriteTagDataEx(ByVal bTagDataType As TagDataTypeConstants, _
                                   ByVal bTagDatas As Byte()) As TagDataResult
         WriteTagDataEx = WriteTagDataEx(Nothing, _
-                                        Nothing, _
+                                        CStr(Nothing), _
                                         bTagDataType, _
                                         bTagDatas)
     End Function
@@ -865,7 +864,7 @@ Partial Public Class UM800L
     Public Function WriteTagDataEx(ByVal bTagDataType As TagDataTypeConstants, _
                                   ByVal szTagData As String) As TagDataResult
         WriteTagDataEx = WriteTagDataEx(Nothing, _
-                                        Nothing, _
+                                        CStr(Nothing), _
                                         bTagDataType, _
                                         TextToBytes(szTagData))
     End Function

@@ -602,7 +602,6 @@ Partial Public Class UM800L
 
 #Region "Extra Commands"
 
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
 
 #Region "Multi Result Class"
     <DebuggerDisplay("MemBank: {MemBank}, Start: {StartWordAddress}, Words: {WordLength}, Result: {ErrorCode}")> _
@@ -767,7 +766,7 @@ Partial Public Class UM800L
             Me.New(UM800LLibrary.TagInfo.Parse(bEPCs))
         End Sub
 
-        Public ReadOnly Property Item As MultiResultItem()
+        Public Shadows ReadOnly Property Item As MultiResultItem()
             Get
                 ' Returns a new array on each call, so changing it does not change the list.
                 Return ToArray()
