@@ -8,7 +8,7 @@ Option Strict On
  Public Class GPIOStatusChangedArgsV2 : Inherits GPIOStatusChangedArgs
 
     Public Sub New(ByVal iDeviceID As Integer, ByVal iSourceID As DeviceEventArgsBase.DeviceSourceIDConstants, ByVal iMask As Integer, ByVal iStatus As Integer)
-        MyBase.New(iDeviceID, iSourceID, iMask, iStatus)
+        MyBase.New(iDeviceID, iSourceID, iStatus, iMask)
     End Sub
     ''' <summary>
     ''' This is the only difference from the base class. Callers holding the base type still get

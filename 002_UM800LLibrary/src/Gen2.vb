@@ -75,6 +75,7 @@ Public Class Gen2
     Public Enum QuerySelectFlag As Byte
         UnSel = &H0
         Sel
+        Inventoried_flag_for_Session_S0 = &H0 'Select target 000
     End Enum 'Query: SELFlag
     ''' <summary>
     ''' SL (4) comes right after the four sessions and marks a select on the SL flag.

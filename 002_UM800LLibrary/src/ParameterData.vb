@@ -272,6 +272,13 @@ Partial Public Class ParameterData : Implements IEnumerable(Of Byte)
         Return Me
     End Function
 
+    ''' <summary>
+    ''' Adds the whole array; Nothing adds nothing.
+    ''' </summary>
+    Public Overridable Function AddBytes(ByVal bDatas() As Byte) As ParameterData
+        Return Me.AddBytes(bDatas, 0, 0)
+    End Function
+
     Public Overridable Function AddBytes(ByVal bDatas() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As ParameterData
         If (Not bDatas Is Nothing) Then
             If (0 > iOffset) Then iOffset = 0

@@ -338,11 +338,16 @@ Partial Public Class UM800L
         InRegister = 0
         InEEPROM = 1
         InEEPROMAndRegister = 2
+        ''' <summary>
+        ''' Same value as InRegister: the case that writes no EEPROM.
+        ''' </summary>
+        InRegisterOnly = 0
     End Enum
 
     Public Enum UpdateEEPRomOptions As Byte
         All = 0
         ExcludeActiveMode = 1
+        [DEFAULT] = All
     End Enum
 
     Public Enum HoppingModeConstaints As Integer
@@ -389,6 +394,9 @@ Partial Public Class UM800L
         SetToRegisterAndEEPROM = 1
         GetFromRegister = 2
         GetFromEEPROM = 3
+        Set_Async = 0
+        Set_Sync = 1
+        GetSystemDefaultConfig = 3
     End Enum
 
     Public Enum TriggerActionConstants As Byte
@@ -417,6 +425,12 @@ Partial Public Class UM800L
         Failure = 1
         Disable = &HFE
         Auto = &HFF
+        ''' <summary>
+        ''' Around an EEPROM write: On keeps the buzzer sounding, Off silences it. Chosen values,
+        ''' clear of the four above.
+        ''' </summary>
+        [On] = 2
+        Off = 3
     End Enum
 
     Public Enum GPIODirectionConstants As Byte
@@ -429,6 +443,16 @@ Partial Public Class UM800L
         SetToRegisterAndEEPROM = 1
         GetFromRegister = 2
         GetFromEEPROM = 3
+        ''' <summary>
+        ''' A set mode plus 2 is the mode that reads the result back (UM800L.7.vb GPIOConfig).
+        ''' </summary>
+        Set_PinInput = 0
+        Set_PinOutput = 1
+        GetSystemDefaultConfig = 3
+        ''' <summary>
+        ''' A read, which also refreshes the pin count.
+        ''' </summary>
+        CONFIG_MAX_PIN_NO = GetFromRegister
     End Enum
 
     ''' <summary>
@@ -577,6 +601,11 @@ Partial Public Class UM800L
         AddSearch = &H3
         <ComponentModel.Description("Search Status")> _
         SearchStatus = &HFF
+        ''' <summary>
+        ''' Sent alone like StartSearch and StopSearch, whose values they share (UM800L.4.vb).
+        ''' </summary>
+        Inventory_Mode = StartSearch
+        Inventory_Command = StopSearch
 
     End Enum
 
@@ -597,6 +626,7 @@ Partial Public Class UM800L
         EPC_DATA = 5
         TID_DATA = 6
         XEPC_DATA = 7
+        QueryLast = XEPC_DATA
     End Enum
 
     Public Enum TagDataTypeConstants As Byte
@@ -648,6 +678,10 @@ Partial Public Class UM800L
         ProductName = &H1
         ProductSerialNumber = &H2
         Key = &H3
+        ''' <summary>
+        ''' Compared with the low 7 bits of a TagDataTypeConstants: the EPC data type. Chosen value.
+        ''' </summary>
+        EPCData = &H4
     End Enum
 
     Private Enum DeviceDataCmdSubCmdConstants As Byte
