@@ -4,8 +4,12 @@
 // request from its own state: GNetPlus frames over TCP on 127.0.0.1, one connection at a time;
 // a new connection is accepted after one closes, and the state lives as long as the process.
 //
-// Usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt]
+// Usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt] [--key ROM] [--max-read N]
 //   stdout gets one line per handled command: time, FUNC, name, request data -> replies, note.
+// --key ROM: answer the AES device check keyed by this ROM number instead of the firmware's own,
+//   i.e. wrongly (a device the library must refuse).
+// --max-read N: EEPROM reads of more than N bytes are NAKed (F8), as on a reader with a smaller
+//   read buffer (the library's read-length probing).
 //
 // --eeprom file: hex text, two hex digits per byte from address 0. Blanks, commas, colons and
 //   dashes between bytes are ignored; '#' starts a comment. At most 0x150 bytes (the NR800
@@ -124,6 +128,8 @@ namespace NR800Device
         const int EepromSize = 0x150, RegBase = 0x8000, MaxChannels = 50;
         const string Firmware = "ROM-T0800 V1.00", Hardware = "NR800 stand-in HW1.0";
         const byte ACK = 0x06, NAK = 0x15, EVENT = 0x11;
+        public static string KeyRom;
+        public static int MaxRead = 255;
         const byte E_PARAM = 0xF8, E_REQUEST = 0xFA, E_NOTAG = 0xD7, E_ACCESS = 0xDE, E_PRIV = 0x82,
                    E_OVERRUN = 0x83, E_LOCKED = 0x84, E_POWER = 0x8B;
         static readonly int[] Sensitivities = Enumerable.Range(0, 11).Select(i => -3 * i).ToArray();
@@ -354,7 +360,7 @@ namespace NR800Device
         {
             if (d.Length == 18 && d[0] == 0 && d[1] == 0)
             {
-                string rom = Firmware.Split(' ')[0];
+                string rom = KeyRom ?? Firmware.Split(' ')[0];
                 var key = Program.Ascii((rom + rom).Substring(0, 16));
                 using (var aes = Aes.Create())
                 {
@@ -388,7 +394,7 @@ namespace NR800Device
         {
             if (d.Length != 2 && d.Length != 3) return Bad();
             int a = d[0] << 8 | d[1], off = a & 0x7FFF, n = d.Length == 3 ? d[2] : 1;
-            if (n == 0 || off + n > EepromSize) return Bad("out of range");
+            if (n == 0 || n > MaxRead || off + n > EepromSize) return Bad("out of range");
             Ack(((a & 0x8000) != 0 ? _ram : _eeprom).Skip(off).Take(n));
             return $"{((a & 0x8000) != 0 ? "RAM" : "EEPROM")} 0x{off:X3}+{n}";
         }
@@ -788,6 +794,8 @@ namespace NR800Device
                     if (args[i] == "--port" && i + 1 < args.Length) port = int.Parse(args[++i]);
                     else if (args[i] == "--eeprom" && i + 1 < args.Length) eeprom = args[++i];
                     else if (args[i] == "--tags" && i + 1 < args.Length) tags = args[++i];
+                    else if (args[i] == "--key" && i + 1 < args.Length) Device.KeyRom = args[++i];
+                    else if (args[i] == "--max-read" && i + 1 < args.Length) Device.MaxRead = int.Parse(args[++i]);
                     else throw new ArgumentException("unknown argument " + args[i]);
                 }
                 var image = Enumerable.Repeat((byte)0xFF, 0x150).ToArray();
@@ -805,7 +813,7 @@ namespace NR800Device
             catch (Exception ex) when (ex is ArgumentException || ex is FormatException || ex is IOException || ex is SocketException)
             {
                 Console.Error.WriteLine("NR800Device: " + ex.Message);
-                Console.Error.WriteLine("usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt]");
+                Console.Error.WriteLine("usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt] [--key ROM] [--max-read N]");
                 return 2;
             }
         }
