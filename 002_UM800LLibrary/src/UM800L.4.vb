@@ -749,7 +749,7 @@ Partial Public Class UM800L
                         ' Stops at the first entry CreateFromBytes rejects, keeping the channels
                         ' before it.
                         For i As Integer = iIndex To iLength - 1 Step iSkip
-                            oFrequency = UHFFrequency.CreateFromBytes(False, iRSSIThreshHold, Params, i)
+                            oFrequency = If(iRSSIThreshHold.HasValue, UHFFrequency.CreateFromBytes(False, iRSSIThreshHold.Value, Params, i), UHFFrequency.CreateFromBytes(False, Params, i))
                             If (oFrequency Is Nothing) Then
                                 Exit For
                             End If
