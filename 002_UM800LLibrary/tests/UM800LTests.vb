@@ -1,0 +1,250 @@
+Imports UM800LLibrary.UM800L
+
+''' <summary>
+''' The library's public jobs against the stand-in reader, as a caller uses them. Tags of the
+''' stand-in: EPC1 (access password 0, user bank 00 11 22 … FF) and EPC2 (kill 12345678, access
+''' 87654321, EPC bank and both passwords locked).
+''' </summary>
+<Collection("Device")>
+Public Class UM800LTests
+
+    Private Const EPC1 As String = "3000E2E3E4E5E6E7E8E9EAEBECED"
+    Private Const EPC2 As String = "3000300833B2DDD9014000000002"
+    Private ReadOnly F As SharedStandIn
+
+    Public Sub New(ByVal oFixture As SharedStandIn)
+        F = oFixture
+    End Sub
+
+    Private Shared Function ReadImage(ByVal oReader As UM800L) As DeviceDataSource
+        Dim oSource As New DeviceDataSource With {.RegisterBufferSize = UM800LDeviceSettings.ReservedLength}
+        Assert.True(oReader.GetEEPROM(oSource))
+        Return oSource
+    End Function
+
+#Region "Ports, device check, device info"
+    <Fact>
+    Public Sub PortsListTheSettingsTCPPortAndConnectPassesTheDeviceCheck()
+        Using u As New UM800L("HID")
+            Dim szPorts As String() = Enumerable.Range(0, u.NumberOfCommPorts()).Select(Function(i) u.EnumCommPort(i)).ToArray()
+            Assert.Equal(IO.Ports.SerialPort.GetPortNames().Concat({F.Port}), szPorts)
+            u.Timeout = 3000
+            Assert.True(u.Connect(F.Port, "AUTO"))
+            Assert.True(u.PortOpen)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AReaderThatAnswersTheChallengeWronglyIsRefused()
+        Using s As New StandIn("--key", "ROM-X0000"), u As New UM800L("HID")
+            u.Timeout = 3000
+            Assert.False(u.Connect(s.Port, "AUTO"))
+            Assert.False(u.PortOpen)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeviceInfoHoldsTheReadersTexts()
+        Using u As UM800L = F.Connect()
+            Dim oInfo As DeviceInfo = u.GetDeviceInfo()
+            Assert.Equal("ROM-T0800", oInfo.ROMNumber)
+            Assert.Equal("ROM-T0800 V1.00", u.GetFirmwareVersion())
+            Assert.Equal("NR800 stand-in HW1.0", u.GetHardwareVersion())
+        End Using
+    End Sub
+#End Region
+
+#Region "Active mode, EEPROM, registers"
+    <Fact>
+    Public Sub ActiveModeIsSetAndRead()
+        Using u As UM800L = F.Connect()
+            Try
+                Assert.True(u.SetActiveMode(ActiveMode.Auto))
+                Assert.Equal(ActiveMode.Auto, u.GetActiveMode().ActiveMode)
+                Assert.Equal(ActiveMode.Command, u.SetActiveMode(ActiveMode.Command, TagEventTypeConstants.GNetPlusWithTID).ActiveMode)
+                Assert.Equal(TagEventTypeConstants.GNetPlusWithTID, u.GetActiveMode().TagEventType)
+                Assert.True(u.IsTagEventTypeSupported)
+            Finally
+                u.SetActiveMode(ActiveMode.Command, TagEventTypeConstants.GNetPlus)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EEPROMImageAndSingleBytesAreRead()
+        Using u As UM800L = F.Connect()
+            Assert.Equal(SharedStandIn.Image, ReadImage(u).RegisterBuffer)
+            Dim b As Byte
+            Assert.True(u.GetEEPROM(&H123, b))
+            Assert.Equal(SharedStandIn.Image(&H123), b)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARefusedReadLengthIsHalvedUntilItIsAccepted()
+        Using s As New StandIn("--eeprom", SharedStandIn.ImageFile, "--max-read", "20"), u As UM800L = s.Connect()
+            Assert.Equal(SharedStandIn.Image.Skip(&H30).Take(100), u.GetEEPROM(&H30, 100))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SetEEPROMWritesTheChangedRunsAndCommits()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Dim oSource As DeviceDataSource = ReadImage(u)
+            ' Written behind the image's back: 102 sits between two changes, 110 changes nowhere.
+            Assert.True(u.SetEEPROM(&H102, CByte(&H5A)) AndAlso u.SetEEPROM(&H110, CByte(&H5A)))
+            For Each i As Integer In {&H100, &H101, &H103}
+                oSource.RegisterByte(i) = CByte(i And &HFF)
+            Next
+            Assert.True(u.SetEEPROM(oSource, True))
+            Assert.Equal(New Byte() {0, 1, &HFF, 3}, u.GetEEPROM(True, &H100, 4))
+            Assert.Equal(New Byte() {&H5A}, u.GetEEPROM(&H110, 1))
+            Assert.True(u.SetEEPROM(&H111, CByte(&H5B)) AndAlso u.UpdateEEPRomToRegister())
+            Assert.Equal(New Byte() {&H5B}, u.GetEEPROM(True, &H111, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ABaudRateAndAddressChangeMovesTheLink()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Dim oSource As DeviceDataSource = ReadImage(u)
+            oSource.RegisterByte(RegisterIDConstants.BAUDRATE) = 6
+            oSource.RegisterByte(RegisterIDConstants.DEVICEADDRESS) = 5
+            Assert.True(u.SetEEPROM(oSource, True))
+            Assert.Equal(5, u.CurrentAddress)
+            Assert.Equal("9600", u.Settings)
+            Assert.NotNull(u.GetDeviceInfo())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LanguageTableAndIDGoThroughTheRegisters()
+        Using u As UM800L = F.Connect()
+            Dim bTable As Byte() = Enumerable.Range(0, 512).Select(Function(i) CByte(i * 3 And &HFF)).ToArray()
+            Assert.True(u.GNetPlus.SetRegister(&H8000, bTable.Length, bTable, 0))
+            Assert.True(u.GNetPlus.SetRegister(&H8200, 4, BitConverter.GetBytes(&H4090411), 0))
+            Dim iID As Integer, bRead As Byte() = Nothing
+            Assert.True(u.GNetPlus.GetRegister(&H8200, iID))
+            Assert.Equal(&H4090411, iID)
+            Assert.True(u.GNetPlus.GetRegister(&H8000, 512, bRead, 0))
+            Assert.Equal(bTable, bRead)
+        End Using
+    End Sub
+#End Region
+
+#Region "Tags"
+    <Fact>
+    Public Sub InventoryReturnsTheTagsWithTIDWhenAskedAndRaisesOnNewTag()
+        Using u As UM800L = F.Connect()
+            Dim oRaised As New List(Of TagInfo)
+            AddHandler u.OnNewTag, Sub(sender, oTag) oRaised.Add(oTag)
+            Dim oTags As List(Of TagInfo) = u.InventoryTags()
+            Assert.Equal({EPC1, EPC2}, oTags.Select(Function(t) t.EPCHex))
+            Assert.All(oTags, Sub(t) Assert.Null(t.TIDs))
+            Assert.Equal(oTags, oRaised)
+            oTags = u.InventoryTags(True)
+            Assert.Equal({EPC1, EPC2}, oTags.Select(Function(t) t.EPCHex))
+            Assert.Equal("E28011052000A1B2C3D4E5F6", oTags(0).TIDHex)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InAutoModeTagEventsRaiseOnNewTag()
+        Using u As UM800L = F.Connect()
+            Dim oRaised As New List(Of String)
+            AddHandler u.OnNewTag, Sub(sender, oTag) oRaised.Add(oTag.EPCHex)
+            Try
+                Assert.True(u.SetActiveMode(ActiveMode.Auto))
+                Dim oWatch As Stopwatch = Stopwatch.StartNew()
+                While oRaised.Count < 2 AndAlso oWatch.ElapsedMilliseconds < 3000
+                    Windows.Forms.Application.DoEvents()
+                    Threading.Thread.Sleep(10)
+                End While
+            Finally
+                u.SetActiveMode(ActiveMode.Command)
+            End Try
+            Assert.Equal({EPC1, EPC2}, oRaised.Take(2))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TagMemoryIsWrittenAndReadBackAndFailedAccessesCarryTheirErrorCode()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Assert.True(u.MultiWriteTag(False, Nothing, EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 2, {1, 2, 3, 4})).IsSuccess)
+            Dim oRead As MultiResultList = u.MultiReadTag(Nothing, EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 0, 4))
+            Assert.Equal(EPC1, oRead.TagInfo.EPCHex)
+            Assert.Equal(New Byte() {0, &H11, &H22, &H33, 1, 2, 3, 4}, oRead.Single().BankDatas)
+            Assert.Equal(UM800LErrorCode.GEN2_MEMORY_LOCK, u.MultiWriteTag(False, Nothing, EPC2, New Gen2.MemBankData(Gen2.MemBank.EPC, 2, {1, 2})).Single().ErrorCode)
+            Assert.Equal(UM800LErrorCode.GEN2_MEMOORY_OVERRUN, u.MultiReadTag(Nothing, EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 14, 4)).Single().ErrorCode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LockTagNeedsTheAccessPasswordAndLocksTheBank()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Dim oLock As New Gen2.LockTagInfo(Gen2.LockMemBank.User, Gen2.LockAction.Lock)
+            Assert.False(u.LockTag(Nothing, EPC2, oLock))
+            Assert.Equal(UM800LErrorCode.GEN2_PRIVILEGES, u.LastErrorCode)
+            Assert.True(u.LockTag("87654321", EPC2, oLock))
+            Assert.Equal(EPC2, u.CurrentTag.EPCHex)
+            Assert.Equal(UM800LErrorCode.GEN2_MEMORY_LOCK, u.MultiWriteTag(False, Nothing, EPC2, New Gen2.MemBankData(Gen2.MemBank.User, 0, {1, 2})).Single().ErrorCode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub KillTagNeedsTheKillPassword()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Assert.False(u.KillTag("87654321", EPC2, "11111111"))
+            Assert.Equal(UM800LErrorCode.GEN2_ACCESS, u.LastErrorCode)
+            Assert.True(u.KillTag("87654321", EPC2, "12345678"))
+            Assert.Equal({EPC1}, u.InventoryTags().Select(Function(t) t.EPCHex))
+        End Using
+    End Sub
+#End Region
+
+#Region "Frequency, GPIO, buzzer, error codes"
+    <Fact>
+    Public Sub AProfilesFrequencyListRoundTripsThroughTheEEPROM()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Dim oList As UHFFrequencyList = UHFFrequencyList.createFrequencyList(UHFFrequencyList.FrequencyProfileIDConstants.Europe)
+            Assert.True(u.SetFrequency(StoreInMemoryConstants.InEEPROMAndRegister, oList.ProfileID, oList))
+            Dim oRead As UHFFrequencyList = u.GetFrequency()
+            Assert.Equal(oList.ProfileID, oRead.ProfileID)
+            Assert.Equal(oList.Select(Function(o) o.FrequencyMHz & "/" & o.RSSIThreshHold), oRead.Select(Function(o) o.FrequencyMHz & "/" & o.RSSIThreshHold))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GPIOAndTriggersAreConfiguredSetAndRead()
+        Using u As UM800L = F.Connect()
+            Dim oConfig As GPIOConfigItem() = u.GPIOConfig(GPIOConfigModeConstants.Set_PinOutput, New GPIOConfigItem(GPIOPinNoConstants.GPIO4, 1))
+            Assert.Equal(16, oConfig.Length)
+            Assert.Equal(1, oConfig(4).Config)
+            Assert.True(u.GPIOSetStatus(GPIOPinNoConstants.GPIO5, GPIOStatusConstants.High))
+            Assert.Equal(GPIOStatusConstants.High, u.GPIOGetStatus(GPIOPinNoConstants.GPIO5).Single().Status)
+            Dim oTriggers As TriggerSourceConfigInfo() = u.TriggerSourceConfig(TriggerConfigModeConstants.Set_Async, New TriggerSourceConfigInfo(TriggerIDConstants.TriggerB, 3))
+            Assert.Equal(3, oTriggers(1).SourceMask)
+            Assert.True(u.Trigger(TriggerIDConstants.TriggerB, TriggerActionConstants.Set))
+            Assert.Equal(2, u.Trigger().Status And 2)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BuzzerControlIsAcknowledged()
+        Using u As UM800L = F.Connect()
+            Assert.True(u.BuzzerControl(DefaultBeepActionConstants.On))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NakCodesMapToUM800LErrorCodes()
+        Using u As UM800L = F.Connect()
+            Assert.False(u.Query(CByte(&H77)))
+            Assert.Equal(UM800LErrorCode.REQUEST, u.LastErrorCode)
+        End Using
+        Assert.Equal(UM800LErrorCode.GEN2_MEMORY_LOCK, ToUM800LErrorCode(CByte(&H84)))
+        Assert.Equal(UM800LErrorCode.UNKNOWN, ToUM800LErrorCode(CByte(&H70)))
+    End Sub
+#End Region
+
+End Class
