@@ -546,9 +546,9 @@ namespace NR800Utility
             {
                 uxProfile.SelectedValue = (UHFFrequencyList.FrequencyProfileIDConstants)(byte)_deviceSettings.FrequencyProfileID;
                 // If the ID is defined in the enum but has no entry in the dictionary
-                // (UserDefinedBand before it is added), SelectedValue stays null and the
-                // user-defined path is taken.
-                IsSelectUserDefined = uxProfile.SelectedValue==null;
+                // (UserDefinedBand before it is added), no item holds it and the user-defined
+                // path is taken. (Mono then selects the first item instead of none.)
+                IsSelectUserDefined = !Equals(uxProfile.SelectedValue, (UHFFrequencyList.FrequencyProfileIDConstants)(byte)_deviceSettings.FrequencyProfileID);
             }
 
             if (IsSelectUserDefined)
