@@ -533,6 +533,9 @@ namespace NR800Utility
             uxSuffix.Value = (byte[])_deviceDS.get_RegisterBytes(UM800LDeviceSettings.SuffixOffset, UM800LDeviceSettings.SuffixLength);
             UnlockUpdateButtonState(ELockUpdateButtonState.SuffixLocked);
             
+            // From the first item, Mono clears the selection for a value no item holds; from
+            // another item it would select the first one.
+            uxTagEventType.SelectedIndex = 0;
             uxTagEventType.SelectedValue = _deviceSettings.TagEventType;
             Int32 vvv =  _deviceDS.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
             // A separator byte of 0xFF means the TID delimiter is disabled.
@@ -566,6 +569,7 @@ namespace NR800Utility
             // of 0 or below are shifted by 27, so -16 becomes 11 dBm and -7 becomes 20 dBm.
             // Positive values are used as they are. Only keys 11 to 20 exist in uxRfPower, so any
             // other result leaves no item matching.
+            uxRfPower.SelectedIndex = 0; // see uxTagEventType above
             uxRfPower.SelectedValue = (tmpRFPower <= 0) ? (tmpRFPower + 27) : tmpRFPower;
             
             uxBaudrate.SelectedValue = _deviceSettings.Baudrate;                    
