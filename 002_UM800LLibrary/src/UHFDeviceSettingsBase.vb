@@ -1,56 +1,45 @@
 ''' <summary>
 ''' Base of the device settings classes. A settings enum names every setting by its EEPROM
-''' address, and the attributes below, put on its members, tell how the setting is stored.
-''' SettingValue reads and writes a setting through the data source on every access; it honours
-''' SettingValueInfo (size, byte order, sign), SByteConverter and PairedValueConverter. The
-''' other attributes only describe the map.
+''' address, and attributes on its members tell how the setting is stored. SettingValue reads and
+''' writes a setting through the data source on every access, big-endian; it honours the size of
+''' SettingValueInfo, SByteConverter and PairedValueConverter. The other attributes and arguments
+''' only let UM910DeviceSettings' map compile: nothing reads them.
 ''' </summary>
 <DebuggerNonUserCode()> _
 Public MustInherit Class UHFDeviceSettingsBase
 
 #Region "Attributes"
     ''' <summary>
-    ''' Size in bytes (1 when absent), default, minimum and maximum value, byte order (big-endian
-    ''' when not given) and sign.
+    ''' Size in bytes (1 when absent).
     ''' </summary>
-    <AttributeUsage(AttributeTargets.Field)> _
     Public Class SettingValueInfo : Inherits Attribute
         Public ReadOnly Size As Integer
-        Public ReadOnly DefaultValue As Long, Minimum As Long, Maximum As Long
-        Public ReadOnly IsBigEndian As Boolean = True
-        Public ReadOnly IsSigned As Boolean
 
         Public Sub New(ByVal iSize As Integer)
             Size = iSize
         End Sub
 
         Public Sub New(ByVal iSize As Integer, ByVal bIsBigEndian As Boolean)
-            Size = iSize : IsBigEndian = bIsBigEndian
+            Size = iSize
         End Sub
 
         Public Sub New(ByVal iSize As Integer, ByVal lDefault As Long, ByVal lMinimum As Long, ByVal lMaximum As Long)
-            Size = iSize : DefaultValue = lDefault : Minimum = lMinimum : Maximum = lMaximum
+            Size = iSize
         End Sub
 
         Public Sub New(ByVal iSize As Integer, ByVal lDefault As Long, ByVal lMinimum As Long, ByVal lMaximum As Long, ByVal bIsBigEndian As Boolean, ByVal bIsSigned As Boolean)
-            MyClass.New(iSize, lDefault, lMinimum, lMaximum)
-            IsBigEndian = bIsBigEndian : IsSigned = bIsSigned
+            Size = iSize
         End Sub
     End Class
 
     ''' <summary>
-    ''' The stored bytes are a signed number (two's complement).
+    ''' The stored byte is signed (two's complement).
     ''' </summary>
-    <AttributeUsage(AttributeTargets.Field)> _
     Public Class SByteConverter : Inherits Attribute
     End Class
 
-    <AttributeUsage(AttributeTargets.Field)> _
     Public Class SettingBitValueInfo : Inherits Attribute
-        Public ReadOnly BitOffset As Integer, BitLength As Integer
-
         Public Sub New(ByVal iBitOffset As Integer, ByVal iBitLength As Integer)
-            BitOffset = iBitOffset : BitLength = iBitLength
         End Sub
     End Class
 
@@ -58,7 +47,6 @@ Public MustInherit Class UHFDeviceSettingsBase
     ''' Maps stored codes to values, written "code=value, code=value, …". The first pair is the
     ''' default: an unlisted code reads as its value. A value with no pair is not written.
     ''' </summary>
-    <AttributeUsage(AttributeTargets.Field)> _
     Public Class PairedValueConverter : Inherits Attribute
         Public ReadOnly Pairs As String
 
@@ -87,101 +75,66 @@ Public MustInherit Class UHFDeviceSettingsBase
         End Function
     End Class
 
-    <AttributeUsage(AttributeTargets.Field)> _
     Public Class StepValueConverter : Inherits Attribute
-        Public ReadOnly StepValue As Integer
-
         Public Sub New(ByVal iStep As Integer)
-            StepValue = iStep
         End Sub
     End Class
 
-    ''' <summary>
-    ''' Further addresses that hold the rest of the value.
-    ''' </summary>
-    <AttributeUsage(AttributeTargets.Field)> _
     Public Class SettingMergeInfo : Inherits Attribute
-        Public ReadOnly Addresses As Integer()
-
         Public Sub New(ByVal iAddresses As Integer())
-            Addresses = iAddresses
         End Sub
     End Class
 
-    ''' <summary>
-    ''' A table of Count items of ItemSize bytes each, e.g. (&amp;H46, 3) for 70 channels.
-    ''' </summary>
-    <AttributeUsage(AttributeTargets.Field)> _
     Public Class SettingArrayInfo : Inherits Attribute
-        Public ReadOnly Count As Integer, ItemSize As Integer
-
         Public Sub New(ByVal iCount As Integer, ByVal iItemSize As Integer)
-            Count = iCount : ItemSize = iItemSize
         End Sub
     End Class
 #End Region
 
-    Private ReadOnly m_oDataSource As DeviceDataSource
-    Private ReadOnly m_oSettingsEnumType As Type
-
-    Protected Sub New(ByVal oDataSource As DeviceDataSource, ByVal oSettingsEnumType As Type)
-        m_oDataSource = oDataSource
-        m_oSettingsEnumType = oSettingsEnumType
-    End Sub
-
-    Protected ReadOnly Property DataSource As DeviceDataSource
-        Get
-            Return m_oDataSource
-        End Get
-    End Property
+    Protected ReadOnly DataSource As DeviceDataSource
 
     ''' <summary>
-    ''' The setting's value at its address. The attributes are found by the member's name, so
-    ''' members that share an address (UM910's TRIGGER_A/B_SOURCE) cannot be told apart here.
+    ''' SettingValue finds the attributes through the setting's own enum type.
     ''' </summary>
+    Protected Sub New(ByVal oDataSource As DeviceDataSource, ByVal oSettingsEnumType As Type)
+        DataSource = oDataSource
+    End Sub
+
     Protected Property SettingValue(ByVal oSetting As [Enum]) As Integer
         Get
-            Dim oField As Reflection.FieldInfo = m_oSettingsEnumType.GetField(oSetting.ToString())
-            Dim oInfo As SettingValueInfo = GetInfo(oField)
-            Dim bData() As Byte = m_oDataSource.RegisterBytes(Convert.ToInt32(oSetting), oInfo.Size)
+            Dim oField As Reflection.FieldInfo = oSetting.GetType().GetField(oSetting.ToString())
             Dim lValue As Long = 0
-            Dim iIndex As Integer
 
-            If Not oInfo.IsBigEndian Then Array.Reverse(bData)
-            For iIndex = 0 To (oInfo.Size - 1)
-                lValue = (lValue << 8) Or bData(iIndex)
+            For Each bData As Byte In DataSource.RegisterBytes(Convert.ToInt32(oSetting), GetSize(oField))
+                lValue = (lValue << 8) Or bData
             Next
-            If (oInfo.IsSigned OrElse oField.IsDefined(GetType(SByteConverter), False)) AndAlso (lValue >= (1L << (8 * oInfo.Size - 1))) Then
-                lValue -= (1L << (8 * oInfo.Size))
-            End If
+            If oField.IsDefined(GetType(SByteConverter), False) AndAlso (lValue > &H7F) Then lValue -= &H100
 
             Dim oPaired As PairedValueConverter = CType(Attribute.GetCustomAttribute(oField, GetType(PairedValueConverter)), PairedValueConverter)
             If (oPaired IsNot Nothing) Then lValue = oPaired.ToValue(lValue)
             Return CInt(lValue)
         End Get
         Set(ByVal iValue As Integer)
-            Dim oField As Reflection.FieldInfo = m_oSettingsEnumType.GetField(oSetting.ToString())
-            Dim oInfo As SettingValueInfo = GetInfo(oField)
-            Dim bData(oInfo.Size - 1) As Byte
+            Dim oField As Reflection.FieldInfo = oSetting.GetType().GetField(oSetting.ToString())
+            Dim bData(GetSize(oField) - 1) As Byte
             Dim lValue As Long = iValue
             Dim iIndex As Integer
 
             Dim oPaired As PairedValueConverter = CType(Attribute.GetCustomAttribute(oField, GetType(PairedValueConverter)), PairedValueConverter)
             If (oPaired IsNot Nothing) AndAlso Not oPaired.TryToCode(iValue, lValue) Then Return
 
-            For iIndex = (oInfo.Size - 1) To 0 Step -1
+            For iIndex = (bData.Length - 1) To 0 Step -1
                 bData(iIndex) = CByte(lValue And &HFF)
                 lValue >>= 8
             Next
-            If Not oInfo.IsBigEndian Then Array.Reverse(bData)
-            m_oDataSource.RegisterBytes(Convert.ToInt32(oSetting), oInfo.Size) = bData
+            DataSource.RegisterBytes(Convert.ToInt32(oSetting), bData.Length) = bData
         End Set
     End Property
 
-    Private Shared Function GetInfo(ByVal oField As Reflection.FieldInfo) As SettingValueInfo
+    Private Shared Function GetSize(ByVal oField As Reflection.FieldInfo) As Integer
         Dim oInfo As SettingValueInfo = CType(Attribute.GetCustomAttribute(oField, GetType(SettingValueInfo)), SettingValueInfo)
-        If (oInfo Is Nothing) Then oInfo = New SettingValueInfo(1)
-        Return oInfo
+        If (oInfo Is Nothing) Then Return 1
+        Return oInfo.Size
     End Function
 
 End Class

@@ -31,8 +31,6 @@ Public Class UM800LDeviceSettings : Inherits UHFDeviceSettingsBase
         UHF_FREQUENCY_IDLE = &H24
         <SByteConverter()> _
         UHF_FREQUENCY_RSSI = &H27           ' one RSSI threshold for all channels
-        <SettingValueInfo(3)> _
-        <SettingArrayInfo(&H46, 3)> _
         UHF_FIRST_FREQUENCY = &H28          ' 70 × 3 bytes of kHz, up to &HFA
         TAG_EVENT_TYPE = &H144              ' 1 EPC, 2 PC+EPC, 4 TID, 5 EPC+TID, 6 PC+EPC+TID
     End Enum
