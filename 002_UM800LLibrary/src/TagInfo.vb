@@ -98,26 +98,18 @@ Public Class TagInfo
     End Function
 
     ''' <summary>
-    ''' bXEPCs is PC + EPC; bytes past the length the PC gives are the TID. oNewTagType is built as
-    ''' UM800L.NewTagInfo does, falling back to a plain TagInfo. Nothing or empty gives Nothing.
+    ''' bXEPCs is PC + EPC; bytes past the length the PC gives are the TID (split by
+    ''' PreviousTagInfo.Parse). oNewTagType is built as UM800L.NewTagInfo does, falling back to a
+    ''' plain TagInfo. Nothing or empty gives Nothing.
     ''' </summary>
     Public Shared Function Parse(ByVal bXEPCs As Byte(), ByVal oNewTagType As System.Type) As TagInfo
-        Dim oTagInfo As TagInfo = Nothing
-        If bXEPCs IsNot Nothing AndAlso 0 < bXEPCs.Length Then
-            Dim bEPCs As Byte() = bXEPCs, bTIDs As Byte() = Nothing
-            Dim iPCEPCLength As Integer = Gen2.GetPCEPCByteLength(bXEPCs(0))
-            If iPCEPCLength < bXEPCs.Length Then
-                ReDim bTIDs(bXEPCs.Length - iPCEPCLength - 1)
-                Array.Copy(bXEPCs, iPCEPCLength, bTIDs, 0, bTIDs.Length)
-                ReDim Preserve bEPCs(iPCEPCLength - 1)
-            End If
-            If oNewTagType IsNot Nothing AndAlso oNewTagType.IsSubclassOf(GetType(TagInfo)) Then
-                Try
-                    oTagInfo = DirectCast(Activator.CreateInstance(oNewTagType, -1, -1, Integer.MinValue, 0, bTIDs IsNot Nothing, bEPCs, bTIDs, Nothing, -1), TagInfo)
-                Catch ex As Exception
-                End Try
-            End If
-            If oTagInfo Is Nothing Then oTagInfo = New TagInfo(bEPCs, bTIDs)
+        If bXEPCs Is Nothing OrElse 0 = bXEPCs.Length Then Return Nothing
+        Dim oTagInfo As TagInfo = PreviousTagInfo.Parse(bXEPCs, CType(Nothing, Byte()))
+        If oNewTagType IsNot Nothing AndAlso oNewTagType.IsSubclassOf(GetType(TagInfo)) Then
+            Try
+                Return DirectCast(Activator.CreateInstance(oNewTagType, -1, -1, Integer.MinValue, 0, oTagInfo.TIDs IsNot Nothing, oTagInfo.EPCs, oTagInfo.TIDs, Nothing, -1), TagInfo)
+            Catch ex As Exception
+            End Try
         End If
         Return oTagInfo
     End Function
