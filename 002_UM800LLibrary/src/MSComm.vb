@@ -9,40 +9,25 @@ Public Class MSComm
 
     Private WithEvents m_oSerialPort As System.IO.Ports.SerialPort
     Private m_iBaudRate As Integer = 19200
-    Private m_iParity As System.IO.Ports.Parity = System.IO.Ports.Parity.None
-    Private m_iDataBits As Integer = 8
-    Private m_iStopBits As System.IO.Ports.StopBits = System.IO.Ports.StopBits.One
-    Private Const PARITY_LETTERS As String = "NOEMS"
 
     ''' <summary>
-    ''' "baud,parity,data bits,stop bits" as in "19200,N,8,1"; a lone baud rate keeps the other
-    ''' fields. "AUTO", as the NR800 connects, means 115200: the rate of baud code &amp;HFF, which a
-    ''' UM800L holds until its baud byte is written (UM800L.5.vb SetUM800LBaudrate). Reading gives
-    ''' the settings in force, e.g. "115200,N,8,1". An open port takes new settings at once.
+    ''' Only the baud rate, the first field ("19200,N,8,1" or "19200"), is used: the link is always
+    ''' 8N1. "AUTO", as the NR800 connects, means 115200, the rate a UM800L holds until its baud
+    ''' byte is written. An open port takes a new rate at once.
     ''' </summary>
     Public Overrides Property Settings As String
         Get
-            Return String.Format("{0},{1},{2},{3}", m_iBaudRate, PARITY_LETTERS.Chars(m_iParity), m_iDataBits, CInt(m_iStopBits))
+            Return m_iBaudRate & ",N,8,1"
         End Get
         Set(ByVal value As String)
-            Dim szFields() As String = value.Split(","c)
-            If String.Compare(szFields(0), "AUTO", True) = 0 Then
+            Dim szBaudRate As String = value.Split(","c)(0)
+            If String.Compare(szBaudRate, "AUTO", True) = 0 Then
                 m_iBaudRate = 115200
             Else
-                m_iBaudRate = CInt(szFields(0))
-            End If
-            If szFields.Length >= 4 Then
-                m_iParity = CType(PARITY_LETTERS.IndexOf(Char.ToUpper(szFields(1).Chars(0))), System.IO.Ports.Parity)
-                m_iDataBits = CInt(szFields(2))
-                m_iStopBits = CType(CInt(szFields(3)), System.IO.Ports.StopBits)
+                m_iBaudRate = CInt(szBaudRate)
             End If
             If PortOpen Then
-                With m_oSerialPort
-                    .BaudRate = m_iBaudRate
-                    .Parity = m_iParity
-                    .DataBits = m_iDataBits
-                    .StopBits = m_iStopBits
-                End With
+                m_oSerialPort.BaudRate = m_iBaudRate
             End If
         End Set
     End Property
@@ -62,7 +47,7 @@ Public Class MSComm
             End If
             If value Then
                 Try
-                    m_oSerialPort = New System.IO.Ports.SerialPort(CommPort, m_iBaudRate, m_iParity, m_iDataBits, m_iStopBits)
+                    m_oSerialPort = New System.IO.Ports.SerialPort(CommPort, m_iBaudRate)
                     With m_oSerialPort
                         .DtrEnable = DTREnable
                         .RtsEnable = RTSEnable

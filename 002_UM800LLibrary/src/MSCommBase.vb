@@ -74,22 +74,16 @@ Public MustInherit Class MSCommBase
         End Set
     End Property
     ''' <summary>
-    ''' What has arrived, at most InputLen bytes when InputLen is above 0: a Byte() (Nothing when
-    ''' empty), or in text mode a String.
+    ''' What has arrived, as a Byte() (Nothing when empty). GNetPlus reads through Read instead,
+    ''' so InputLen and InputMode are not applied here.
     ''' </summary>
     Public ReadOnly Property Input As Object Implements IMSComm.Input
         Get
             Dim bData() As Byte = Nothing
             Dim iCount As Integer = InBufferCount
-            If InputLen > 0 AndAlso iCount > InputLen Then
-                iCount = InputLen
-            End If
             If iCount > 0 Then
                 ReDim bData(iCount - 1)
                 ReDim Preserve bData(Read(bData, 0, iCount) - 1)
-            End If
-            If InputMode = IMSComm.InputModeConstants.comInputModeText Then
-                Return BytesToString(bData)
             End If
             Return bData
         End Get

@@ -11,7 +11,6 @@ Public Class TCPClientComm
 
     Private Const PORTS_ENVIRONMENT_VARIABLE As String = "UM800L_TCP_PORTS"
     Private m_oClient As System.Net.Sockets.TcpClient
-    Private m_oKeepAlive As TCPKeepAlive
 
 #Region "Properties set by TCPKeepAlive and TCPAutoReconnectOnce"
     ''' <summary>
@@ -20,19 +19,9 @@ Public Class TCPClientComm
     ''' </summary>
     Public Property IsAutoReconnectOnce As Boolean
     ''' <summary>
-    ''' Applied to the open connection at once and to every new one.
+    ''' Kept only, not applied to the socket: no code here creates a TCPKeepAlive.
     ''' </summary>
     Public Property KeepAlive As TCPKeepAlive
-        Get
-            Return m_oKeepAlive
-        End Get
-        Set(ByVal value As TCPKeepAlive)
-            m_oKeepAlive = value
-            If m_oClient IsNot Nothing AndAlso value IsNot Nothing Then
-                m_oClient.Client.IOControl(System.Net.Sockets.IOControlCode.KeepAliveValues, value.GetBytes, Nothing)
-            End If
-        End Set
-    End Property
 #End Region
 
 #Region "Transport"
@@ -54,9 +43,7 @@ Public Class TCPClientComm
                 Try
                     m_oClient = New System.Net.Sockets.TcpClient(CommPort.Substring(0, iIndex), CInt(CommPort.Substring(iIndex + 1)))
                 Catch ex As Exception
-                    Return
                 End Try
-                KeepAlive = m_oKeepAlive
             End If
         End Set
     End Property

@@ -14,10 +14,7 @@ Public Class Timeout
     Public Sub New(ByVal iTimeout As Integer)
         Me.Timeout = iTimeout
     End Sub
-    Public Property Timeout() As Integer
-        Get
-            Return m_iTimeout
-        End Get
+    Public WriteOnly Property Timeout() As Integer
         Set(ByVal value As Integer)
             m_iTimeout = value
             Reset()
