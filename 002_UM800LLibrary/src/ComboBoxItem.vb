@@ -1,28 +1,22 @@
 ''' <summary>
-''' A combo box entry: a value and the text shown for it.
+''' A combo box entry, shown by its text. The value and the default flag are not kept: nothing
+''' reads them, and FrequencyProfileItem keeps its own profile.
 ''' </summary>
 <DebuggerNonUserCode()> _
 Public Class ComboBoxItem
 
-    Public ReadOnly IsDefault As Boolean
-    Public ReadOnly Value As Object
-    Public ReadOnly Text As String
+    Private ReadOnly m_szText As String
 
     Public Sub New(ByVal bIsDefault As Boolean, ByVal oValue As Object, ByVal szText As String)
-        IsDefault = bIsDefault
-        Value = oValue
-        Text = szText
+        m_szText = szText
     End Sub
 
     Public Sub New(ByVal oValue As Object, ByVal szText As String)
-        MyClass.New(False, oValue, szText)
+        m_szText = szText
     End Sub
 
-    ''' <summary>
-    ''' The text a ComboBox shows.
-    ''' </summary>
     Public Overrides Function ToString() As String
-        Return Text
+        Return m_szText
     End Function
 
 End Class
