@@ -57,7 +57,7 @@ Public Class DeviceStatusChangedArgs
     Inherits DeviceEventArgsBase
 
     ''' <summary>
-    ''' The code names no status IDs; Working follows the "1: Working Status" note in UM800L.6.vb.
+    ''' The code names no status IDs; an enum needs one member.
     ''' </summary>
     Public Enum StatusIDConstants As Byte
         Working = 0
