@@ -31,7 +31,6 @@ Public Class KeyCodeBox
     Private WithEvents m_oBackSpace As New Button
     Private WithEvents m_oDeleteAll As New Button
     Private WithEvents m_oDelayTime As New Button
-    Private m_oToolTip As New ToolTip
 
     ''' <summary>
     ''' HID usages &amp;H28 to &amp;H63 in order. None fills the usages with no virtual key, and
@@ -80,77 +79,30 @@ Public Class KeyCodeBox
 #Region "Properties"
     ''' <summary>
     ''' Settings the designer writes that do not change how this box works: every entry is a
-    ''' full press and release (AutoReleaseKeyDown), the key-down/key-up colours are unused, and
-    ''' the value is neither limited nor padded (MaxLength, IsFixValueLength).
+    ''' full press and release (AutoReleaseKeyDown), the colours are unused, the value is neither
+    ''' limited nor padded (MaxLength, IsFixValueLength), the box is one line without tooltips,
+    ''' and Enabled = False (not IsLocked) blocks editing.
     ''' </summary>
-    Public Property AutoReleaseKeyDown As Boolean = True
-    Public Property KeyDownColor As Color = Color.Red
-    Public Property KeyDownBackColor As Color = Color.White
-    Public Property KeyUpColor As Color = Color.Red
-    Public Property KeyUpBackColor As Color = Color.White
+    Public Property AutoReleaseKeyDown As Boolean
+    Public Property KeyDownColor As Color
+    Public Property KeyDownBackColor As Color
+    Public Property KeyUpColor As Color
+    Public Property KeyUpBackColor As Color
+    Public Property KeyPressColor As Color
+    Public Property KeyPressBackColor As Color
+    Public Property ASCIICtrlCodeColor As Color
+    Public Property ASCIICtrlCodeBackColor As Color
     Public Property MaxLength As Integer
     Public Property IsFixValueLength As Boolean
-    Public Property KeyCodeType As KeyCodeTypeConstants = KeyCodeTypeConstants.HexaDecimalMode
-    Public Property ValueType As ValueTypeConstants = ValueTypeConstants.IntegerArray
-    Public Property TextWithKeyCode As String = ""
-
-    ''' <summary>
-    ''' KeyPress colours show key entries, ASCIICtrlCode colours show delay entries.
-    ''' </summary>
-    Public Property KeyPressColor As Color = Color.Blue
-    Public Property KeyPressBackColor As Color = Color.White
-    Public Property ASCIICtrlCodeColor As Color = Color.Blue
-    Public Property ASCIICtrlCodeBackColor As Color = Color.White
-
-    ''' <summary>
-    ''' True blocks editing in the box, as Enabled = False does.
-    ''' </summary>
+    Public Property KeyCodeType As KeyCodeTypeConstants
+    Public Property ValueType As ValueTypeConstants
+    Public Property TextWithKeyCode As String
     Public Property IsLocked As Boolean
-
     Public Property MultiLine As Boolean
-        Get
-            Return m_oText.Multiline
-        End Get
-        Set(ByVal value As Boolean)
-            m_oText.Multiline = value
-        End Set
-    End Property
-
     Public Property ScrollBars As RichTextBoxScrollBars
-        Get
-            Return m_oText.ScrollBars
-        End Get
-        Set(ByVal value As RichTextBoxScrollBars)
-            m_oText.ScrollBars = value
-        End Set
-    End Property
-
     Public Property WordWrap As Boolean
-        Get
-            Return m_oText.WordWrap
-        End Get
-        Set(ByVal value As Boolean)
-            m_oText.WordWrap = value
-        End Set
-    End Property
-
     Public Property BackSpaceToolTipText As String
-        Get
-            Return m_oToolTip.GetToolTip(m_oBackSpace)
-        End Get
-        Set(ByVal value As String)
-            m_oToolTip.SetToolTip(m_oBackSpace, value)
-        End Set
-    End Property
-
     Public Property DeleteAllToolTipText As String
-        Get
-            Return m_oToolTip.GetToolTip(m_oDeleteAll)
-        End Get
-        Set(ByVal value As String)
-            m_oToolTip.SetToolTip(m_oDeleteAll, value)
-        End Set
-    End Property
 
     ''' <summary>
     ''' The entries followed by &amp;HFF. Setting takes a whole register slice: reading stops at
@@ -189,21 +141,11 @@ Public Class KeyCodeBox
 
 #Region "Display"
     Private Sub ShowEntries()
-        Dim oNames As New List(Of String)
+        Dim szText As String = ""
         For iIndex As Integer = 0 To m_oValue.Count - 2 Step 2
-            oNames.Add("<" & GetEntryName(m_oValue(iIndex), m_oValue(iIndex + 1)) & ">")
+            szText &= "<" & GetEntryName(m_oValue(iIndex), m_oValue(iIndex + 1)) & ">"
         Next
-        m_oText.Text = String.Concat(oNames)
-
-        Dim iStart As Integer = 0
-        For iIndex As Integer = 0 To oNames.Count - 1
-            Dim bIsDelay As Boolean = (DELAY_MARK = m_oValue(iIndex * 2))
-            m_oText.Select(iStart, oNames(iIndex).Length)
-            m_oText.SelectionColor = If(bIsDelay, ASCIICtrlCodeColor, KeyPressColor)
-            m_oText.SelectionBackColor = If(bIsDelay, ASCIICtrlCodeBackColor, KeyPressBackColor)
-            iStart += oNames(iIndex).Length
-        Next
-        m_oText.Select(m_oText.TextLength, 0)
+        m_oText.Text = szText
     End Sub
 
     ''' <summary>
@@ -224,10 +166,9 @@ Public Class KeyCodeBox
 
 #Region "Editing"
     ''' <summary>
-    ''' Applies an edit made in the box through Bytes, unless the box is disabled or locked.
+    ''' Applies an edit made in the box through Bytes.
     ''' </summary>
     Private Sub EditValue(ByVal oEntries As IEnumerable(Of Byte))
-        If IsLocked OrElse Not Enabled Then Return
         Bytes = oEntries.Concat(New Byte() {END_MARK}).ToArray()
     End Sub
 

@@ -230,7 +230,7 @@ Public Module KeyCodes
 
             Try
                 nSize = Win32API_GetKeyNameText(iScanCode, pszName, nSize)
-            Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            Catch ex As TypeLoadException
                 ' Without user32 (not Windows) there is no Windows name, so GetKeyNameEx uses its table.
                 nSize = 0
             End Try
