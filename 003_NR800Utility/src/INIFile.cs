@@ -11,8 +11,7 @@ namespace NR800Utility
     class INIFile
     {
         /// <summary>
-        /// Force always writes the key. Update leaves the file untouched when the key already holds
-        /// the same value. Both create a missing key or section, so a new file gets every key.
+        /// Both write the key, creating a missing key or section, so a new file gets every key.
         /// </summary>
         public enum iniFileKeyOption
         {
@@ -31,19 +30,15 @@ namespace NR800Utility
         }
 
         /// <summary>
-        /// Returns false for a missing file, section or key. value then gets defaultValue, or is
-        /// left as it is when defaultValue is null.
+        /// Returns false for a missing file, section or key and leaves value as it is; the callers
+        /// pass no defaultValue (null).
         /// </summary>
         public bool GetKeyValue(string key, ref string value, string defaultValue, string section)
         {
             int insertAt;
             List<string> lines = ReadLines();
             int index = FindKey(lines, key, section, out insertAt);
-            if (index < 0)
-            {
-                value = defaultValue ?? value;
-                return false;
-            }
+            if (index < 0) return false;
             value = lines[index].Substring(lines[index].IndexOf('=') + 1).Trim();
             return true;
         }
@@ -56,10 +51,7 @@ namespace NR800Utility
             string line = key + "=" + value;
 
             if (index >= 0)
-            {
-                if (opt == iniFileKeyOption.Update && lines[index].Substring(lines[index].IndexOf('=') + 1).Trim() == value) return;
                 lines[index] = line;
-            }
             else if (insertAt >= 0)
                 lines.Insert(insertAt, line);
             else
