@@ -763,13 +763,7 @@ namespace NR800Utility
                 // Returns the device to command mode after the test window closes, so
                 // configuration commands work again.
                 GotoCommandMode();
-                // lblAlert is a wait banner while the reader's last keystrokes drain; the
-                // method hides it again, and its own text is put back for the disconnect notice.
-                string alertText = lblAlert.Text;
-                lblAlert.Text = "Please wait...";
-                lblAlert.Visible = true;
                 WaitForConsumingKeystrokes();
-                lblAlert.Text = alertText;
             }
         }
 
