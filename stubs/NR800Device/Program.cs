@@ -19,16 +19,15 @@
 //   kill=8 hex digits   access=8 hex digits   rssi=dBm (default -56)
 //   lock=5 digits for EPC, TID, User, kill password, access password:
 //        0 unlocked, 1 locked, 2 perma-unlocked, 3 perma-locked (default 00000)
-//   weak=1: the tag can be read, but writes, lock and kill fail with "insufficient power".
 //   Without --tags two built-in tags are used (see Tag.Defaults).
 //
 // State: the EEPROM image and its RAM copy (EEPROM address bit 15). A commit (write FF FF opt)
-//   copies EEPROM to RAM and applies the device address (0x11), the frequency table (profile 30,
-//   count 31, channels at 38 as fH fM fL rssi) and the hopping words (32-37, big-endian). The
-//   register space of GNetPlus functions 9/10 (0x8000-0x81FF language table, 0x8200 its ID),
-//   256 RF chip registers, the 12-byte Gen2 configuration, the active mode and tag event type,
-//   the device address (answers any ADDR, replies with its own), antennas, 16 GPIO pins, 2
-//   triggers, device data, the tags and the last tag accessed (the "previous EPC").
+//   copies EEPROM to RAM and applies the device address (0x11) and the channel list (count 31,
+//   channels at 38 as fH fM fL rssi) that tag records take their kHz from. The register space
+//   of GNetPlus functions 9/10 (0x8000-0x81FF language table, 0x8200 its ID), 256 RF chip
+//   registers, the 12-byte Gen2 configuration, the active mode and tag event type, the device
+//   address (answers any ADDR, replies with its own), antennas, 16 GPIO pins, 2 triggers, device
+//   data, the tags and the last tag accessed (the "previous EPC").
 //   In Auto mode (active mode 0), or while a search runs, every tag is sent as an 'I' event
 //   (FUNC 0x11) once a second.
 //
@@ -38,7 +37,7 @@
 //   0x61 lock, 0x63 kill, 0x3D search, 0x5D multi polling, 0xDC GPIO/trigger, 0xDD device data,
 //   0xF0 device check (AES) / radio test / hopping mode. Anything else: NAK FA (REQUEST).
 // NAK codes: F8 PARAMETER, FA REQUEST, D7 no tag (GEN2_CANNOT_ACCESS_TAG), DE wrong password
-//   (GEN2_ACCESS), 82 GEN2_PRIVILEGES, 83 memory overrun, 84 memory locked, 8B insufficient power.
+//   (GEN2_ACCESS), 82 GEN2_PRIVILEGES, 83 memory overrun, 84 memory locked.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -56,7 +55,6 @@ namespace NR800Device
         public byte[] Reserved = new byte[8], Epc, Tid, User;
         public byte[] Lock = new byte[6]; // by Gen2.LockMemBank: 1 EPC, 2 TID, 3 User, 4 kill pw, 5 access pw
         public int Rssi = -56;
-        public bool Weak;
 
         public byte[] Bank(int iBank) => iBank == 0 ? Reserved : iBank == 1 ? Epc : iBank == 2 ? Tid : User;
         public byte[] PcEpc => Epc.Skip(2).Take(Math.Min(2 + ((Epc[2] & 0xF8) >> 2), Epc.Length - 2)).ToArray();
@@ -105,7 +103,6 @@ namespace NR800Device
                         for (int i = 0; i < 5; i++) t.Lock[i + 1] = (byte)(v[i] - '0');
                         break;
                     case "rssi": t.Rssi = int.Parse(v); break;
-                    case "weak": t.Weak = v == "1"; break;
                     default: throw new FormatException("unknown field " + k);
                 }
             }
@@ -131,7 +128,7 @@ namespace NR800Device
         public static string KeyRom;
         public static int MaxRead = 255;
         const byte E_PARAM = 0xF8, E_REQUEST = 0xFA, E_NOTAG = 0xD7, E_ACCESS = 0xDE, E_PRIV = 0x82,
-                   E_OVERRUN = 0x83, E_LOCKED = 0x84, E_POWER = 0x8B;
+                   E_OVERRUN = 0x83, E_LOCKED = 0x84;
         static readonly int[] Sensitivities = Enumerable.Range(0, 11).Select(i => -3 * i).ToArray();
         static readonly Dictionary<byte, string> Names = new Dictionary<byte, string>
         {
@@ -147,11 +144,10 @@ namespace NR800Device
         readonly byte[] _eeprom, _ram = new byte[EepromSize], _regs = new byte[0x204], _rf = new byte[256], _gen2 = new byte[12];
         readonly List<Tag> _tags;
         readonly List<int> _channels = new List<int>();
-        readonly int[] _hopParams = new int[3];
         readonly byte[] _gpioCfg = new byte[16], _trigCfg = new byte[2];
         readonly Dictionary<byte, byte[]> _devData = new Dictionary<byte, byte[]>();
         readonly List<byte[]> _out = new List<byte[]>();
-        byte _addr, _mode, _eventType = 255, _ant = 1, _antCount = 2, _hopMode, _profile, _radio, _trigStatus;
+        byte _addr, _mode, _eventType = 255, _ant = 1, _antCount = 2, _hopMode, _trigStatus;
         int _hop, _gpioLevel;
         bool _searching;
         Tag _lastTag;
@@ -305,9 +301,9 @@ namespace NR800Device
                 case 0x22: return EepromWrite(d);
                 case 0x09:
                 case 0x0A: return Register(func == 0x0A, d);
-                case 0x1C: // [reg] -> [value]; a 4-byte (Integer) register number reads 3 bytes
-                    if (d.Length != 1 && d.Length != 4) return Bad();
-                    Ack(Enumerable.Range(d[0], d.Length == 1 ? 1 : 3).Select(r => _rf[r & 0xFF]));
+                case 0x1C: // [reg] -> 3 bytes from reg: the PLL word is 3; single registers use the first
+                    if (d.Length != 1) return Bad();
+                    Ack(Enumerable.Range(d[0], 3).Select(r => _rf[r & 0xFF]));
                     return "";
                 case 0x1A: // [reg, value]
                     if (d.Length != 2) return Bad();
@@ -373,12 +369,8 @@ namespace NR800Device
             {
                 bool bFreq = d[1] == 1 || d[1] == 2;
                 if (d.Length != (bFreq ? 3 : 2) && !(bFreq && d.Length == 5)) return Bad();
-                _radio = d[1];
                 Ack();
-                string[] names = { "stop", "continuous wave", "modulation", "hopping" };
-                if (d.Length == 3) return $"radio test {names[_radio]}, channel {d[2]}";
-                if (d.Length == 5) return $"radio test {names[_radio]}, {(d[1] == 1 ? d[2] << 16 | d[3] << 8 | d[4] : d[4] << 16 | d[3] << 8 | d[2])} kHz";
-                return "radio test " + names[_radio];
+                return "radio test " + d[1];
             }
             if (d.Length == 3 && d[0] == 2 && d[1] == 0 && d[2] <= 2)
             {
@@ -426,11 +418,9 @@ namespace NR800Device
                 .Select(i => _ram[38 + 4 * i] << 16 | _ram[39 + 4 * i] << 8 | _ram[40 + 4 * i]).ToList();
             if (list.Count > 0 && list.All(k => k >= 840000 && k <= 960000))
             {
-                _channels.Clear(); _channels.AddRange(list); _profile = _ram[30];
+                _channels.Clear(); _channels.AddRange(list);
             }
             if (_channels.Count == 0) _channels.Add(915250);
-            for (int i = 0; i < 3; i++)
-                if (_ram[32 + 2 * i] != 0xFF || _ram[33 + 2 * i] != 0xFF) _hopParams[i] = _ram[32 + 2 * i] << 8 | _ram[33 + 2 * i];
         }
 
         // 9: [addrH, addrL, len] -> len bytes; 10: [addrH, addrL, data...]. 0x8000-0x8203 only.
@@ -446,7 +436,7 @@ namespace NR800Device
         }
 
         // [op, ...]: 8 create list / 4 add [fL fM fH rssi (profile)], 0x10 set hopping (LE words),
-        // 0x11 get hopping, 2 reflected power [kHz LE] -> [I, Q].
+        // 2 reflected power [kHz LE] -> [I, Q].
         string Frequency(byte[] d)
         {
             if (d.Length == 0) return Bad();
@@ -460,18 +450,12 @@ namespace NR800Device
                     if (d[0] == 8) _channels.Clear();
                     if (_channels.Count >= MaxChannels) return Bad("list full");
                     _channels.Add(k);
-                    if (d.Length == 6) _profile = d[5];
                     Ack();
                     return $"{(d[0] == 8 ? "new list" : "add")} {k} kHz, {_channels.Count} channels";
                 case 0x10:
                     if (d.Length != 7) return Bad();
-                    for (int i = 0; i < 3; i++) _hopParams[i] = d[1 + 2 * i] | d[2 + 2 * i] << 8;
                     Ack();
-                    return "hopping " + string.Join("/", _hopParams);
-                case 0x11:
-                    if (d.Length != 1) return Bad();
-                    Ack(_hopParams.SelectMany(v => new[] { (byte)v, (byte)(v >> 8) }));
-                    return "hopping " + string.Join("/", _hopParams);
+                    return "hopping parameters";
                 case 2:
                     if (d.Length != 4 || k < 840000 || k > 960000) return Bad();
                     sbyte i0 = (sbyte)(-20 - (k / 250) % 16 - 4 * _ant), q0 = (sbyte)((k / 500) % 21 - 10);
@@ -654,7 +638,7 @@ namespace NR800Device
                 if (d.Length - p - 5 < n) { Nak(echo.Concat(new[] { E_PARAM }).ToArray()); break; }
                 byte[] mem = bank <= 3 ? t.Bank(bank) : null;
                 byte e = mem == null ? E_PARAM : n == 0 || start + n > mem.Length ? E_OVERRUN
-                       : t.Weak ? E_POWER : Blocked(t, bank, start, n, bSec, true) ? E_LOCKED : (byte)0;
+                       : Blocked(t, bank, start, n, bSec, true) ? E_LOCKED : (byte)0;
                 if (e == 0)
                 {
                     Array.Copy(d, p + 5, mem, start, n);
@@ -685,7 +669,6 @@ namespace NR800Device
             var pairs = new List<(int bank, byte act)>();
             for (int p = pos; p + 1 < d.Length; p += 2) pairs.Add((d[p], d[p + 1]));
             if (err == 0 && (pairs.Count == 0 || (d.Length - pos) % 2 != 0 || pairs.Any(x => x.bank > 5 || x.act > 3))) err = E_PARAM;
-            if (err == 0 && t.Weak) err = E_POWER;
             if (err == 0 && !bSec) err = E_PRIV;
             var slots = pairs.SelectMany(x => (x.bank == 0 ? new[] { 4, 5 } : new[] { x.bank }).Select(b => (b, x.act))).ToList();
             if (err == 0 && slots.Any(s => t.Lock[s.b] >= 2 && t.Lock[s.b] != s.act)) err = E_LOCKED;
@@ -700,7 +683,6 @@ namespace NR800Device
             byte err = Header(d, out int pos, out var t, out bool bSec, out bool bTid);
             if (t == null) { Nak(err); return "no tag"; }
             if (err == 0 && d.Length - pos != 5) err = E_PARAM;
-            if (err == 0 && t.Weak) err = E_POWER;
             if (err == 0 && t.Reserved.Take(4).All(b => b == 0)) err = E_PRIV;
             if (err == 0 && !d.Skip(pos).Take(4).SequenceEqual(t.Reserved.Take(4))) err = E_ACCESS;
             ReplyEpc(err, t, bTid);
