@@ -12,9 +12,9 @@
 Public Class KeyCodeBox
     Inherits UserControl
 
-    Private Const END_MARK As Byte = &HFF
-    Private Const DELAY_MARK As Byte = &HFE
-    Private Const DELAY_UNIT_MS As Integer = 10
+    Public Const END_MARK As Byte = &HFF
+    Public Const DELAY_MARK As Byte = &HFE
+    Public Const DELAY_UNIT_MS As Integer = 10
 
     ''' <summary>
     ''' Raised once for every change of Value, by assignment or by an edit in the box.

@@ -30,6 +30,11 @@
 //   data, the tags and the last tag accessed (the "previous EPC").
 //   In Auto mode (active mode 0), or while a search runs, every tag is sent as an 'I' event
 //   (FUNC 0x11) once a second.
+// Keyboard output: with DISPLAY set and xdotool on PATH, a switch from Command to Auto mode (FUNC
+//   0x12; not the Auto mode it starts in) makes it type each tag once into the focused window, at
+//   the first event tick half a second or more later while still connected and in Auto mode, as its
+//   RAM settings say: prefix keys, the tag as hex text by the tag event type (1 EPC, 2 PC+EPC,
+//   4 TID, 5 EPC+TID, 6 PC+EPC+TID, else EPC; TID delimiter between), suffix keys.
 //
 // Requests (FUNC): 0x10 VER, 0x12 active mode, 0x24 EEPROM read, 0x22 EEPROM write/commit,
 //   9/10 register read/write, 0x1C/0x1A RF register read/write, 0x41 frequency, 0x59 Gen2 config,
@@ -40,6 +45,7 @@
 //   (GEN2_ACCESS), 82 GEN2_PRIVILEGES, 83 memory overrun, 84 memory locked.
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -47,6 +53,8 @@ using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
+using KeyboardLib;
+using UM800LLibrary;
 
 namespace NR800Device
 {
@@ -150,6 +158,7 @@ namespace NR800Device
         byte _addr, _mode, _eventType = 255, _ant = 1, _antCount = 2, _hopMode, _trigStatus;
         int _hop, _gpioLevel;
         bool _searching;
+        DateTime? _typeAt;
         Tag _lastTag;
         bool _lastSecured;
         Stream _stream;
@@ -189,7 +198,7 @@ namespace NR800Device
                     done.Set();
                     events.Join();
                     lock (_writeLock) _stream = null;
-                    lock (_sync) _searching = false;
+                    lock (_sync) { _searching = false; _typeAt = null; }
                     Program.Log("connection closed");
                 }
             }
@@ -258,6 +267,13 @@ namespace NR800Device
                 byte[] burst;
                 lock (_sync)
                 {
+                    if (_mode == 0 && DateTime.Now >= _typeAt)
+                    {
+                        var image = (byte[])_ram.Clone();
+                        var tags = _tags.ToList();
+                        ThreadPool.QueueUserWorkItem(_ => Keyboard.Type(image, tags));
+                        _typeAt = null;
+                    }
                     if (_mode != 0 && !_searching) continue;
                     bool bTid = _eventType == 254 || _eventType == 252, bData = _eventType == 253 || _eventType == 252;
                     burst = _tags.SelectMany(t => Frame(EVENT, new[] { (byte)'I' }.Concat(Record(t, bTid, bData)).ToArray())).ToArray();
@@ -293,6 +309,7 @@ namespace NR800Device
                 case 0xF0: return Test(d);
                 case 0x12: // [mode(, tagEventType)] or nothing = get
                     if (d.Length > 2 || (d.Length > 0 && d[0] > 1) || (d.Length == 2 && d[1] < 252)) return Bad();
+                    if (d.Length > 0 && d[0] == 0 && _mode != 0 && Keyboard.Present) _typeAt = DateTime.Now.AddSeconds(0.5);
                     if (d.Length > 0) _mode = d[0];
                     if (d.Length > 1) _eventType = d[1];
                     Ack(_mode, _eventType);
@@ -759,6 +776,55 @@ namespace NR800Device
             if (d[0] == 1) _devData[d[1]] = d.Skip(2).ToArray();
             Ack();
             return (d[0] == 1 ? "set entry " : "unlock entry ") + d[1];
+        }
+    }
+
+    // The keyboard output: settings through the library's UM800LDeviceSettings map, key entries as
+    // KeyCodeBox encodes them, named by KeyCodes; the names become X keysyms for xdotool.
+    static class Keyboard
+    {
+        public static readonly bool Present = Environment.GetEnvironmentVariable("DISPLAY") != null &&
+            (Environment.GetEnvironmentVariable("PATH") ?? "").Split(':').Any(p => File.Exists(Path.Combine(p, "xdotool")));
+        static readonly Dictionary<string, string> Syms = new Dictionary<string, string>
+        {
+            ["Enter"] = "Return", ["Esc"] = "Escape", ["Backspace"] = "BackSpace", ["Space"] = "space", ["-"] = "minus",
+            ["="] = "equal", ["["] = "bracketleft", ["]"] = "bracketright", ["\\"] = "backslash", [";"] = "semicolon",
+            ["'"] = "apostrophe", ["`"] = "grave", [","] = "comma", ["."] = "period", ["/"] = "slash",
+            ["Print Screen"] = "Print", ["Num Lock"] = "Num_Lock", ["Num /"] = "KP_Divide", ["Num *"] = "KP_Multiply",
+            ["Num -"] = "KP_Subtract", ["Num +"] = "KP_Add", ["Num Del"] = "KP_Decimal",
+        };
+
+        public static void Type(byte[] image, List<Tag> tags)
+        {
+            var ds = new DeviceDataSource { RegisterBuffer = image };
+            int type = new UM800LDeviceSettings(ds).TagEventType, sep = ds.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
+            foreach (var t in tags)
+            {
+                string epc = Program.ToHex(type == 2 || type == 6 ? t.PcEpc : t.PcEpc.Skip(2).ToArray(), ""), tid = Program.ToHex(t.Tid, "");
+                Keys(ds.get_RegisterBytes(UM800LDeviceSettings.PrefixOffset, UM800LDeviceSettings.PrefixLength));
+                Xdo("type", type == 4 ? tid : type == 5 || type == 6 ? epc + (sep == 0xFF ? "" : ((char)sep).ToString()) + tid : epc);
+                Keys(ds.get_RegisterBytes(UM800LDeviceSettings.SuffixOffset, UM800LDeviceSettings.SuffixLength));
+            }
+            Program.Log($"typed {tags.Count} tags (tag event type {type})");
+        }
+
+        static void Keys(byte[] b)
+        {
+            for (int i = 0; i + 1 < b.Length && b[i] != KeyCodeBox.END_MARK; i += 2)
+            {
+                if (b[i] == KeyCodeBox.DELAY_MARK) { Thread.Sleep(b[i + 1] * KeyCodeBox.DELAY_UNIT_MS); continue; }
+                string n = KeyCodes.GetKeyName(KeyCodes.HIDToScanCode1(b[i + 1]), false);
+                if (n == null) continue;
+                Xdo("key", ((b[i] & KeyCodes.KB_FLAG_CTRL) != 0 ? "ctrl+" : "") + ((b[i] & KeyCodes.KB_FLAG_ALT) != 0 ? "alt+" : "") +
+                    ((b[i] & KeyCodes.KB_FLAG_SHIFT) != 0 ? "shift+" : "") + (n.Length == 1 && char.IsLetter(n[0]) ? n.ToLowerInvariant()
+                    : Syms.TryGetValue(n, out var s) ? s : n.Replace("Num ", "KP_").Replace(' ', '_')));
+            }
+        }
+
+        static void Xdo(string cmd, string arg)
+        {
+            using (var p = Process.Start(new ProcessStartInfo("xdotool", $"{cmd} -- \"{arg.Replace("\"", "\\\"")}\"") { UseShellExecute = false }))
+                p.WaitForExit();
         }
     }
 
