@@ -373,17 +373,21 @@ namespace NR800Utility.Tests
             Ui(() =>
             {
                 Connect();
-                string during = null;
+                string during = null, typed = null;
                 bool focused = false;
                 When("TestForm", f =>
                 {
                     focused = f.ActiveControl is TextBox t && t.Multiline;
-                    Thread.Sleep(1500); // the stand-in sends its tags while in Auto mode
+                    // the stand-in sends its tags while in Auto mode and types them once (xdotool)
+                    for (int i = 0; i < 100 && f.ActiveControl.Text.Split('\n').Length < 3; i++) { Application.DoEvents(); Thread.Sleep(100); }
+                    typed = f.ActiveControl.Text;
                     during = Log();
                     f.Close();
                 });
                 F<Button>("uxTestWindow").PerformClick();
                 Assert.True(focused);
+                // prefix A Shift+B, EPC, ',', TID, suffix Enter (and a delay) for each of its two tags
+                Assert.Equal("aBE2E3E4E5E6E7E8E9EAEBECED,E28011052000A1B2C3D4E5F6\naB300833B2DDD9014000000002,E2003412013000000000A002\n", typed);
                 Assert.Equal("00", LastMode(during));
                 Assert.Equal("01", LastMode(Log()));
                 int mark = Log().Length;
