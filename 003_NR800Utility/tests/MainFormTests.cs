@@ -23,7 +23,7 @@ using Xunit;
 
 namespace NR800Utility.Tests
 {
-    public sealed class MainFormTests : IDisposable
+    public sealed partial class MainFormTests : IDisposable
     {
         const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
         // RF power index -15 (12 dBm), 9600 baud, device ID 7, time to remove 3, repeat 2, always
@@ -69,8 +69,8 @@ namespace NR800Utility.Tests
 
         public void Dispose()
         {
-            _dev.Kill();
-            _dev.Dispose();
+            if (_dev?.HasExited == false) _dev.Kill();
+            _dev?.Dispose();
             File.Delete(_file);
         }
 
