@@ -247,4 +247,92 @@ Public Class UM800LTests
     End Sub
 #End Region
 
+#Region "Select, search, polling"
+    <Fact>
+    Public Sub SelectTagSelectsATagInTheFieldAndNamesOneThatIsNot()
+        Using u As UM800L = F.Connect()
+            Assert.True(u.SelectTag(EPC1))
+            Assert.Equal(EPC1, u.CurrentTag.EPCHex)
+            Assert.False(u.SelectTag("3000" & New String("0"c, 24)))
+            Assert.Equal(UM800LErrorCode.GEN2_CANNOT_ACCESS_TAG, u.LastErrorCode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SearchTagIsStartedReadAndStoppedAndMultiPollingCountsTheTags()
+        Using u As UM800L = F.Connect()
+            Dim iMode As SearchTagMode
+            Try
+                Assert.True(u.SearchTag(SearchTagMode.StartSearch))
+                Assert.True(u.GetSearchTagMode(iMode))
+                Assert.Equal(SearchTagMode.StartSearch, iMode)
+            Finally
+                Assert.True(u.SearchTag(SearchTagMode.StopSearch))
+            End Try
+            Assert.True(u.GetSearchTagMode(iMode))
+            Assert.Equal(SearchTagMode.StopSearch, iMode)
+            Assert.Equal(2, u.MultiPolling(0, ActiveMode.Command))
+        End Using
+    End Sub
+#End Region
+
+#Region "Sensitivity, antenna, radio"
+    <Fact>
+    Public Sub SensitivityIsSetAndReadBackAndItsStepsAreListed()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Dim iValue As Integer, bGen2 As Byte() = Nothing
+            Assert.True(u.SetSensitivity(-9, True, iValue))
+            Assert.Equal(Enumerable.Range(0, 11).Select(Function(i) 3 * i - 30), u.GetSensitivityList())
+            Assert.True(u.GetSensitivity(False, iValue))
+            Assert.Equal(-9, iValue)
+            Assert.True(u.GetSensitivity(True, iValue))
+            Assert.Equal(-9, iValue)
+            Assert.True(u.GetConfigGen2Settings(bGen2))
+            Assert.Equal(CByte(256 - 9), bGen2(11))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheSelectedAntennaBecomesTheCurrentOne()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Assert.Equal(2, u.SetSelectAntenna(2))
+            Assert.Equal(2, u.GetCurrentAntenna())
+            Assert.Equal(2, u.GetAntennaInfo().AntennaCount)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RadioTestsAndHoppingModeAreAcknowledgedAndReflectedPowerIsMeasured()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Assert.True(u.RadioTestContinuousWave(915250))
+            Assert.True(u.RadioTestStop())
+            Assert.True(u.SetHoppingMode(HoppingModeConstaints.FixedFrequency))
+            ' The stand-in's I/Q at 915250 kHz on antenna 1; G 26 from its RF registers.
+            Dim oPower As ReflectPowerInfo = u.GetReflectPower(915250)
+            Assert.Equal({915250, -37, -7, 26}, {oPower.FrequencyKHz, oPower.LevelI, oPower.LevelQ, oPower.GValue})
+        End Using
+    End Sub
+#End Region
+
+#Region "Device data, voice, security code"
+    <Fact>
+    Public Sub DeviceDataIsWrittenReadBackAndUnlocked()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Assert.True(u.SetDeviceData(3, "Dock 7"))
+            Assert.Equal("Dock 7", Text.Encoding.Default.GetString(u.GetDeviceData(3).Datas))
+            Assert.True(u.UnlockDeviceData(3, "1234"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VoicePlayIsAcknowledgedAndTheSecurityCodeIsReadFromTheEEPROM()
+        Using u As UM800L = F.Connect()
+            Assert.True(u.VoicePlay(300))
+            Dim szCode As String = Nothing
+            Assert.True(u.GetSecurityCode(szCode))
+            Assert.Equal(Text.Encoding.Default.GetString(SharedStandIn.Image, &HA, 6), szCode)
+        End Using
+    End Sub
+#End Region
+
 End Class
