@@ -27,7 +27,9 @@
 //   of GNetPlus functions 9/10 (0x8000-0x81FF language table, 0x8200 its ID), 256 RF chip
 //   registers, the 12-byte Gen2 configuration, the active mode and tag event type, the device
 //   address (answers any ADDR, replies with its own), antennas, 16 GPIO pins, 2 triggers, device
-//   data, the tags and the last tag accessed (the "previous EPC").
+//   data, the tags and the last tag accessed (the "previous EPC"), each tag's privacy state (Impinj
+//   QT word: bit 15 short range; memory hidden by Gen2 Untraceable, read as memory overrun by
+//   inventory, multi read and direct Gen2 Read), and the last extra command per module (WiFi, BLE).
 //   In Auto mode (active mode 0), or while a search runs, every tag is sent as an 'I' event
 //   (FUNC 0x11) once a second.
 // Keyboard output: with DISPLAY set and xdotool on PATH, a switch from Command to Auto mode (FUNC
@@ -40,9 +42,12 @@
 //   9/10 register read/write, 0x1C/0x1A RF register read/write, 0x41 frequency, 0x59 Gen2 config,
 //   0x1E antenna, 0xB0 buzzer, 0x31 inventory, 0x33 select, 0x3B multi read, 0x39 multi write,
 //   0x61 lock, 0x63 kill, 0x3D search, 0x5D multi polling, 0xDC GPIO/trigger, 0xDD device data,
-//   0xF0 device check (AES) / radio test / hopping mode. Anything else: NAK FA (REQUEST).
+//   0xF0 device check (AES) / radio test / hopping mode, 0x71 protect tag privacy, 0x69 untraceable,
+//   0x65 direct Gen2 command (Gen2 Read), 0xEA extra command (no WiFi/BLE module: kept, ACKed).
+//   Anything else: NAK FA (REQUEST).
 // NAK codes: F8 PARAMETER, FA REQUEST, D7 no tag (GEN2_CANNOT_ACCESS_TAG), DE wrong password
-//   (GEN2_ACCESS), 82 GEN2_PRIVILEGES, 83 memory overrun, 84 memory locked.
+//   (GEN2_ACCESS), 81 GEN2_NO_SUPPORTED (Gen2 opcode the tag does not know), 82 GEN2_PRIVILEGES,
+//   83 memory overrun, 84 memory locked.
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -63,10 +68,13 @@ namespace NR800Device
         public byte[] Reserved = new byte[8], Epc, Tid, User;
         public byte[] Lock = new byte[6]; // by Gen2.LockMemBank: 1 EPC, 2 TID, 3 User, 4 kill pw, 5 access pw
         public int Rssi = -56;
+        public int Qt;                                                        // Impinj QT word: bit 15 short range, bit 14 public memory
+        public int[] Visible = Enumerable.Repeat(int.MaxValue, 4).ToArray(); // bytes of each bank not hidden by Untraceable
 
         public byte[] Bank(int iBank) => iBank == 0 ? Reserved : iBank == 1 ? Epc : iBank == 2 ? Tid : User;
         public byte[] PcEpc => Epc.Skip(2).Take(Math.Min(2 + ((Epc[2] & 0xF8) >> 2), Epc.Length - 2)).ToArray();
-        public byte[] Xepc(bool bWithTid) => bWithTid ? PcEpc.Concat(Tid).ToArray() : PcEpc;
+        public byte[] Shown(int iBank) => Bank(iBank).Take(Visible[iBank]).ToArray();
+        public byte[] Xepc(bool bWithTid) => bWithTid ? PcEpc.Concat(Shown(2)).ToArray() : PcEpc;
         public bool IsAccessZero => Reserved.Skip(4).All(b => b == 0);
 
         // Word 0 of the EPC bank is the Gen2 StoredCRC (CRC-16/CCITT, preset FFFF, inverted) of PC+EPC.
@@ -135,7 +143,7 @@ namespace NR800Device
         const byte ACK = 0x06, NAK = 0x15, EVENT = 0x11;
         public static string KeyRom;
         public static int MaxRead = 255;
-        const byte E_PARAM = 0xF8, E_REQUEST = 0xFA, E_NOTAG = 0xD7, E_ACCESS = 0xDE, E_PRIV = 0x82,
+        const byte E_PARAM = 0xF8, E_REQUEST = 0xFA, E_NOTAG = 0xD7, E_ACCESS = 0xDE, E_NOTSUP = 0x81, E_PRIV = 0x82,
                    E_OVERRUN = 0x83, E_LOCKED = 0x84;
         static readonly int[] Sensitivities = Enumerable.Range(0, 11).Select(i => -3 * i).ToArray();
         static readonly Dictionary<byte, string> Names = new Dictionary<byte, string>
@@ -146,6 +154,7 @@ namespace NR800Device
             [0xB0] = "buzzer", [0x31] = "inventory", [0x33] = "select", [0x3B] = "multi read",
             [0x39] = "multi write", [0x61] = "lock", [0x63] = "kill", [0x3D] = "search",
             [0x5D] = "multi polling", [0xDC] = "GPIO/trigger", [0xDD] = "device data", [0xF0] = "test",
+            [0x71] = "protect privacy", [0x69] = "untraceable", [0x65] = "direct Gen2", [0xEA] = "extra command",
         };
 
         readonly object _sync = new object(), _writeLock = new object();
@@ -155,6 +164,7 @@ namespace NR800Device
         readonly byte[] _gpioCfg = new byte[16], _trigCfg = new byte[2];
         readonly Dictionary<byte, byte[]> _devData = new Dictionary<byte, byte[]>();
         readonly List<byte[]> _out = new List<byte[]>();
+        readonly byte[][] _extra = new byte[2][];
         byte _addr, _mode, _eventType = 255, _ant = 1, _antCount = 2, _hopMode, _trigStatus;
         int _hop, _gpioLevel;
         bool _searching;
@@ -362,6 +372,10 @@ namespace NR800Device
                     return $"{_tags.Count} tags";
                 case 0xDC: return Gpio(d);
                 case 0xDD: return DeviceData(d);
+                case 0x71: return ProtectPrivacy(d);
+                case 0x69: return UntraceableTag(d);
+                case 0x65: return DirectGen2(d);
+                case 0xEA: return Extra(d);
                 default:
                     Nak(E_REQUEST);
                     return "not implemented by the stand-in";
@@ -504,9 +518,9 @@ namespace NR800Device
             var x = t.Xepc(bTid);
             var r = new List<byte> { _ant, (byte)(sbyte)t.Rssi, (byte)(k >> 16), (byte)(k >> 8), (byte)k, (byte)x.Length };
             r.AddRange(x);
-            if (bData && t.User.Length > 0)
+            var u = t.Shown(3).Take(8).ToArray();
+            if (bData && u.Length > 0)
             {
-                var u = t.User.Take(8).ToArray();
                 r.Add((byte)(u.Length + 1)); r.Add(3); r.AddRange(u);
             }
             return r.ToArray();
@@ -621,7 +635,7 @@ namespace NR800Device
             {
                 int bank = d[p], a = d[p + 1] << 8 | d[p + 2], w = d[p + 3] << 8 | d[p + 4];
                 byte e = 0;
-                byte[] mem = bank <= 3 ? t.Bank(bank) : null;
+                byte[] mem = bank <= 3 ? t.Shown(bank) : null;
                 int start = a * 2, n = mem == null ? 0 : w == 0 ? mem.Length - start : w * 2;
                 if (mem == null) e = E_PARAM;
                 else if (n <= 0 || start + n > mem.Length) e = E_OVERRUN;
@@ -706,6 +720,110 @@ namespace NR800Device
             if (err != 0) return "tag " + Program.ToHex(t.PcEpc, "") + " not killed";
             _tags.Remove(t); _lastTag = null;
             return $"tag {Program.ToHex(t.PcEpc, "")} killed, {_tags.Count} left";
+        }
+
+        // Gen2 Untraceable from d[p]: RFU, U, hide EPC, new EPC words (FF unchanged), hide TID (0 none,
+        // 1 above word 1, 2 all), hide User, range (0 normal, 1 toggle, 2 reduced = short). U is not kept.
+        static byte Untraceable(Tag t, byte[] d, int p)
+        {
+            int words = d[p + 3];
+            if (d[p + 4] > 2 || d[p + 6] > 2 || (words != 0xFF && words > 31)) return E_PARAM;
+            if (words != 0xFF && 4 + 2 * words > t.Epc.Length) return E_OVERRUN;
+            if (words != 0xFF) { t.Epc[2] = (byte)(t.Epc[2] & 7 | words << 3); t.UpdateCrc(); }
+            t.Visible[1] = d[p + 2] != 0 ? 4 + 2 * (t.Epc[2] >> 3) : int.MaxValue;
+            t.Visible[2] = d[p + 4] == 2 ? 0 : d[p + 4] == 1 ? 4 : int.MaxValue;
+            t.Visible[3] = d[p + 5] != 0 ? 0 : int.MaxValue;
+            t.Qt = d[p + 6] == 1 ? t.Qt ^ 0x8000 : d[p + 6] == 2 ? t.Qt | 0x8000 : t.Qt & 0x7FFF;
+            return 0;
+        }
+
+        static string Privacy(Tag t) =>
+            $"tag {Program.ToHex(t.PcEpc, "")}, {((t.Qt & 0x8000) != 0 ? "short" : "normal")} range, QT {t.Qt:X4}, visible EPC/TID/User bytes " +
+            string.Join("/", t.Visible.Skip(1).Select(v => v == int.MaxValue ? "all" : v.ToString()));
+
+        // hdr + E2 00 + the Gen2 Untraceable bytes (above). Needs the secured state.
+        string UntraceableTag(byte[] d)
+        {
+            byte err = Header(d, out int pos, out var t, out bool bSec, out bool bTid);
+            if (t == null) { Nak(err); return "no tag"; }
+            if (err == 0 && (d.Length - pos != 9 || d[pos] != 0xE2 || d[pos + 1] != 0)) err = E_PARAM;
+            if (err == 0 && !bSec) err = E_PRIV;
+            if (err == 0) err = Untraceable(t, d, pos + 2);
+            ReplyEpc(err, t, bTid);
+            return (err == 0 ? "" : "refused: ") + Privacy(t);
+        }
+
+        // hdr + [2, option 0 normal / 1 short range] or {len, methodH, methodL, args...}...: 0000 Gen2
+        // Untraceable (7 bytes), 0100 Impinj QT read (no args) / write [option, qtH, qtL], 0101 Impinj
+        // short range [range]. Needs the secured state. RE, remainder [n, methodH, methodL(, qtH, qtL)]
+        // of the last block.
+        string ProtectPrivacy(byte[] d)
+        {
+            byte err = Header(d, out int pos, out var t, out bool bSec, out bool bTid);
+            if (t == null) { Nak(err); return "no tag"; }
+            var blocks = new List<byte[]>();
+            for (int p = pos; err == 0 && p < d.Length; p += d[p])
+                if (d[p] < 2 || p + d[p] > d.Length) err = E_PARAM; else blocks.Add(d.Skip(p).Take(d[p]).ToArray());
+            if (err == 0 && blocks.Count == 0) err = E_PARAM;
+            if (err == 0 && !bSec) err = E_PRIV;
+            var rest = new List<byte>();
+            foreach (var b in blocks)
+            {
+                if (err != 0) break;
+                int m = b.Length == 2 ? 0x0101 : b[1] << 8 | b[2], range = b.Length == 2 ? b[1] : b.Length == 4 ? b[3] : 0;
+                if (m == 0x0000 && b.Length == 10) err = Untraceable(t, b, 3);
+                else if (m == 0x0100 && (b.Length == 3 || b.Length == 6)) { if (b.Length == 6) t.Qt = b[4] << 8 | b[5]; }
+                else if (m == 0x0101 && (b.Length == 2 || b.Length == 4) && range <= 1) t.Qt = t.Qt & 0x7FFF | range << 15;
+                else err = E_PARAM;
+                rest = new List<byte> { (byte)(m >> 8), (byte)m };
+                if (m == 0x0100) rest.AddRange(new[] { (byte)(t.Qt >> 8), (byte)t.Qt });
+            }
+            if (err != 0) { ReplyEpc(err, t, bTid); return "refused: " + Privacy(t); }
+            var x = t.Xepc(bTid);
+            Ack(new[] { (byte)x.Length }.Concat(x).Concat(new[] { (byte)(rest.Count + 1) }).Concat(rest));
+            return Privacy(t);
+        }
+
+        static int Bits(byte[] b, ref int bit, int n)
+        {
+            int v = 0;
+            for (; n > 0; n--, bit++) v = v << 1 | (bit >> 3 < b.Length ? b[bit >> 3] >> (7 - (bit & 7)) & 1 : 0);
+            return v;
+        }
+
+        // hdr + code (90 with CRC / 91 expecting header bit / 92 without CRC), rxBitsH, rxBitsL, txBitsH,
+        // txBitsL, command (ceil(tx/8) bytes). The tag knows Gen2 Read: C2, bank (2 bits), word pointer
+        // (EBV), word count (8 bits, 0 = to the end of the bank); what follows (RN, CRC) is not looked at.
+        // RE with the bit form [bitsH, bitsL, words...]; another opcode: NAK 81.
+        string DirectGen2(byte[] d)
+        {
+            byte err = Header(d, out int pos, out var t, out bool bSec, out bool bTid);
+            if (t == null) { Nak(err); return "no tag"; }
+            int tx = d.Length - pos > 5 ? d[pos + 3] << 8 | d[pos + 4] : 0, bit = 8 * (pos + 5), end = bit + tx;
+            if (err == 0 && (tx < 8 || d[pos] < 0x90 || d[pos] > 0x92 || d.Length - pos - 5 != (tx + 7) / 8)) err = E_PARAM;
+            if (err == 0 && Bits(d, ref bit, 8) != 0xC2) err = E_NOTSUP;
+            if (err != 0) { ReplyEpc(err, t, bTid); return err == E_NOTSUP ? $"opcode {d[pos + 5]:X2} not supported by the tag" : "refused"; }
+            int bank = Bits(d, ref bit, 2), ptr = 0, blk;
+            do { blk = Bits(d, ref bit, 8); ptr = ptr << 7 | blk & 0x7F; } while ((blk & 0x80) != 0 && bit < end && ptr <= 0xFFFF);
+            int count = Bits(d, ref bit, 8);
+            var mem = t.Shown(bank);
+            int start = 2 * ptr, n = count == 0 ? mem.Length - start : 2 * count;
+            err = bit > end ? E_PARAM : ptr > 0xFFFF || n <= 0 || start + n > mem.Length ? E_OVERRUN
+                : Blocked(t, bank, start, n, bSec, false) ? E_LOCKED : (byte)0;
+            if (err != 0) { ReplyEpc(err, t, bTid); return $"Gen2 Read bank {bank} word {ptr} count {count} refused"; }
+            var x = t.Xepc(bTid);
+            Ack(new[] { (byte)x.Length }.Concat(x).Concat(new[] { (byte)(n * 8 >> 8), (byte)(n * 8) }).Concat(mem.Skip(start).Take(n)));
+            return $"Gen2 Read bank {bank} word {ptr} count {count}: tag {Program.ToHex(t.PcEpc, "")}";
+        }
+
+        // [extraId 0 WiFi / 1 BLE, type, command...]: no module is fitted; the last command per module is kept.
+        string Extra(byte[] d)
+        {
+            if (d.Length < 2) return Bad();
+            if (d[0] > 1) return Bad("no such module");
+            _extra[d[0]] = d.Skip(1).ToArray();
+            Ack();
+            return $"{(d[0] == 0 ? "WiFi" : "BLE")} module, type {d[1]}: \"{Encoding.ASCII.GetString(d, 2, d.Length - 2)}\" kept";
         }
 
         // Module 0 GPIO: [0,0,mode(,{pin,cfg}...)] config, [0,1,pins...] status, [0,2,{pin(|0x40),action(,t)}...] set.
