@@ -217,9 +217,9 @@ Public Class ProtectTagPrivacy
         Public ReadOnly Property MemoryProfile() As ImpinjMemoryProfileConstants
             Get
 
-                Dim iMemory As ImpinjMemoryProfileConstants = ImpinjMemoryProfileConstants.PublicMemory
+                Dim iMemory As ImpinjMemoryProfileConstants = ImpinjMemoryProfileConstants.PrivateMemory
                 If (Me.QTConfig And &H4000I) <> 0 Then
-                    iMemory = ImpinjMemoryProfileConstants.PrivateMemory
+                    iMemory = ImpinjMemoryProfileConstants.PublicMemory
                 End If
                 Return iMemory
 

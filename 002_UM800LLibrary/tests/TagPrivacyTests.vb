@@ -21,6 +21,10 @@ Public Class TagPrivacyTests
             Assert.Equal(EPC1, oResult.ProtectTag.EPCHex)
             Dim oQT = Assert.IsType(Of ProtectTagPrivacy.ProtectTagWithQTConfigResult)(u.ProtectTagPrivacy("00000000", EPC1, New ProtectTagPrivacy.ImpinjQT()))
             Assert.Equal(ProtectTagPrivacy.ImpinjRangeOptionConstants.ShortRange, oQT.QTConfig.Range)
+            Dim oWrite As New ProtectTagPrivacy.ImpinjQT(0, New ProtectTagPrivacy.ImpinjQTConfig(ProtectTagPrivacy.ImpinjRangeOptionConstants.NormalRange, ProtectTagPrivacy.ImpinjMemoryProfileConstants.PublicMemory))
+            Assert.NotNull(u.ProtectTagPrivacy("00000000", EPC1, oWrite))
+            oQT = u.ProtectTagPrivacy("00000000", EPC1, New ProtectTagPrivacy.ImpinjQT())
+            Assert.Equal(ProtectTagPrivacy.ImpinjMemoryProfileConstants.PublicMemory, oQT.QTConfig.MemoryProfile)
         End Using
     End Sub
 
