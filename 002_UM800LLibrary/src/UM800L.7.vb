@@ -983,7 +983,7 @@ Partial Public Class UM800L
                val IsNot Nothing AndAlso _
                0 < val.Length Then
                 Dim iOffset As Integer = 0
-                If bDataType = TagDataTypeConstants.DataWithHeader Then
+                If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                     iWordCount = val(2)
                     iOffset = 3
                 End If
@@ -999,7 +999,7 @@ Partial Public Class UM800L
                 ' Word count 48 means an extended header follows the data: 3 bytes, plus one
                 ' byte per 8 bits counted in its third byte, rounded up. Example: 20 gives 3 +
                 ' 3 = 6 bytes.
-                If bDataType = TagDataTypeConstants.DataWithHeader AndAlso _
+                If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader AndAlso _
                    iWordCount = 48 Then
                     Dim iHdrLen As Integer = 3
                     If iOffset + iHdrLen < val.Length Then

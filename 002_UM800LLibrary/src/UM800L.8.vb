@@ -553,7 +553,7 @@ Partial Public Class UM800L
                         End With
                     End With
                 Next
-                ' A failed query keeps the transport's last error code. A successful one starts
+                ' A failed query gives the NAK's code, mapped as LastErrorCode. A successful one starts
                 ' from UNKNOWN until a tag info reply is read.
                 If (m_oGNetPlus.Query(&H73, oParamsList.ToArray, -1, 0, 0, 0, -1)) Then
 
@@ -581,7 +581,7 @@ Partial Public Class UM800L
                         End If
                     End If
                 Else
-                    iErrorCode = m_oGNetPlus.LastErrorCode
+                    iErrorCode = ToUM800LErrorCode(m_oGNetPlus.LastErrorCode, True)
                 End If
             End If
         End If

@@ -27,9 +27,11 @@
 //   of GNetPlus functions 9/10 (0x8000-0x81FF language table, 0x8200 its ID), 256 RF chip
 //   registers, the 12-byte Gen2 configuration, the active mode and tag event type, the device
 //   address (answers any ADDR, replies with its own), antennas, 16 GPIO pins, 2 triggers, device
-//   data, the tags and the last tag accessed (the "previous EPC").
+//   data, the tags and the last tag accessed (the "previous EPC"), the 512-byte block buffer.
 //   In Auto mode (active mode 0), or while a search runs, every tag is sent as an 'I' event
 //   (FUNC 0x11) once a second.
+// Tag data (0x80/0x81): type 4 is the EPC (written as [words, EPC...]); other types live in the tag's
+//   User bank as [type, len, data...], so a tag holds data of one type at a time.
 // Keyboard output: with DISPLAY set and xdotool on PATH, a switch from Command to Auto mode (FUNC
 //   0x12; not the Auto mode it starts in) makes it type each tag once into the focused window, at
 //   the first event tick half a second or more later while still connected and in Auto mode, as its
@@ -40,9 +42,11 @@
 //   9/10 register read/write, 0x1C/0x1A RF register read/write, 0x41 frequency, 0x59 Gen2 config,
 //   0x1E antenna, 0xB0 buzzer, 0x31 inventory, 0x33 select, 0x3B multi read, 0x39 multi write,
 //   0x61 lock, 0x63 kill, 0x3D search, 0x5D multi polling, 0xDC GPIO/trigger, 0xDD device data,
-//   0xF0 device check (AES) / radio test / hopping mode. Anything else: NAK FA (REQUEST).
+//   0xF0 device check (AES) / radio test / hopping mode, 0x80/0x81 tag data write/read,
+//   0x73 block buffer / block write. Anything else: NAK FA (REQUEST).
 // NAK codes: F8 PARAMETER, FA REQUEST, D7 no tag (GEN2_CANNOT_ACCESS_TAG), DE wrong password
-//   (GEN2_ACCESS), 82 GEN2_PRIVILEGES, 83 memory overrun, 84 memory locked.
+//   (GEN2_ACCESS), 82 GEN2_PRIVILEGES, 83 memory overrun, 84 memory locked, F9 no tag data of that
+//   type (NO_MESSAGE).
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -137,6 +141,8 @@ namespace NR800Device
         public static int MaxRead = 255;
         const byte E_PARAM = 0xF8, E_REQUEST = 0xFA, E_NOTAG = 0xD7, E_ACCESS = 0xDE, E_PRIV = 0x82,
                    E_OVERRUN = 0x83, E_LOCKED = 0x84;
+        const byte E_NODATA = 0xF9, TypeEpc = 4; // tag data: no data of that type (NO_MESSAGE); the EPC data type
+        const int BlockSize = 512;                // block buffer bytes
         static readonly int[] Sensitivities = Enumerable.Range(0, 11).Select(i => -3 * i).ToArray();
         static readonly Dictionary<byte, string> Names = new Dictionary<byte, string>
         {
@@ -146,6 +152,7 @@ namespace NR800Device
             [0xB0] = "buzzer", [0x31] = "inventory", [0x33] = "select", [0x3B] = "multi read",
             [0x39] = "multi write", [0x61] = "lock", [0x63] = "kill", [0x3D] = "search",
             [0x5D] = "multi polling", [0xDC] = "GPIO/trigger", [0xDD] = "device data", [0xF0] = "test",
+            [0x80] = "write tag data", [0x81] = "read tag data", [0x73] = "block buffer/write",
         };
 
         readonly object _sync = new object(), _writeLock = new object();
@@ -162,6 +169,8 @@ namespace NR800Device
         Tag _lastTag;
         bool _lastSecured;
         Stream _stream;
+        readonly byte[] _block = new byte[BlockSize];
+        int _blockLen, _blockFrames, _blockErrs, _blockErrIdx;
 
         public Device(byte[] eeprom, List<Tag> tags)
         {
@@ -362,6 +371,9 @@ namespace NR800Device
                     return $"{_tags.Count} tags";
                 case 0xDC: return Gpio(d);
                 case 0xDD: return DeviceData(d);
+                case 0x80: return WriteTagData(d);
+                case 0x81: return ReadTagData(d);
+                case 0x73: return d.Length >= 2 && d[0] == 0 && d[1] != 1 ? BlockBuffer(d) : BlockWrite(d);
                 default:
                     Nak(E_REQUEST);
                     return "not implemented by the stand-in";
@@ -706,6 +718,112 @@ namespace NR800Device
             if (err != 0) return "tag " + Program.ToHex(t.PcEpc, "") + " not killed";
             _tags.Remove(t); _lastTag = null;
             return $"tag {Program.ToHex(t.PcEpc, "")} killed, {_tags.Count} left";
+        }
+
+        // hdr + [type(|0x80 reply with TID)] + data. Type 4 (EPC): data [words, EPC...] replaces the EPC
+        // (new PC length), RE reply. Other types go to the User bank as [type, len, data...]; reply
+        // [tidLen, TID...] when bit 7 asks for it, else no data.
+        string WriteTagData(byte[] d)
+        {
+            byte err = Header(d, out int pos, out var t, out bool bSec, out bool bTid);
+            if (err == 0 && d.Length < pos + 2) err = E_PARAM;
+            if (t == null || err == E_PARAM) { Nak(err); return err == E_NOTAG ? "no tag" : ""; }
+            int type = d[pos] & 0x7F, n = d.Length - pos - 1;
+            if (type == TypeEpc)
+            {
+                int len = d[pos + 1] * 2;
+                if (err == 0 && (len == 0 || n != 1 + len)) err = E_PARAM;
+                else if (err == 0 && 4 + len > t.Epc.Length) err = E_OVERRUN;
+                else if (err == 0 && Blocked(t, 1, 2, 2 + len, bSec, true)) err = E_LOCKED;
+                if (err == 0)
+                {
+                    t.Epc[2] = (byte)(d[pos + 1] << 3 | t.Epc[2] & 7);
+                    Array.Copy(d, pos + 2, t.Epc, 4, len);
+                    t.UpdateCrc();
+                }
+                ReplyEpc(err, t, bTid || (d[pos] & 0x80) != 0);
+                return $"tag {Program.ToHex(t.PcEpc, "")}" + (err == 0 ? ", new EPC" : ", EPC not written");
+            }
+            if (err == 0 && 2 + n > t.User.Length) err = E_OVERRUN;
+            else if (err == 0 && Blocked(t, 3, 0, 2 + n, bSec, true)) err = E_LOCKED;
+            if (err != 0) { Nak(err); return $"tag {Program.ToHex(t.PcEpc, "")}, not written"; }
+            t.User[0] = (byte)type; t.User[1] = (byte)n;
+            Array.Copy(d, pos + 1, t.User, 2, n);
+            if ((d[pos] & 0x80) != 0) Ack(new[] { (byte)t.Tid.Length }.Concat(t.Tid)); else Ack();
+            return $"tag {Program.ToHex(t.PcEpc, "")}, {n} bytes of type {type} in the User bank";
+        }
+
+        // [epcLen 0 (first tag) or 0x7F (previous tag), type(|0x80 TID)] -> type 1: [PC, words] first;
+        // [len, data...] (type 4: the EPC; others: from the User bank); type 1 with 48 words: a 3-byte
+        // XPC header (these tags have no XPC: zeros); [tidLen, TID...] when asked. F9 when the tag holds none.
+        string ReadTagData(byte[] d)
+        {
+            if (d.Length != 2 || (d[0] != 0 && d[0] != 0x7F)) return Bad();
+            byte err = Header(d, out _, out var t, out _, out _);
+            if (t == null) { Nak(err); return "no tag"; }
+            int type = d[1] & 0x7F;
+            var data = type == TypeEpc ? t.PcEpc.Skip(2).ToArray() : t.User.Length >= 2 && t.User[0] == type && 2 + t.User[1] <= t.User.Length
+                     ? t.User.Skip(2).Take(t.User[1]).ToArray() : new byte[0];
+            if (data.Length == 0) { Nak(E_NODATA); return $"tag {Program.ToHex(t.PcEpc, "")} holds no data of type {type}"; }
+            var r = new List<byte>();
+            int words = (data.Length + 1) / 2;
+            if (type == 1) r.AddRange(new[] { t.PcEpc[0], t.PcEpc[1], (byte)words });
+            r.Add((byte)data.Length); r.AddRange(data);
+            if (type == 1 && words == 48) r.AddRange(new byte[3]);
+            if ((d[1] & 0x80) != 0) { r.Add((byte)t.Tid.Length); r.AddRange(t.Tid); }
+            Ack(r);
+            return $"tag {Program.ToHex(t.PcEpc, "")}, {data.Length} bytes of type {type}";
+        }
+
+        // [00, 00 | 80 (a full 250-byte chunk), wordAddrH, wordAddrL, data (even)...], or [00 00] = empty.
+        // The frames sent together make the new buffer; the last one (no 80, or nothing more waiting) is
+        // answered: [errCntH, errCntL, errIdxH, errIdxL, crcH, crcL], CRC16 of the buffer; NAK 83 first
+        // when frames were refused (errIdx = the first one's number in the batch, from 0).
+        string BlockBuffer(byte[] d)
+        {
+            if (_blockFrames++ == 0) { Array.Clear(_block, 0, BlockSize); _blockLen = _blockErrs = _blockErrIdx = 0; }
+            int a = d.Length >= 4 ? d[2] << 8 | d[3] : 0, n = d.Length - 4;
+            if (d.Length == 2 && d[1] == 0) { }
+            else if (d.Length < 4 || (d[1] & 0x7F) != 0 || n % 2 != 0 || 2 * a + n > BlockSize) { if (_blockErrs++ == 0) _blockErrIdx = _blockFrames - 1; }
+            else { Array.Copy(d, 4, _block, 2 * a, n); _blockLen = Math.Max(_blockLen, 2 * a + n); }
+            if ((d[1] & 0x80) != 0 && _stream is NetworkStream ns && ns.DataAvailable) return $"word {a}+{n / 2} buffered, more follows";
+            int crc = Program.Crc16(_block, 0, _blockLen);
+            var r = new[] { (byte)(_blockErrs >> 8), (byte)_blockErrs, (byte)(_blockErrIdx >> 8), (byte)_blockErrIdx, (byte)(crc >> 8), (byte)crc };
+            if (_blockErrs == 0) Ack(r); else Nak(new[] { E_OVERRUN }.Concat(r).ToArray());
+            int frames = _blockFrames; _blockFrames = 0;
+            return $"buffer {_blockLen / 2} words from {frames} frames, CRC {crc:X4}" + (_blockErrs > 0 ? $", {_blockErrs} refused" : "");
+        }
+
+        // hdr + 01 blockWords spacing + {bank(|0x40 from the buffer), aH, aL, wH, wL, data... | bufWordOffH, bufWordOffL}...
+        // (block size and spacing only pace a real tag). Reply (ReplyWithTagInfoBuffer): ACK [L, XEPC, 6, bank,
+        // aH, aL, wH, wL] of the last record; NAK [err, L, XEPC, 6, bank, aH, aL, wH, wL] at the first refused one.
+        string BlockWrite(byte[] d)
+        {
+            byte err = Header(d, out int pos, out var t, out bool bSec, out bool bTid);
+            if (err == 0 && (d.Length < pos + 8 || d[pos] != 1)) err = E_PARAM;
+            if (t == null || err == E_PARAM) { Nak(err); return err == E_NOTAG ? "no tag" : ""; }
+            int words = 0;
+            byte[] echo = new byte[0];
+            for (int p = pos + 3; err == 0 && p < d.Length;)
+            {
+                bool bBuf = (d[p] & 0x40) != 0;
+                if (d.Length - p < (bBuf ? 7 : 5)) { err = E_PARAM; break; }
+                int bank = d[p] & 0x3F, a = d[p + 1] << 8 | d[p + 2], w = d[p + 3] << 8 | d[p + 4], start = a * 2, n = w * 2;
+                int off = bBuf ? (d[p + 5] << 8 | d[p + 6]) * 2 : p + 5;
+                echo = new[] { (byte)6, (byte)bank, d[p + 1], d[p + 2], d[p + 3], d[p + 4] };
+                byte[] mem = bank <= 3 ? t.Bank(bank) : null;
+                err = mem == null || !bBuf && d.Length - off < n ? E_PARAM : n == 0 || start + n > mem.Length || bBuf && off + n > _blockLen ? E_OVERRUN
+                    : Blocked(t, bank, start, n, bSec, true) ? E_LOCKED : (byte)0;
+                if (err != 0) break;
+                Array.Copy(bBuf ? _block : d, off, mem, start, n);
+                if (bank == 1) t.UpdateCrc();
+                words += w;
+                p += bBuf ? 7 : 5 + n;
+            }
+            var x = t.Xepc(bTid);
+            var r = new[] { (byte)x.Length }.Concat(x).Concat(echo);
+            if (err == 0) Ack(r); else Nak(new[] { err }.Concat(r).ToArray());
+            return $"tag {Program.ToHex(t.PcEpc, "")}, {words} words written";
         }
 
         // Module 0 GPIO: [0,0,mode(,{pin,cfg}...)] config, [0,1,pins...] status, [0,2,{pin(|0x40),action(,t)}...] set.
