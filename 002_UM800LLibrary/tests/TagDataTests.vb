@@ -4,7 +4,6 @@
 ''' </summary>
 Public Class TagDataTests
 
-    Private Const EPC1 As String = "3000E2E3E4E5E6E7E8E9EAEBECED"
     Private Const TID1 As String = "E28011052000A1B2C3D4E5F6"
 
     <Fact>
@@ -28,10 +27,10 @@ Public Class TagDataTests
     Public Sub BlockWriteWritesItsOwnAndBufferedWordsThatReadBackAndARefusedBlockCarriesItsErrorCode()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Assert.True(u.BlockBuffer({1, 2, 3, 4, 5, 6, 7, 8}).IsSuccess)
-            Dim oWrite As UM800L.BlockWriteResult = u.BlockWrite(Nothing, EPC1, 0, New UM800L.BlockWriteBufferData(Gen2.MemBank.User, 0, {9, 9}), New UM800L.BlockWriteBufferData(Gen2.MemBank.User, 4, 3, 1))
+            Dim oWrite As UM800L.BlockWriteResult = u.BlockWrite(Nothing, UM800LTests.EPC1, 0, New UM800L.BlockWriteBufferData(Gen2.MemBank.User, 0, {9, 9}), New UM800L.BlockWriteBufferData(Gen2.MemBank.User, 4, 3, 1))
             Assert.True(oWrite.IsSuccess)
             Assert.Equal(4, oWrite.StartWordAddress)
-            Assert.Equal(New Byte() {9, 9, &H22, &H33, &H44, &H55, &H66, &H77, 3, 4, 5, 6, 7, 8}, u.MultiReadTag(Nothing, EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 0, 7)).Single().BankDatas)
+            Assert.Equal(New Byte() {9, 9, &H22, &H33, &H44, &H55, &H66, &H77, 3, 4, 5, 6, 7, 8}, u.MultiReadTag(Nothing, UM800LTests.EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 0, 7)).Single().BankDatas)
             Assert.Equal(UM800L.UM800LErrorCode.GEN2_MEMORY_LOCK, u.BlockWrite(Gen2.MemBank.TID, 0, {1, 2}).ErrorCode)
         End Using
     End Sub

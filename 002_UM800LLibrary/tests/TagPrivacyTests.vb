@@ -5,8 +5,6 @@
 <Collection("Device")>
 Public Class TagPrivacyTests
 
-    Private Const EPC1 As String = "3000E2E3E4E5E6E7E8E9EAEBECED"
-    Private Const EPC2 As String = "3000300833B2DDD9014000000002"
     Private ReadOnly F As SharedStandIn
 
     Public Sub New(ByVal oFixture As SharedStandIn)
@@ -16,14 +14,14 @@ Public Class TagPrivacyTests
     <Fact>
     Public Sub TheShortRangeOptionIsKeptByTheTag()
         Using s As New StandIn(), u As UM800L = s.Connect()
-            Dim oResult As ProtectTagPrivacy.ProtectTagResult = u.ProtectTagPrivacy("00000000", EPC1, ProtectTagPrivacy.ProtectTagOptionConstants.ShortRange)
+            Dim oResult As ProtectTagPrivacy.ProtectTagResult = u.ProtectTagPrivacy("00000000", UM800LTests.EPC1, ProtectTagPrivacy.ProtectTagOptionConstants.ShortRange)
             Assert.Equal(ProtectTagPrivacy.ProtectMethodConstants.Impinj_ShortRange, oResult.ProtectMethod)
-            Assert.Equal(EPC1, oResult.ProtectTag.EPCHex)
-            Dim oQT = Assert.IsType(Of ProtectTagPrivacy.ProtectTagWithQTConfigResult)(u.ProtectTagPrivacy("00000000", EPC1, New ProtectTagPrivacy.ImpinjQT()))
+            Assert.Equal(UM800LTests.EPC1, oResult.ProtectTag.EPCHex)
+            Dim oQT = Assert.IsType(Of ProtectTagPrivacy.ProtectTagWithQTConfigResult)(u.ProtectTagPrivacy("00000000", UM800LTests.EPC1, New ProtectTagPrivacy.ImpinjQT()))
             Assert.Equal(ProtectTagPrivacy.ImpinjRangeOptionConstants.ShortRange, oQT.QTConfig.Range)
             Dim oWrite As New ProtectTagPrivacy.ImpinjQT(0, New ProtectTagPrivacy.ImpinjQTConfig(ProtectTagPrivacy.ImpinjRangeOptionConstants.NormalRange, ProtectTagPrivacy.ImpinjMemoryProfileConstants.PublicMemory))
-            Assert.NotNull(u.ProtectTagPrivacy("00000000", EPC1, oWrite))
-            oQT = u.ProtectTagPrivacy("00000000", EPC1, New ProtectTagPrivacy.ImpinjQT())
+            Assert.NotNull(u.ProtectTagPrivacy("00000000", UM800LTests.EPC1, oWrite))
+            oQT = u.ProtectTagPrivacy("00000000", UM800LTests.EPC1, New ProtectTagPrivacy.ImpinjQT())
             Assert.Equal(ProtectTagPrivacy.ImpinjMemoryProfileConstants.PublicMemory, oQT.QTConfig.MemoryProfile)
         End Using
     End Sub
@@ -32,10 +30,10 @@ Public Class TagPrivacyTests
     Public Sub UntraceableTagNeedsTheAccessPasswordAndInventoryShowsTheShorterEPC()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Dim oHide As New Gen2.UntraceableInfo(False, True, 4, Gen2.UntraceableHideTIDConstants.All, False, Gen2.UntraceableRangeConstants.Normal)
-            Assert.False(u.UntraceableTag("11111111", EPC2, oHide))
+            Assert.False(u.UntraceableTag("11111111", UM800LTests.EPC2, oHide))
             Assert.Equal(UM800L.UM800LErrorCode.GEN2_ACCESS, u.LastErrorCode)
-            Assert.True(u.UntraceableTag("87654321", EPC2, oHide))
-            Assert.Equal({EPC1, "2000300833B2DDD90140"}, u.InventoryTags().Select(Function(t) t.EPCHex))
+            Assert.True(u.UntraceableTag("87654321", UM800LTests.EPC2, oHide))
+            Assert.Equal({UM800LTests.EPC1, "2000300833B2DDD90140"}, u.InventoryTags().Select(Function(t) t.EPCHex))
             Assert.Equal(UM800L.UM800LErrorCode.GEN2_MEMOORY_OVERRUN, u.MultiReadTag(Nothing, "2000300833B2DDD90140", New Gen2.MemBankData(Gen2.MemBank.TID, 0, 2)).Single().ErrorCode)
         End Using
     End Sub
@@ -45,7 +43,7 @@ Public Class TagPrivacyTests
         Using u As UM800L = F.Connect()
             ' Gen2 Read, 26 bits: C2, bank 3 (User), word pointer 1 (EBV), 2 words.
             Dim bWords(3) As Byte
-            Assert.True(u.DirectGen2Command("00000000", EPC1, UM800L.DirectGen2CommandCode.CommandWithCRC, 32, 26, {&HC2, &HC0, &H40, &H80}, bWords, 0, 4))
+            Assert.True(u.DirectGen2Command("00000000", UM800LTests.EPC1, UM800L.DirectGen2CommandCode.CommandWithCRC, 32, 26, {&HC2, &HC0, &H40, &H80}, bWords, 0, 4))
             Assert.Equal(New Byte() {&H22, &H33, &H44, &H55}, bWords)
         End Using
     End Sub

@@ -8,8 +8,8 @@ Imports UM800LLibrary.UM800L
 <Collection("Device")>
 Public Class UM800LTests
 
-    Private Const EPC1 As String = "3000E2E3E4E5E6E7E8E9EAEBECED"
-    Private Const EPC2 As String = "3000300833B2DDD9014000000002"
+    Friend Const EPC1 As String = "3000E2E3E4E5E6E7E8E9EAEBECED"
+    Friend Const EPC2 As String = "3000300833B2DDD9014000000002"
     Private ReadOnly F As SharedStandIn
 
     Public Sub New(ByVal oFixture As SharedStandIn)
