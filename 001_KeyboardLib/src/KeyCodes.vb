@@ -1492,8 +1492,9 @@ Public Module KeyCodes
                 If iCode1 <> iCode2 Then
                     ' In difference mode an entry is listed only if it differs and the main
                     ' layout defines it. Because the entries are then sparse, each one also
-                    ' carries its character code, as in the ASCII0 fields.
-                    If iCode1 <> 0 AndAlso iCode1 <> -1 Then bIsChanged = True
+                    ' carries its character code, as in the ASCII0 fields. KeyCode reads a
+                    ' stored -1 as &HFFFF.
+                    If iCode1 <> 0 AndAlso iCode1 <> (KEY_ERROR_DEFINE And KB_PRIMARY_LANGUAGE_ID_MASK) Then bIsChanged = True
                 End If
             End If
 
@@ -1506,7 +1507,7 @@ Public Module KeyCodes
                 ' most &HFF.
                 iFlag1 = iResult >> 8
                 iFlag1 = iFlag1 And iFlagMask
-                If KEY_ERROR_DEFINE = iCode1 Then
+                If (KEY_ERROR_DEFINE And KB_PRIMARY_LANGUAGE_ID_MASK) = iCode1 Then
                     With oErrorMessage
                         If 0 < .Length Then .AppendLine()
                         .Append(sTextFormat1) : .Append(" ASCII=") : .Append(sTextFormat2) : .Append(ToHex(iAsciiKey)) : .Append(sComment) : .Append(" is error")
@@ -1637,6 +1638,8 @@ Public Module KeyCodes
         With oResult
             ' The C closing brace is added only when at least one entry was written.
             If 0 < iLineCount Then
+                ' A last row with fewer than iMaxCountPerRow entries is still open.
+                If 0 < oDefineString.Length Then .Append(oDefineString).AppendLine()
                 If iCodeFormat = KBCodeFormatConstants.CodeFormat_C Then
                     .AppendLine("}")
                 End If
@@ -1647,7 +1650,7 @@ Public Module KeyCodes
                 ' The message box appears only with ShowErrorMessageBox in the mask. The same
                 ' text is always appended to the result.
                 If 0 <> (iFlagMask And KBFlagConstants.ShowErrorMessageBox) Then
-                    MsgBox(oErrorMessage, MsgBoxStyle.Exclamation, "Possibly has the mistake")
+                    MsgBox(oErrorMessage.ToString(), MsgBoxStyle.Exclamation, "Possibly has the mistake")
                 End If
             End If
             If 0 < iLineCount Then sKeyTable = .ToString()
