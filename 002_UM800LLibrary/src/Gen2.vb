@@ -1381,9 +1381,9 @@ Public Class Gen2
                             bIsBatteryAssisted = True
                         End If
                     End If
-                    ' When bit 0 is set the tag is flagged as GS1 and AFI stays 0. When it is
-                    ' clear, the second PC byte is taken as the AFI.
-                    If (bPC_HI And &H1) <> 0 Then
+                    ' Bit 0 is the toggle: when it is clear the tag is flagged as GS1 and AFI
+                    ' stays 0. When it is set, the second PC byte is taken as the AFI.
+                    If (bPC_HI And &H1) = 0 Then
                         bIsGS1EPCglobalApplication = True
                     Else
                         iAFI = bEPCs(1)
@@ -1818,10 +1818,9 @@ Public Class Gen2
                                 End If
                             End If
                             If Me.IsValidTID Then
-                                ' Each of bits 10, 11 and 12 means that a 16-bit optional-command
-                                ' word follows the serial number, so any one of them needs two
-                                ' more bytes.
-                                If (iXTIDHeader And CInt(2 ^ 10 + 2 ^ 11 + 2 ^ 12)) <> 0 Then
+                                ' Bit 12 means that a 16-bit optional-command word follows the
+                                ' serial number, so it needs two more bytes.
+                                If (iXTIDHeader And CInt(2 ^ 12)) <> 0 Then
                                     Me.IsValidTID = False
                                     If iByteLength >= iEpcWordLength + 2 Then
                                         Dim iOptionalCommands As Integer
@@ -1867,7 +1866,8 @@ Public Class Gen2
                             End If
                             If Me.IsValidTID Then
                                 ' Bit 10 adds a final 2-byte word whose low byte is the
-                                ' user-memory size in words.
+                                ' user-memory size in words and whose high byte is the
+                                ' permalock block size in words.
                                 If bIsSupportEPC Then
                                     Me.IsValidTID = False
                                     If iByteLength >= iEpcWordLength + 2 Then
@@ -1878,7 +1878,7 @@ Public Class Gen2
                                         ' UserMemoryWordSize is in words; ToString shows it times
                                         ' 16 as bits, e.g. 32 words as 512 bits.
                                         iUserMemoryWordSize = iEPC And &HFF
-                                        iBlockPermaLockSize = (iEPC >> 16) And &HFF
+                                        iBlockPermaLockSize = (iEPC >> 8) And &HFF
 
                                         Me.IsValidTID = True
                                     End If
