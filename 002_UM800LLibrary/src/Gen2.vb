@@ -1020,7 +1020,7 @@ Public Class Gen2
                     ' markers, and every caller in this class passes Reserved.
                     iAddress = iWordAdress << 1
                     iLength = iWordLength << 1
-                    If iAddress + iLength <= Reserved.BankDatas.Length Then
+                    If iAddress + iLength <= .BankDataByteLength Then
                         sHexData = BitConverter.ToString(.BankDatas, iAddress, iLength).Replace("-", "")
                     End If
                 End With
@@ -1730,9 +1730,9 @@ Public Class Gen2
                         ' number.
                         If iByteLength >= 2 + XTID_SERIAL_NUMBER_MIN_BYTE_LENGTH Then
                             iSNByteLength = iByteLength - 2
-                            ' This branch stores the byte count times 8, e.g. 48 for a 6-byte
+                            ' The byte count is stored in words, rounded up, e.g. 3 for a 6-byte
                             ' serial number.
-                            Me.SerialNumberWordLength = iSNByteLength * 8
+                            Me.SerialNumberWordLength = (iSNByteLength + 1) >> 1
                             Me.SerialNumber = BitConverter.ToString(bBankDatas, 2, iSNByteLength).Replace("-", "")
                             Me.IsValidTID = True
                         End If
@@ -1770,10 +1770,8 @@ Public Class Gen2
                             ' Remove XTID support flag
                             Me.IsXTIDSupported = True
                             ' Example: MDID 0x801 has bit 11 set, so XTID is flagged, and masking
-                            ' with 0x1FF leaves designer 0x001. Only this branch strips bits 9 to
-                            ' 11. In the Else branch MDID keeps bits 9 and 10, so a tag with the
-                            ' file or security flag set is looked up in the designer table under
-                            ' that larger number.
+                            ' with 0x1FF leaves designer 0x001. The Else branch strips bits 9 and
+                            ' 10 the same way.
                             Me.MDID = Me.MDID And CInt(2 ^ 9 - 1)
                             Dim iXTIDHeader As Integer
                             iXTIDHeader = 0
@@ -1906,6 +1904,7 @@ Public Class Gen2
                             ' serial number is read only when the model table entry was added with
                             ' a serial-number word offset and length.
                             Me.IsValidTID = True
+                            Me.MDID = Me.MDID And CInt(2 ^ 9 - 1)
                             Dim oDesignerInfo As DesignerInfo
                             Dim oModelInfo As ModelNumberInfo
                             Dim oModelWithSerialNumber As ModelNumberWithSerialNumberInfo
