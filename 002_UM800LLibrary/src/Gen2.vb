@@ -1020,7 +1020,7 @@ Public Class Gen2
                     ' markers, and every caller in this class passes Reserved.
                     iAddress = iWordAdress << 1
                     iLength = iWordLength << 1
-                    If iAddress + iLength <= Reserved.BankDatas.Length Then
+                    If iAddress + iLength <= .BankDataByteLength Then
                         sHexData = BitConverter.ToString(.BankDatas, iAddress, iLength).Replace("-", "")
                     End If
                 End With
@@ -1381,9 +1381,9 @@ Public Class Gen2
                             bIsBatteryAssisted = True
                         End If
                     End If
-                    ' When bit 0 is set the tag is flagged as GS1 and AFI stays 0. When it is
-                    ' clear, the second PC byte is taken as the AFI.
-                    If (bPC_HI And &H1) <> 0 Then
+                    ' Bit 0 is the toggle: when it is clear the tag is flagged as GS1 and AFI
+                    ' stays 0. When it is set, the second PC byte is taken as the AFI.
+                    If (bPC_HI And &H1) = 0 Then
                         bIsGS1EPCglobalApplication = True
                     Else
                         iAFI = bEPCs(1)
@@ -1730,9 +1730,9 @@ Public Class Gen2
                         ' number.
                         If iByteLength >= 2 + XTID_SERIAL_NUMBER_MIN_BYTE_LENGTH Then
                             iSNByteLength = iByteLength - 2
-                            ' This branch stores the byte count times 8, e.g. 48 for a 6-byte
+                            ' The byte count is stored in words, rounded up, e.g. 3 for a 6-byte
                             ' serial number.
-                            Me.SerialNumberWordLength = iSNByteLength * 8
+                            Me.SerialNumberWordLength = (iSNByteLength + 1) >> 1
                             Me.SerialNumber = BitConverter.ToString(bBankDatas, 2, iSNByteLength).Replace("-", "")
                             Me.IsValidTID = True
                         End If
@@ -1770,10 +1770,8 @@ Public Class Gen2
                             ' Remove XTID support flag
                             Me.IsXTIDSupported = True
                             ' Example: MDID 0x801 has bit 11 set, so XTID is flagged, and masking
-                            ' with 0x1FF leaves designer 0x001. Only this branch strips bits 9 to
-                            ' 11. In the Else branch MDID keeps bits 9 and 10, so a tag with the
-                            ' file or security flag set is looked up in the designer table under
-                            ' that larger number.
+                            ' with 0x1FF leaves designer 0x001. The Else branch strips bits 9 and
+                            ' 10 the same way.
                             Me.MDID = Me.MDID And CInt(2 ^ 9 - 1)
                             Dim iXTIDHeader As Integer
                             iXTIDHeader = 0
@@ -1818,10 +1816,9 @@ Public Class Gen2
                                 End If
                             End If
                             If Me.IsValidTID Then
-                                ' Each of bits 10, 11 and 12 means that a 16-bit optional-command
-                                ' word follows the serial number, so any one of them needs two
-                                ' more bytes.
-                                If (iXTIDHeader And CInt(2 ^ 10 + 2 ^ 11 + 2 ^ 12)) <> 0 Then
+                                ' Bit 12 means that a 16-bit optional-command word follows the
+                                ' serial number, so it needs two more bytes.
+                                If (iXTIDHeader And CInt(2 ^ 12)) <> 0 Then
                                     Me.IsValidTID = False
                                     If iByteLength >= iEpcWordLength + 2 Then
                                         Dim iOptionalCommands As Integer
@@ -1867,7 +1864,8 @@ Public Class Gen2
                             End If
                             If Me.IsValidTID Then
                                 ' Bit 10 adds a final 2-byte word whose low byte is the
-                                ' user-memory size in words.
+                                ' user-memory size in words and whose high byte is the
+                                ' permalock block size in words.
                                 If bIsSupportEPC Then
                                     Me.IsValidTID = False
                                     If iByteLength >= iEpcWordLength + 2 Then
@@ -1878,7 +1876,7 @@ Public Class Gen2
                                         ' UserMemoryWordSize is in words; ToString shows it times
                                         ' 16 as bits, e.g. 32 words as 512 bits.
                                         iUserMemoryWordSize = iEPC And &HFF
-                                        iBlockPermaLockSize = (iEPC >> 16) And &HFF
+                                        iBlockPermaLockSize = (iEPC >> 8) And &HFF
 
                                         Me.IsValidTID = True
                                     End If
@@ -1906,6 +1904,7 @@ Public Class Gen2
                             ' serial number is read only when the model table entry was added with
                             ' a serial-number word offset and length.
                             Me.IsValidTID = True
+                            Me.MDID = Me.MDID And CInt(2 ^ 9 - 1)
                             Dim oDesignerInfo As DesignerInfo
                             Dim oModelInfo As ModelNumberInfo
                             Dim oModelWithSerialNumber As ModelNumberWithSerialNumberInfo
