@@ -83,9 +83,10 @@ namespace NR800Utility
             if (container is MenuStrip)
             {
                 MenuStrip menuStrip = (MenuStrip)container;
-                foreach (ToolStripMenuItem menuItem in menuStrip.Items)
+                foreach (ToolStripItem item in menuStrip.Items)
                 {
-                    ApplyLanguage(menuItem);
+                    if (item is ToolStripMenuItem)
+                        ApplyLanguage(item as ToolStripMenuItem);
                 }
             }
             // for each inside control

@@ -54,6 +54,27 @@ namespace NR800Utility.Tests
         }
 
         [Fact]
+        public void MultiLang_MenuStripWithTextBoxAndSeparatorOnTop_TranslatesItsMenuItems()
+        {
+            // keys no other test reads
+            string lang = Path.GetTempFileName();
+            File.WriteAllLines(lang, new[] { "M0001=Datei", "M0002=Öffnen" });
+            var multiLang = typeof(MainForm).Assembly.GetType("NR800Utility.MultiLang");
+            multiLang.GetMethod("BuildDictionary").Invoke(null, new object[] { lang });
+            File.Delete(lang);
+            var open = new ToolStripMenuItem("Open") { Tag = "M0002" };
+            var file = new ToolStripMenuItem("File", null, open) { Tag = "M0001" };
+            using (var form = new Form())
+            {
+                var menu = new MenuStrip();
+                menu.Items.AddRange(new ToolStripItem[] { new ToolStripTextBox(), new ToolStripSeparator(), file });
+                form.Controls.Add(menu);
+                multiLang.GetMethod("ApplyLanguage", new[] { typeof(Control), typeof(ToolTip) }).Invoke(null, new object[] { form, null });
+            }
+            Assert.Equal("Datei|Öffnen", file.Text + "|" + open.Text);
+        }
+
+        [Fact]
         public void Disconnect_ReaderBackToAutoMode_PortClosed_FormDisconnected()
         {
             Start(Standard);
