@@ -922,6 +922,7 @@ namespace NR800Utility
             catch (Exception ex)
             {
                 msg = "Failed to load settings file:" + ex.Message;
+                isOK = false;
             }
 
             Cursor = Cursors.Default;

@@ -357,10 +357,20 @@ namespace NR800Utility.Tests
                     Connect();
                     F<TabControl>("tabControl1").SelectedIndex = 2;
                     Assert.True(F<LinkLabel>("uxRestore").Visible);
-                    When("NR800", f => Click(f, "OK"));
+                    string told = null;
+                    When("NR800", f => { told = (string)f.GetType().GetField("msgbox_text", Any).GetValue(f); Click(f, "OK"); });
                     Call("uxRestore_LinkClicked");
+                    Assert.Equal("Settings Restored", told);
                     Assert.Equal(StandardFields.Replace("|False|True|7|3|", "|True|True|7|11|"), Fields());
                     Assert.Equal(image, Eeprom());
+                    // another program holds the file open unshared: the read fails, and so does the restore
+                    Connect();
+                    using (new FileStream(ini, FileMode.Open, FileAccess.Read, FileShare.None))
+                    {
+                        When("NR800", f => { told = (string)f.GetType().GetField("msgbox_text", Any).GetValue(f); Click(f, "OK"); });
+                        Call("uxRestore_LinkClicked");
+                    }
+                    Assert.StartsWith("Failed to load settings file:", told);
                 });
             }
             finally { File.Delete(ini); }
