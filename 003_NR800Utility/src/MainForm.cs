@@ -990,8 +990,9 @@ namespace NR800Utility
         private void uxTidDelimiter_KeyPress(object sender, KeyPressEventArgs e)
         {
             int keyCode = e.KeyChar;
-            // Control characters, space included, and codes of 127 or above are shown by name
-            // inside angle brackets. Printable characters are shown by name alone.
+            // Control characters, space included, and codes of 127 to 255 are shown by name
+            // inside angle brackets. Printable characters are shown by name alone. Codes above
+            // 255 do not fit the one-byte delimiter and are ignored.
             if ((keyCode <= 32) || (keyCode >= 127))
             {
                 // Backspace clears the delimiter only when the caret is not at the start.
@@ -1001,6 +1002,10 @@ namespace NR800Utility
                     {
                         uxTidDelimiter.Text = "";
                     }
+                }
+                else if (keyCode > 255)
+                {
+                    e.Handled = true;
                 }
                 else
                 {
@@ -1125,10 +1130,12 @@ namespace NR800Utility
 
         protected override void Dispose(bool disposing)
         {
-            if (disposing && (components != null))
+            if (disposing)
             {
-                _um800l.Dispose();
-                components.Dispose();
+                if (_um800l != null)
+                    _um800l.Dispose();
+                if (components != null)
+                    components.Dispose();
             }
             base.Dispose(disposing);
         }
