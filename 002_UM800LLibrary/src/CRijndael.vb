@@ -554,6 +554,7 @@ Friend Class CRijndael
         Dim iBlockNum As Integer
         Dim iBlockOffset As Integer
         Dim iBufferLength As Integer
+        Const iBlockLength As Integer = 16I ' the AES block is 16 bytes whatever the key length
 
         If bKeyCodes IsNot Nothing Then
 
@@ -564,9 +565,9 @@ Friend Class CRijndael
 
                 If bBuffer IsNot Nothing Then
 
-                    iBlockNum = CInt(Int((bBuffer.Length() + (iKeyLength - 1I)) / iKeyLength))
+                    iBlockNum = CInt(Int((bBuffer.Length() + (iBlockLength - 1I)) / iBlockLength))
 
-                    iBufferLength = iKeyLength * iBlockNum
+                    iBufferLength = iBlockLength * iBlockNum
 
                     If iBufferLength <> bBuffer.Length() Then
                         'if the length must increase, set buffer to zero
@@ -577,7 +578,7 @@ Friend Class CRijndael
                     gkey(4, iKeyLength >> 2, bKeyCodes)
                     bEncryptData = CType(bBuffer.Clone(), Byte())
 
-                    For iBlockOffset = 0 To (iBufferLength - 1I) Step iKeyLength
+                    For iBlockOffset = 0 To (iBufferLength - 1I) Step iBlockLength
 
                         Encrypt(bEncryptData, iBlockOffset)
 
@@ -641,6 +642,7 @@ Friend Class CRijndael
         Dim iBlockNum As Integer
         Dim iBufferLength As Integer
         Dim iBlockOffset As Integer
+        Const iBlockLength As Integer = 16I ' the AES block is 16 bytes whatever the key length
 
         If bKeyCodes IsNot Nothing Then
 
@@ -652,10 +654,10 @@ Friend Class CRijndael
 
                 If bBuffer IsNot Nothing Then
                     'get block count
-                    iBlockNum = CInt(Int((bBuffer.Length() + (iKeyLength - 1I)) / iKeyLength))
+                    iBlockNum = CInt(Int((bBuffer.Length() + (iBlockLength - 1I)) / iBlockLength))
 
                     'length must be whole number of block size
-                    iBufferLength = iKeyLength * iBlockNum
+                    iBufferLength = iBlockLength * iBlockNum
 
                     'reset buffer if different
                     If iBufferLength <> bBuffer.Length() Then
@@ -667,7 +669,7 @@ Friend Class CRijndael
                     gkey(4, iKeyLength >> 2, bKeyCodes)
                     bDecryptData = CType(bBuffer.Clone(), Byte())
 
-                    For iBlockOffset = 0 To (iBufferLength - 1I) Step iKeyLength
+                    For iBlockOffset = 0 To (iBufferLength - 1I) Step iBlockLength
 
                         Decrypt(bDecryptData, iBlockOffset)
 
