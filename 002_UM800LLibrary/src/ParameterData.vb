@@ -56,13 +56,13 @@ Partial Public Class ParameterData : Implements IEnumerable(Of Byte)
     End Sub
     ''' <summary>
     ''' Enumerates a fresh copy from ToBytes, so bytes added later are not seen by a running
-    ''' enumeration.
+    ''' enumeration. With no bytes it enumerates an empty array, as ToBytes gives Nothing.
     ''' </summary>
     Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of Byte) Implements System.Collections.Generic.IEnumerable(Of Byte).GetEnumerator
-        Return CType(Me.ToBytes, IEnumerable(Of Byte)).GetEnumerator
+        Return CType(If(Me.ToBytes, New Byte() {}), IEnumerable(Of Byte)).GetEnumerator
     End Function
     Private Function GetIEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Return CType(Me.ToBytes, IEnumerable(Of Byte)).GetEnumerator
+        Return CType(If(Me.ToBytes, New Byte() {}), IEnumerable(Of Byte)).GetEnumerator
     End Function
 
     Public Overridable ReadOnly Property HasBufferOverflowed() As Boolean

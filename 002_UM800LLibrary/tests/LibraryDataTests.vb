@@ -26,4 +26,12 @@ Public Class LibraryDataTests
         Assert.Equal(SystemAESECB(bCipher, bKey, False), New CRijndael().DecryptECBData(bCipher, bKey))
     End Sub
 
+    <Fact>
+    Public Sub AParameterDataWithNoBytesEnumeratesNothing()
+        Dim oCleared As ParameterData = New ParameterData().AddByte(1)
+        oCleared.Clear()
+        Assert.Empty(New ParameterData())
+        Assert.Empty(oCleared.ToArray())
+    End Sub
+
 End Class
