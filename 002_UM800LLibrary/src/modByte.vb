@@ -53,6 +53,7 @@ Friend Module modByte
                         If szHex <> vbNullString Then
                             rByteIn(iOutIndex) = Val("&H" & Right(szHex, 2))
                             iOutIndex += 1
+                            szHex = vbNullString
                         End If
                         rByteIn(iOutIndex) = ch
                         iOutIndex += 1

@@ -34,4 +34,10 @@ Public Class LibraryDataTests
         Assert.Empty(oCleared.ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AnEscapeAfterALoneHexDigitDecodesOnItsOwn()
+        Assert.Equal(New Byte() {4, &H7A, &H41}, modByte.TXTToBytes("\4z\41"))
+        Assert.Equal(New Byte() {4, &H7A, &HD}, modByte.TXTToBytes("\4z\n"))
+    End Sub
+
 End Class
