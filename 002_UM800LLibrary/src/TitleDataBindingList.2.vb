@@ -50,6 +50,13 @@ Partial Public Class TitleDataBindingList
             End With
         End Sub
 
+        ''' <summary>
+        ''' Lets go of the control; WithEvents then unhooks its handlers.
+        ''' </summary>
+        Public Sub Release()
+            Me.m_oList = Nothing
+        End Sub
+
         Private m_bIsIndexUpdating As Boolean = False
         Private m_bIsTextUpdating As Boolean = False
 
@@ -180,6 +187,7 @@ Partial Public Class TitleDataBindingList
         Public Overridable Overloads Sub Remove(ByVal oList As ListControl)
             Dim iIndex As Integer = Me.IndexOf(oList)
             If iIndex <> -1 Then
+                Me.Item(iIndex).Release()
                 Me.RemoveAt(iIndex)
             End If
         End Sub

@@ -1,4 +1,6 @@
 Imports System.Security.Cryptography
+Imports System.Windows.Forms
+Imports UM800LLibrary.TitleDataBindingList
 
 ''' <summary>
 ''' The library's own data helpers: the AES cipher, ParameterData, escaped text and bound lists.
@@ -38,6 +40,18 @@ Public Class LibraryDataTests
     Public Sub AnEscapeAfterALoneHexDigitDecodesOnItsOwn()
         Assert.Equal(New Byte() {4, &H7A, &H41}, modByte.TXTToBytes("\4z\41"))
         Assert.Equal(New Byte() {4, &H7A, &HD}, modByte.TXTToBytes("\4z\n"))
+    End Sub
+
+    <Fact>
+    Public Sub AnUnboundComboBoxNoLongerRenamesTheItemItHadSelected()
+        Dim oItems As New TitleDataStringCollection()
+        oItems.Add(New TitleDataStringItem("A", "a"))
+        Using oCombo As New ComboBox()
+            oItems.BindListControl(oCombo)
+            oItems.UnbindListControl(oCombo)
+            oCombo.Text = "B"
+        End Using
+        Assert.Equal("A", oItems(0).Title)
     End Sub
 
 End Class
