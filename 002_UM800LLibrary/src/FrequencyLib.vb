@@ -1514,6 +1514,10 @@ Public Class FrequencyLib
 					End If
 
 				End With
+
+				If bIsEquals = False Then
+					Exit For
+				End If
 			Next
 
 			Return bIsEquals

@@ -43,4 +43,12 @@ Public Class DeviceSettingsTests
         Assert.NotSame(oList, createFrequencyList(FrequencyProfileIDConstants.USA))
     End Sub
 
+    <Fact>
+    Public Sub ADefaultSetWithAnEarlyProfileChangedIsNotTheDefault()
+        Dim oSet As FrequencyLib.FrequencyProfileSet = FrequencyLib.FrequencyProfileSet.CreateDefaultSet()
+        Assert.True(FrequencyLib.FrequencyProfileSet.IsSameAsDefaultUHFFrequencyList(oSet))
+        oSet.Profiles(0).IdleTime += 1
+        Assert.False(FrequencyLib.FrequencyProfileSet.IsSameAsDefaultUHFFrequencyList(oSet))
+    End Sub
+
 End Class
