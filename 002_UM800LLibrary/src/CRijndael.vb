@@ -619,7 +619,8 @@ Friend Class CRijndael
 
             bData = DecryptECBData(bCipherDatas, bKeyCodes)
 
-            iBufferLength = BitConverter.ToInt32(bData, 0I)
+            iBufferLength = -1I ' no length header in an empty ciphertext
+            If 4 <= bData.Length() Then iBufferLength = BitConverter.ToInt32(bData, 0I)
 
             If iBufferLength >= 0 AndAlso bCipherDatas.Length() >= (4 + iBufferLength) Then
                 ReDim bDecryptData(iBufferLength - 1I)

@@ -511,10 +511,10 @@ Public Class FrequencyLib
 					Dim oRandom As New Random, iMaximum As Integer = (iCount) - (1)
 
 					For i = 0 To iMaximum
-						j = oRandom.Next(0, iMaximum)
+						j = oRandom.Next(0, iCount)
 
 						If i = j Then
-							j = oRandom.Next(0, iMaximum)
+							j = oRandom.Next(0, iCount)
 						End If
 
 						If i <> j Then
@@ -1373,9 +1373,10 @@ Public Class FrequencyLib
 
 		Public Shared Function CreateFromXML(ByVal szFileName As String) As FrequencyProfileSet
 			Dim oProfileSet As FrequencyProfileSet
+			Dim sr As System.IO.StreamReader = Nothing
 
 			Try
-				Dim sr As New System.IO.StreamReader(szFileName)
+				sr = New System.IO.StreamReader(szFileName)
 				Dim oXmlSerializer As New System.Xml.Serialization.XmlSerializer(GetType(FrequencyProfileSet))
 				Dim oSettings As New System.Xml.XmlReaderSettings()
 
@@ -1390,6 +1391,8 @@ Public Class FrequencyLib
 				sr.Close()
 			Catch ex As Exception
 				oProfileSet = Nothing
+			Finally
+				If sr IsNot Nothing Then sr.Close()
 			End Try
 
 			Return oProfileSet
@@ -1421,6 +1424,7 @@ Public Class FrequencyLib
 						iCount = .Profiles.Count
 
 						If iCount = Me.Profiles.Count Then
+							bIsEquals = True
 							Dim oProfile As FrequencyProfile, oCurrentProfile As FrequencyProfile
 
 							For i = 0 To ((iCount) - (1))
