@@ -460,7 +460,8 @@ Partial Public Class UM800L
 
                             iBlockStartWordAddress = oBankData.StartWordAddress
 
-                            Do While iBlockCount < oBankData.BankDatas.Length
+                            ' Only whole words are written; an odd trailing byte is left out.
+                            Do While iBlockCount < oBankData.BankDatas.Length - 1
                                 iBlockLength = 1 + 2 + 2 + (oBankData.BankDatas.Length - iBlockCount)
 
                                 If iParamCount + iBlockLength >= iMaxPackageDataSize Then

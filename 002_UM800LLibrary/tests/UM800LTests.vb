@@ -180,6 +180,16 @@ Public Class UM800LTests
     End Sub
 
     <Fact>
+    Public Sub AnOddByteLengthIsWrittenAsItsWholeWords()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Dim oWrite As Threading.Tasks.Task(Of MultiResultList) = Threading.Tasks.Task.Run(Function() u.MultiWriteTag(False, Nothing, EPC1, New Gen2.MemBankData(Of Gen2.MemBank)(Gen2.MemBank.User, 6, 1, {9, 8, 7}, False, False)))
+            Assert.True(oWrite.Wait(5000), "MultiWriteTag did not return")
+            Assert.True(oWrite.Result.IsSuccess)
+            Assert.Equal(New Byte() {9, 8, &HEE, &HFF}, u.MultiReadTag(Nothing, EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 6, 2)).Single().BankDatas)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LockTagNeedsTheAccessPasswordAndLocksTheBank()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Dim oLock As New Gen2.LockTagInfo(Gen2.LockMemBank.User, Gen2.LockAction.Lock)
