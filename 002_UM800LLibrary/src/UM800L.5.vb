@@ -30,8 +30,9 @@ Partial Public Class UM800L
                 Dim bSentData() As Byte
 
                 oTmpUHFFrequencyList.AddRange(oUHFFrequencyList)
-                ' Channels are sent in random order, each exactly once, since each pick is removed
-                ' before the next. The first channel creates the list and the rest are appended.
+                ' Channels are sent in random order, each at most once, since each pick is removed
+                ' before the next. The first channel creates the list and the rest are appended;
+                ' after a failed step nothing more is sent and the call returns False.
                 ' With m_bIsNewSetFrequencySupported only the first channel carries the profile
                 ' ID.
                 Do While oTmpUHFFrequencyList.Count > 0
@@ -68,7 +69,7 @@ Partial Public Class UM800L
                         End If
                     Else
                         ' Add all frequencies to list
-                        bResult = OperateFrequency(UM800L.FrequencyOperationContstants.AddToFrequencyList, bSentData)
+                        bResult = bResult AndAlso OperateFrequency(UM800L.FrequencyOperationContstants.AddToFrequencyList, bSentData)
                     End If
                     bSentData = Nothing
                 Loop

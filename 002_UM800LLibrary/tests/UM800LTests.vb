@@ -225,6 +225,16 @@ Public Class UM800LTests
     End Sub
 
     <Fact>
+    Public Sub ARegisterFrequencyListWithAChannelTheReaderRefusesIsNotReportedAsSet()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            ' The channels go out in random order, so the refused one is sent first in some tries.
+            For i As Integer = 1 To 8
+                Assert.False(u.SetFrequency(StoreInMemoryConstants.InRegisterOnly, UHFFrequencyList.FrequencyProfileIDConstants.Europe, New UHFFrequency(700, -70), New UHFFrequency(866.3, -70)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GPIOAndTriggersAreConfiguredSetAndRead()
         Using u As UM800L = F.Connect()
             Dim oConfig As GPIOConfigItem() = u.GPIOConfig(GPIOConfigModeConstants.Set_PinOutput, New GPIOConfigItem(GPIOPinNoConstants.GPIO4, 1))
