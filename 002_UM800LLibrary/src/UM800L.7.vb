@@ -577,7 +577,7 @@ Partial Public Class UM800L
 
 #Region "[189] Voice Play"
     ''' <summary>
-    ''' Sent as command 176 with root action 1, sub-action 1 and the voice number big-endian in
+    ''' Sent as command 189 with root action 1, sub-action 1 and the voice number big-endian in
     ''' two bytes. Only the low 16 bits are sent, so 300 goes out as &amp;H01 &amp;H2C.
     ''' </summary>
     Public Function VoicePlay(ByVal iVoiceNumber As Integer) As Boolean
@@ -590,7 +590,7 @@ Partial Public Class UM800L
         oData(3) = iVoiceNumber And &HFF
 
         'Send query
-        VoicePlay = m_oGNetPlus.Query(176, oData)
+        VoicePlay = m_oGNetPlus.Query(189, oData)
     End Function
 #End Region
 

@@ -43,11 +43,12 @@
 //
 // Requests (FUNC): 0x10 VER, 0x12 active mode, 0x24 EEPROM read, 0x22 EEPROM write/commit,
 //   9/10 register read/write, 0x1C/0x1A RF register read/write, 0x41 frequency, 0x59 Gen2 config,
-//   0x1E antenna, 0xB0 buzzer, 0x31 inventory, 0x33 select, 0x3B multi read, 0x39 multi write,
-//   0x61 lock, 0x63 kill, 0x3D search, 0x5D multi polling, 0xDC GPIO/trigger, 0xDD device data,
-//   0xF0 device check (AES) / radio test / hopping mode, 0x71 protect tag privacy, 0x69 untraceable,
-//   0x65 direct Gen2 command (Gen2 Read), 0xEA extra command (no WiFi/BLE module: kept, ACKed),
-//   0x80/0x81 tag data write/read, 0x73 block buffer / block write. Anything else: NAK FA (REQUEST).
+//   0x1E antenna, 0xB0 buzzer, 0xBD voice play, 0x31 inventory, 0x33 select, 0x3B multi read,
+//   0x39 multi write, 0x61 lock, 0x63 kill, 0x3D search, 0x5D multi polling, 0xDC GPIO/trigger,
+//   0xDD device data, 0xF0 device check (AES) / radio test / hopping mode, 0x71 protect tag privacy,
+//   0x69 untraceable, 0x65 direct Gen2 command (Gen2 Read), 0xEA extra command (no WiFi/BLE module:
+//   kept, ACKed), 0x80/0x81 tag data write/read, 0x73 block buffer / block write. Anything else:
+//   NAK FA (REQUEST).
 // NAK codes: F8 PARAMETER, FA REQUEST, D7 no tag (GEN2_CANNOT_ACCESS_TAG), DE wrong password
 //   (GEN2_ACCESS), 81 GEN2_NO_SUPPORTED (Gen2 opcode the tag does not know), 82 GEN2_PRIVILEGES,
 //   83 memory overrun, 84 memory locked, F9 no tag data of that type (NO_MESSAGE).
@@ -161,6 +162,7 @@ namespace NR800Device
             [0x5D] = "multi polling", [0xDC] = "GPIO/trigger", [0xDD] = "device data", [0xF0] = "test",
             [0x71] = "protect privacy", [0x69] = "untraceable", [0x65] = "direct Gen2", [0xEA] = "extra command",
             [0x80] = "write tag data", [0x81] = "read tag data", [0x73] = "block buffer/write",
+            [0xBD] = "voice play",
         };
 
         readonly object _sync = new object(), _writeLock = new object();
@@ -357,10 +359,14 @@ namespace NR800Device
                     Ack(_gen2);
                     return $"sensitivity {(sbyte)_gen2[11]}";
                 case 0x1E: return Antenna(d);
-                case 0xB0: // [type, action] or voice [1, 1, numH, numL]
-                    if (d.Length != 2 && d.Length != 4) return Bad();
+                case 0xB0: // [type, action]
+                    if (d.Length != 2) return Bad();
                     Ack();
                     return "beep";
+                case 0xBD: // [1, 1, numH, numL]
+                    if (d.Length != 4) return Bad();
+                    Ack();
+                    return "voice " + (d[2] << 8 | d[3]);
                 case 0x31: return Inventory(d);
                 case 0x33: return Select(d);
                 case 0x3B: return MultiRead(d);
