@@ -1002,16 +1002,15 @@ Partial Public Class UM800L
                 If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader AndAlso _
                    iWordCount = 48 Then
                     Dim iHdrLen As Integer = 3
-                    If iOffset + iHdrLen < val.Length Then
+                    If iOffset + iHdrLen <= val.Length Then
                         Dim iUserLen As Integer = val(iOffset + 2)
                         If iUserLen > 0 Then
                             iHdrLen = iHdrLen + _
                                       ((iUserLen + 7) >> 3)
                         End If
                     End If
-                    ' The header must be followed by at least one more byte, or the whole read
-                    ' fails.
-                    If iOffset + iHdrLen < val.Length Then
+                    ' The header must fit in the reply, or the whole read fails.
+                    If iOffset + iHdrLen <= val.Length Then
                         ReDim szXPC(iHdrLen - 1)
                         Array.Copy(val, iOffset, szXPC, 0, iHdrLen)
                         iOffset += iHdrLen

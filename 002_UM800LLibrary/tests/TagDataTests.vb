@@ -24,6 +24,22 @@ Public Class TagDataTests
     End Sub
 
     <Fact>
+    Public Sub DataWithHeaderOf48WordsIsReadWithItsXPCHeaderAndNoTID()
+        Dim bData As Byte() = Enumerable.Range(1, 96).Select(Function(i) CByte(i)).ToArray()
+        Dim szTags As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(szTags, $"epc={UM800LTests.EPC1} tid={TID1} user=0160{BitConverter.ToString(bData).Replace("-", "")}")
+        Using s As New StandIn("--tags", szTags), u As UM800L = s.Connect()
+            Dim oRead As UM800L.TagDataWithHeaderResult = DirectCast(u.ReadTagDataEx(UM800L.TagDataTypeConstants.DataWithHeader), UM800L.TagDataWithHeaderResult)
+            Assert.Equal(UM800L.UM800LErrorCode.SUCCESS, oRead.ErrorCode)
+            Assert.Equal(bData, oRead.Datas)
+            Assert.Equal(48, oRead.WordCount)
+            Assert.Equal(New Byte(2) {}, oRead.XPCHeader)
+            Assert.Null(oRead.TID)
+        End Using
+        IO.File.Delete(szTags)
+    End Sub
+
+    <Fact>
     Public Sub BlockWriteWritesItsOwnAndBufferedWordsThatReadBackAndARefusedBlockCarriesItsErrorCode()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Assert.True(u.BlockBuffer({1, 2, 3, 4, 5, 6, 7, 8}).IsSuccess)
