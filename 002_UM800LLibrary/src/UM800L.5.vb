@@ -720,8 +720,9 @@ Partial Public Class UM800L
 #Region "RF"
 
     ''' <summary>
-    ''' Returns -1 when either register cannot be read. The upper nibble of RFTXAMPREG picks one of
-    ''' the two tables, and the low three bits of RFHPOWRREG pick the entry.
+    ''' Returns -1 when either register cannot be read and 0 when either reads zero. The upper
+    ''' nibble of RFTXAMPREG picks one of the two tables, and the low three bits of RFHPOWRREG
+    ''' pick the entry.
     ''' </summary>
     Public Function GetGValue() As Integer
         Dim RFHPOWRREG As Byte = Nothing
@@ -733,8 +734,7 @@ Partial Public Class UM800L
         If ReadRegister(To800L_Registers.RFHPOWRREG, RFHPOWRREG) AndAlso ReadRegister(To800L_Registers.RFTXAMPREG, RFTXAMPREG) Then
             If (RFHPOWRREG = 0 Or RFTXAMPREG = 0) Then
                 iGValue = 0
-            End If
-            If ((RFTXAMPREG And &HF0) = &H50) Then
+            ElseIf ((RFTXAMPREG And &HF0) = &H50) Then
                 Select Case (RFHPOWRREG And &H7)
                     Case 0
                         iGValue = 26
