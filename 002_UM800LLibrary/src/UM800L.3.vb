@@ -58,12 +58,14 @@ Partial Public Class UM800L
                     End If
                 End If
             End If
+            ' Replies are parsed only when this call sent the query.
+            Dim bIsQueried As Boolean = bSuccess
             If bSuccess = True Then
                 If iParamCount <> bBuffer.Length Then ReDim Preserve bBuffer(iParamCount - 1)
                 bSuccess = QueryMultiReply(59, bBuffer, -1, 0, MULTI_READ_TAG_REPLY_TIMEOUT)
             End If
             oResults = New MultiResultList(m_oCurrentTag)
-            If bSuccess = False AndAlso .GetReplyValuesCount() <= 1 Then
+            If bSuccess = False AndAlso (Not bIsQueried OrElse .GetReplyValuesCount() <= 1) Then
                 oResults.Add(New MultiResultItem(LastErrorCode))
             Else
                 Dim bCode As Byte
