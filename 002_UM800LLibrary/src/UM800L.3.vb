@@ -58,12 +58,14 @@ Partial Public Class UM800L
                     End If
                 End If
             End If
+            ' Replies are parsed only when this call sent the query.
+            Dim bIsQueried As Boolean = bSuccess
             If bSuccess = True Then
                 If iParamCount <> bBuffer.Length Then ReDim Preserve bBuffer(iParamCount - 1)
                 bSuccess = QueryMultiReply(59, bBuffer, -1, 0, MULTI_READ_TAG_REPLY_TIMEOUT)
             End If
             oResults = New MultiResultList(m_oCurrentTag)
-            If bSuccess = False AndAlso .GetReplyValuesCount() <= 1 Then
+            If bSuccess = False AndAlso (Not bIsQueried OrElse .GetReplyValuesCount() <= 1) Then
                 oResults.Add(New MultiResultItem(LastErrorCode))
             Else
                 Dim bCode As Byte
@@ -460,7 +462,8 @@ Partial Public Class UM800L
 
                             iBlockStartWordAddress = oBankData.StartWordAddress
 
-                            Do While iBlockCount < oBankData.BankDatas.Length
+                            ' Only whole words are written; an odd trailing byte is left out.
+                            Do While iBlockCount < oBankData.BankDatas.Length - 1
                                 iBlockLength = 1 + 2 + 2 + (oBankData.BankDatas.Length - iBlockCount)
 
                                 If iParamCount + iBlockLength >= iMaxPackageDataSize Then

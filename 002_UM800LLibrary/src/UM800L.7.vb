@@ -577,7 +577,7 @@ Partial Public Class UM800L
 
 #Region "[189] Voice Play"
     ''' <summary>
-    ''' Sent as command 176 with root action 1, sub-action 1 and the voice number big-endian in
+    ''' Sent as command 189 with root action 1, sub-action 1 and the voice number big-endian in
     ''' two bytes. Only the low 16 bits are sent, so 300 goes out as &amp;H01 &amp;H2C.
     ''' </summary>
     Public Function VoicePlay(ByVal iVoiceNumber As Integer) As Boolean
@@ -590,7 +590,7 @@ Partial Public Class UM800L
         oData(3) = iVoiceNumber And &HFF
 
         'Send query
-        VoicePlay = m_oGNetPlus.Query(176, oData)
+        VoicePlay = m_oGNetPlus.Query(189, oData)
     End Function
 #End Region
 
@@ -1002,16 +1002,15 @@ Partial Public Class UM800L
                 If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader AndAlso _
                    iWordCount = 48 Then
                     Dim iHdrLen As Integer = 3
-                    If iOffset + iHdrLen < val.Length Then
+                    If iOffset + iHdrLen <= val.Length Then
                         Dim iUserLen As Integer = val(iOffset + 2)
                         If iUserLen > 0 Then
                             iHdrLen = iHdrLen + _
                                       ((iUserLen + 7) >> 3)
                         End If
                     End If
-                    ' The header must be followed by at least one more byte, or the whole read
-                    ' fails.
-                    If iOffset + iHdrLen < val.Length Then
+                    ' The header must fit in the reply, or the whole read fails.
+                    If iOffset + iHdrLen <= val.Length Then
                         ReDim szXPC(iHdrLen - 1)
                         Array.Copy(val, iOffset, szXPC, 0, iHdrLen)
                         iOffset += iHdrLen

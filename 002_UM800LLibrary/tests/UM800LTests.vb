@@ -180,6 +180,16 @@ Public Class UM800LTests
     End Sub
 
     <Fact>
+    Public Sub AnOddByteLengthIsWrittenAsItsWholeWords()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            Dim oWrite As Threading.Tasks.Task(Of MultiResultList) = Threading.Tasks.Task.Run(Function() u.MultiWriteTag(False, Nothing, EPC1, New Gen2.MemBankData(Of Gen2.MemBank)(Gen2.MemBank.User, 6, 1, {9, 8, 7}, False, False)))
+            Assert.True(oWrite.Wait(5000), "MultiWriteTag did not return")
+            Assert.True(oWrite.Result.IsSuccess)
+            Assert.Equal(New Byte() {9, 8, &HEE, &HFF}, u.MultiReadTag(Nothing, EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 6, 2)).Single().BankDatas)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LockTagNeedsTheAccessPasswordAndLocksTheBank()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Dim oLock As New Gen2.LockTagInfo(Gen2.LockMemBank.User, Gen2.LockAction.Lock)
@@ -211,6 +221,16 @@ Public Class UM800LTests
             Dim oRead As UHFFrequencyList = u.GetFrequency()
             Assert.Equal(oList.ProfileID, oRead.ProfileID)
             Assert.Equal(oList.Select(Function(o) o.FrequencyMHz & "/" & o.RSSIThreshHold), oRead.Select(Function(o) o.FrequencyMHz & "/" & o.RSSIThreshHold))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARegisterFrequencyListWithAChannelTheReaderRefusesIsNotReportedAsSet()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            ' The channels go out in random order, so the refused one is sent first in some tries.
+            For i As Integer = 1 To 8
+                Assert.False(u.SetFrequency(StoreInMemoryConstants.InRegisterOnly, UHFFrequencyList.FrequencyProfileIDConstants.Europe, New UHFFrequency(700, -70), New UHFFrequency(866.3, -70)))
+            Next
         End Using
     End Sub
 
