@@ -475,7 +475,7 @@ Partial Public Class GNetPlus
             ' In binary mode an empty buffer gives Nothing rather than an empty array.
             Select Case InputMode
                 Case IMSComm.InputModeConstants.comInputModeText
-                    oData = System.Text.Encoding.Default.GetString(bBuffer)
+                    oData = If(bBuffer Is Nothing, String.Empty, System.Text.Encoding.Default.GetString(bBuffer))
                 Case Else
                     oData = CType(bBuffer, Object)
             End Select
@@ -750,7 +750,10 @@ Partial Public Class GNetPlus
     End Function
     Public Function EnumCommPort() As PortInfo()
         Dim oPortInfoList() As PortInfo = Nothing
-        If Math.Abs(Environment.TickCount - m_iPortListTickCount) > 100 AndAlso NumberOfCommPorts() > 0 Then
+        If Math.Abs(Environment.TickCount - m_iPortListTickCount) > 100 Then
+            NumberOfCommPorts()
+        End If
+        If m_oPortInfoList.Count > 0 Then
             oPortInfoList = m_oPortInfoList.ToArray
         End If
         Return oPortInfoList
@@ -832,6 +835,7 @@ Partial Public Class GNetPlus
         SyncLock m_oMSCommList
             If Not m_bIsSendCMD Then
                 m_bIsSendCMD = True
+                m_iGNetCMDMode = m_iGNetCMDMode Or GNetCMDModeConstants.GNetCMD_GNet
                 m_bIsCancel = False
                 Try
                     ' append CR
@@ -937,6 +941,7 @@ Partial Public Class GNetPlus
                 If m_tGNet.IsReceived AndAlso 0 < HalfDuplexTimeout Then
                     WaitReceiveEmpty(HalfDuplexTimeout)
                 End If
+                m_iGNetCMDMode = m_iGNetCMDMode And GNetCMDModeConstants.GNetCMD_GNet_Mask
                 m_bIsSendCMD = False
             End If
         End SyncLock
@@ -2900,7 +2905,7 @@ Partial Public Class GNetPlus
             If m_iRThreshold > 0 Then
                 Dim iRxCount As Integer
                 Try
-                    iRxCount = m_oMSComm.InBufferCount
+                    iRxCount = m_oRxBuffer.Size
                 Catch ex As Exception
                     iRxCount = 0
                 End Try
@@ -3005,7 +3010,7 @@ Partial Public Class GNetPlus
             End If
             ReDim bData(GNETPLUS_MIN_LENGTH + iLength - 1)
             bData(0) = GNET_SOH
-            bData(1) = 0
+            bData(1) = Address
             bData(2) = Code
             bData(3) = CType(iLength And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
             If 0 < iLength Then

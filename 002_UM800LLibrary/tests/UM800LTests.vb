@@ -35,6 +35,14 @@ Public Class UM800LTests
     End Sub
 
     <Fact>
+    Public Sub ThePortInfoListRightAfterCountingIsTheCountedOne()
+        Using u As New UM800L("HID")
+            Dim szPorts As String() = Enumerable.Range(0, u.NumberOfCommPorts()).Select(Function(i) u.EnumCommPort(i)).ToArray()
+            Assert.Equal(szPorts, u.EnumCommPort().Select(Function(o) o.PortName))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AReaderThatAnswersTheChallengeWronglyIsRefused()
         Using s As New StandIn("--key", "ROM-X0000"), u As New UM800L("HID")
             u.Timeout = 3000
@@ -50,6 +58,62 @@ Public Class UM800LTests
             Assert.Equal("ROM-T0800", oInfo.ROMNumber)
             Assert.Equal("ROM-T0800 V1.00", u.GetFirmwareVersion())
             Assert.Equal("NR800 stand-in HW1.0", u.GetHardwareVersion())
+        End Using
+    End Sub
+#End Region
+
+#Region "GNetPlus link: addressed commands, text commands, raw input"
+    <Fact>
+    Public Sub ACommandObjectGoesOutWithItsAddress()
+        Using u As UM800L = F.Connect()
+            Dim bSent As Byte() = Nothing
+            AddHandler u.GNetPlus.OnMonitor, Sub(sender, iType, iEvent, bBuffer) If iEvent = GNetPlus.CommMonitorEventConstants.comEvOutput Then bSent = bBuffer
+            Assert.True(u.GNetPlus.QueryEx(New GNetPlus.GNetPlusCommand(5, &H10, 0)))
+            Assert.Equal(CByte(5), bSent(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ATextCommandGetsItsReplyWithTextEventsOff()
+        ' A loopback peer: the text command comes back as its reply.
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        Threading.Tasks.Task.Run(Sub()
+                                     Using c As Net.Sockets.TcpClient = oListener.AcceptTcpClient()
+                                         c.GetStream().CopyTo(c.GetStream())
+                                     End Using
+                                 End Sub)
+        Using g As New GNetPlus(New TCPClientComm)
+            g.PortName = "127.0.0.1:" & CType(oListener.LocalEndpoint, Net.IPEndPoint).Port
+            g.PortOpen = True
+            g.GNetEvent = GNetPlus.GNetEventConstants.GNetEvent_GNetPlus
+            Assert.Equal("VER", g.SendGNetCMD("VER"))
+        End Using
+        oListener.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub ReceivedRawBytesRaiseOnCommReceive()
+        Using u As UM800L = F.Connect()
+            Dim oEvents As New List(Of IMSComm.CommEventConstants)
+            AddHandler u.GNetPlus.OnComm, Sub(sender) oEvents.Add(u.GNetPlus.CommEvent)
+            ' With events off every received byte is also kept for Read and Input.
+            u.GNetPlus.GNetEvent = GNetPlus.GNetEventConstants.GNetEvent_None
+            Assert.True(u.GNetPlus.Query(CByte(&H10), CByte(0)))
+            Dim oWatch As Stopwatch = Stopwatch.StartNew()
+            While Not oEvents.Contains(IMSComm.CommEventConstants.comEvReceive) AndAlso oWatch.ElapsedMilliseconds < 3000
+                Windows.Forms.Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
+            Assert.Contains(IMSComm.CommEventConstants.comEvReceive, oEvents)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextInputWithNothingBufferedIsEmpty()
+        Using g As New GNetPlus()
+            g.InputMode = IMSComm.InputModeConstants.comInputModeText
+            Assert.Equal("", g.Input)
         End Using
     End Sub
 #End Region
