@@ -543,7 +543,7 @@ Partial Public Class GNetPlus
                 Try
                     iCount = m_oMSComm.Write(bData, 0, iLength)
                     If 0 < iCount AndAlso 0 <> (CommMonitorType And CommMonitorTypeConstants.comMonitorRAW) Then
-                        RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bBuffer)
+                        RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bData)
                     End If
                 Catch oEx As Exception
                     m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
@@ -1154,8 +1154,10 @@ Partial Public Class GNetPlus
                 iLength = Params.Length - iOffset
             End If
         End If
-        ' The length travels in a single byte, so it is masked to at most 255.
-        iLength = iLength And GNETPLUS_PACKAGE_MAX_DATA_SIZE
+        ' The length travels in a single byte, so it is capped at 255.
+        If iLength > GNETPLUS_PACKAGE_MAX_DATA_SIZE Then
+            iLength = GNETPLUS_PACKAGE_MAX_DATA_SIZE
+        End If
         Dim bData(iLength + 5) As Byte
         bData(0) = GNET_SOH
         bData(1) = bAddress
@@ -3007,6 +3009,9 @@ Partial Public Class GNetPlus
             Dim iLength As Integer = 0
             If ParameterDatas IsNot Nothing Then
                 iLength = ParameterDatas.Length
+            End If
+            If iLength > GNETPLUS_PACKAGE_MAX_DATA_SIZE Then
+                iLength = GNETPLUS_PACKAGE_MAX_DATA_SIZE
             End If
             ReDim bData(GNETPLUS_MIN_LENGTH + iLength - 1)
             bData(0) = GNET_SOH
