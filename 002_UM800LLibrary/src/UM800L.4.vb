@@ -587,8 +587,7 @@ Partial Public Class UM800L
         Dim bResult As Boolean = False
         ' A call made while another is in progress returns False without sending. The flag is
         ' cleared after the Try, so an exception does not leave it set.
-        If (Not Me.m_bIsWaitForActiveMode) Then
-            Me.m_bIsWaitForActiveMode = True ' prevent run in multythreading mode.
+        If (0 = Threading.Interlocked.Exchange(Me.m_iWaitForActiveMode, 1)) Then ' prevent run in multythreading mode.
             Try
                 With Me.m_oGNetPlus
                     bResult = .Query(18, CByte(ActiveMode))
@@ -603,7 +602,7 @@ Partial Public Class UM800L
             Catch ex As System.Exception
                 DisplayException("UM800L.SetActiveMode - ", ex)
             End Try
-            Me.m_bIsWaitForActiveMode = False
+            Me.m_iWaitForActiveMode = 0
         End If
         Return bResult
     End Function
@@ -614,9 +613,8 @@ Partial Public Class UM800L
         ' Function 18 with the settings bytes sets the mode; with Nothing it only queries. Returns
         ' Nothing on failure or while another call is in progress.
         Dim oRet As ActiveModeSettings = Nothing
-        If (Not Me.m_bIsSetActiveMode) Then
-            Me.m_bIsSetActiveMode = True ' prevent run in multythreading mode.
-            Dim bIsSupported As Boolean = False
+        If (0 = Threading.Interlocked.Exchange(Me.m_iSetActiveMode, 1)) Then ' prevent run in multythreading mode.
+            Dim bIsSupported As Boolean = Me.m_bIsTagEventTypeSupported
             Try
                 With Me.m_oGNetPlus
                     Dim bResult As Boolean, iParamsLength As Integer = 0
@@ -632,7 +630,7 @@ Partial Public Class UM800L
                         Dim Params() As Byte = Nothing
                         ' A set that sends exactly one byte does not count as a support check, so
                         ' IsTagEventTypeSupported will query again later.
-                        If (iParamsLength <> 1) Then Me.m_bIsTagEventTypeChecked = True
+                        If (iParamsLength <> 1) Then Me.m_bIsTagEventTypeChecked = True : bIsSupported = False
                         bResult = .GetReplyValue(Params, -1, 0)
                         If bResult Then
                             If (Not (Params Is Nothing)) AndAlso (0 < Params.Length) Then
@@ -651,9 +649,9 @@ Partial Public Class UM800L
             Catch ex As System.Exception
                 DisplayException("UM800L.SetActiveMode - ", ex)
             End Try
-            ' Overwritten on every call that runs, including failed ones, where it becomes False.
+            ' A failed call or a one-byte set keeps the result of the last check.
             Me.m_bIsTagEventTypeSupported = bIsSupported
-            Me.m_bIsSetActiveMode = False
+            Me.m_iSetActiveMode = 0
         End If
         Return oRet
     End Function

@@ -409,8 +409,8 @@ Partial Public Class UM800L
 
 #Region "Set Extern Read Control Command"
 
-    Private m_bIsWaitForActiveMode As Boolean = False
-    Private m_bIsSetActiveMode As Boolean
+    Private m_iWaitForActiveMode As Integer = 0
+    Private m_iSetActiveMode As Integer
 #End Region
 
 #Region "Get Device info"
