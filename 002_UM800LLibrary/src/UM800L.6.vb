@@ -2,7 +2,8 @@ Partial Public Class UM800L
     Inherits System.ComponentModel.Component
 
     ''' <summary>
-    ''' Writes bytes in chunks of at most iMaxEEPRomWriteLen, capped at 128. Each query carries a
+    ''' Writes bytes in chunks of at most iMaxEEPRomWriteLen, capped at 128. A size of 0 (no length
+    ''' support) writes one byte per query, as GetEEPROM reads one. Each query carries a
     ''' big-endian 2-byte address followed by the data. It stops at the first failed chunk, leaving
     ''' earlier chunks written.
     ''' </summary>
@@ -32,6 +33,8 @@ Partial Public Class UM800L
 
                 If (iMaxReadWriteLen > MAX_EEPROM_READ_WRITE_LEN) Then
                     iMaxReadWriteLen = MAX_EEPROM_READ_WRITE_LEN
+                ElseIf (iMaxReadWriteLen < 1) Then
+                    iMaxReadWriteLen = 1
                 End If
 
                 iMaxEEPRomWriteLen = iMaxReadWriteLen

@@ -105,6 +105,15 @@ Public Class UM800LTests
     End Sub
 
     <Fact>
+    Public Sub WithoutLengthSupportTheEEPROMIsWrittenAndReadByteByByte()
+        Using s As New StandIn(), u As UM800L = s.Connect()
+            u.IsEEPRomSupportLength = False
+            Assert.True(u.SetEEPROM(&H100, New Byte() {1, 2, 3}))
+            Assert.Equal(New Byte() {1, 2, 3}, u.GetEEPROM(&H100, 3))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ABaudRateAndAddressChangeMovesTheLink()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Dim oSource As DeviceDataSource = ReadImage(u)
