@@ -943,10 +943,10 @@ Partial Public Class UM800L
         bData(0) = 1
         bData(1) = 2
 
-        'Set Frequency
-        bData(2) = CByte(iFrequencyKHz And &HFF)
+        'Set Frequency, big-endian as in RadioTestContinuousWave
+        bData(2) = CByte((iFrequencyKHz And &HFF0000) >> 16)
         bData(3) = CByte((iFrequencyKHz And &HFF00) >> 8)
-        bData(4) = CByte((iFrequencyKHz And &HFF0000) >> 16)
+        bData(4) = CByte(iFrequencyKHz And &HFF)
 
         Return Me.m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
     End Function

@@ -314,6 +314,7 @@ Public Class UM800LTests
     Public Sub RadioTestsAndHoppingModeAreAcknowledgedAndReflectedPowerIsMeasured()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Assert.True(u.RadioTestContinuousWave(915250))
+            Assert.True(u.RadioTestModulation(915250))
             Assert.True(u.RadioTestStop())
             Assert.True(u.SetHoppingMode(HoppingModeConstaints.FixedFrequency))
             ' The stand-in's I/Q at 915250 kHz on antenna 1; G 26 from its RF registers.

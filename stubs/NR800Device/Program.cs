@@ -393,7 +393,8 @@ namespace NR800Device
             }
         }
 
-        // 0xF0: [0, 0, c0..c15] device check; [1, test(, freq)] radio test; [2, 0, mode] hopping mode.
+        // 0xF0: [0, 0, c0..c15] device check; [1, test(, index or kHzH kHzM kHzL)] radio test; [2, 0, mode]
+        // hopping mode.
         string Test(byte[] d)
         {
             if (d.Length == 18 && d[0] == 0 && d[1] == 0)
@@ -411,6 +412,8 @@ namespace NR800Device
             {
                 bool bFreq = d[1] == 1 || d[1] == 2;
                 if (d.Length != (bFreq ? 3 : 2) && !(bFreq && d.Length == 5)) return Bad();
+                int k = d.Length == 5 ? d[2] << 16 | d[3] << 8 | d[4] : 0;
+                if (d.Length == 5 && (k < 840000 || k > 960000)) return Bad("frequency out of range");
                 Ack();
                 return "radio test " + d[1];
             }
