@@ -562,7 +562,7 @@ Partial Public Class UM800L
                             If (bIsGetPhaseInfo = True) Then
                                 bIsGetSupportedInfo = Integer.TryParse(szItem, iChecksum)
                             Else
-                                bIsGetSupportedInfo = Integer.TryParse(szItem, iFrequencyKHz)
+                                bIsGetSupportedInfo = Integer.TryParse(szItem, iPhaseMs)
                             End If
 
                     End Select
@@ -646,11 +646,12 @@ Partial Public Class UM800L
                             Else
                                 'Search option, ignore all EPC data.
                                 iPCEPCLen = (bBuffer.Length - iOffset)
-                                If (iPCEPCLen & 1) Then
+                                If (iPCEPCLen And 1) Then
                                     iPCEPCLen -= 1
                                 End If
 
                                 iPCEPCLen2 = (iPCEPCLen - 2)
+                                iOptionLen = 0
                             End If
                         End If
 

@@ -177,6 +177,39 @@ Public Class UM800LTests
     End Sub
 
     <Fact>
+    Public Sub TextTagEventsKeepTheirFrequencyAndPhase()
+        Using s As New StandIn("--text-events"), u As UM800L = s.Connect()
+            Dim oRaised As New List(Of TagInfo)
+            AddHandler u.OnNewTag, Sub(sender, oTag) oRaised.Add(oTag)
+            Try
+                Assert.True(u.SetActiveMode(ActiveMode.Auto))
+                Dim oWatch As Stopwatch = Stopwatch.StartNew()
+                While oRaised.Count < 2 AndAlso oWatch.ElapsedMilliseconds < 3000
+                    Windows.Forms.Application.DoEvents()
+                    Threading.Thread.Sleep(10)
+                End While
+            Finally
+                u.SetActiveMode(ActiveMode.Command)
+            End Try
+            ' A text event's frequency takes the Antenna slot and its phase the RSSI slot. The
+            ' stand-in's phase at 915250 kHz is 130.
+            Assert.Equal({EPC1 & " 915250 130", EPC2 & " 915250 130"}, oRaised.Take(2).Select(Function(t) $"{t.EPCHex} {t.Antenna} {t.RSSI}"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ATagRecordWhoseOptionLengthIsTooLargeKeepsAllItsBytes()
+        ' 'I', antenna 1, RSSI -56, 915250 kHz, L 14, PC+EPC, then 4 bytes led by FF, which is no
+        ' option length below 4: all 18 bytes after L are EPC and ANC bytes.
+        Dim bRecord As Byte() = New Byte() {&H49, 1, &HC8, &HD, &HF7, &H32, 14}.Concat(TagInfo.Parse(EPC1).EPCs).Concat(New Byte() {&HFF, &HAA, &HBB, &HCC}).ToArray()
+        Using u As New UM800L("HID")
+            Dim oParse As Reflection.MethodInfo = GetType(UM800L).GetMethod("BytesToTagInfo", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Dim oTag As TagInfo = CType(oParse.Invoke(u, New Object() {0, bRecord, 1}), TagInfo)
+            Assert.Equal(bRecord.Skip(7), oTag.EPCs.Concat(oTag.TIDs))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TagMemoryIsWrittenAndReadBackAndFailedAccessesCarryTheirErrorCode()
         Using s As New StandIn(), u As UM800L = s.Connect()
             Assert.True(u.MultiWriteTag(False, Nothing, EPC1, New Gen2.MemBankData(Gen2.MemBank.User, 2, {1, 2, 3, 4})).IsSuccess)

@@ -4,12 +4,14 @@
 // request from its own state: GNetPlus frames over TCP on 127.0.0.1, one connection at a time;
 // a new connection is accepted after one closes, and the state lives as long as the process.
 //
-// Usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt] [--key ROM] [--max-read N]
+// Usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt] [--key ROM] [--max-read N] [--text-events]
 //   stdout gets one line per handled command: time, FUNC, name, request data -> replies, note.
 // --key ROM: answer the AES device check keyed by this ROM number instead of the firmware's own,
 //   i.e. wrongly (a device the library must refuse).
 // --max-read N: EEPROM reads of more than N bytes are NAKed (F8), as on a reader with a smaller
 //   read buffer (the library's read-length probing).
+// --text-events: tag events go out as text (STX PC+EPC hex,kHz,phase CR; the phase is the kHz
+//   modulo 360) instead of 'I' frames.
 //
 // --eeprom file: hex text, two hex digits per byte from address 0. Blanks, commas, colons and
 //   dashes between bytes are ignored; '#' starts a comment. At most 0x150 bytes (the NR800
@@ -146,6 +148,7 @@ namespace NR800Device
         const byte ACK = 0x06, NAK = 0x15, EVENT = 0x11;
         public static string KeyRom;
         public static int MaxRead = 255;
+        public static bool TextEvents;
         const byte E_PARAM = 0xF8, E_REQUEST = 0xFA, E_NOTAG = 0xD7, E_ACCESS = 0xDE, E_NOTSUP = 0x81, E_PRIV = 0x82,
                    E_OVERRUN = 0x83, E_LOCKED = 0x84;
         const byte E_NODATA = 0xF9, TypeEpc = 4; // tag data: no data of that type (NO_MESSAGE); the EPC data type
@@ -294,7 +297,7 @@ namespace NR800Device
                     }
                     if (_mode != 0 && !_searching) continue;
                     bool bTid = _eventType == 254 || _eventType == 252, bData = _eventType == 253 || _eventType == 252;
-                    burst = _tags.SelectMany(t => Frame(EVENT, new[] { (byte)'I' }.Concat(Record(t, bTid, bData)).ToArray())).ToArray();
+                    burst = _tags.SelectMany(t => TextEvents ? TextEvent(t) : Frame(EVENT, new[] { (byte)'I' }.Concat(Record(t, bTid, bData)).ToArray())).ToArray();
                 }
                 Write(burst);
             }
@@ -538,6 +541,12 @@ namespace NR800Device
                 r.Add((byte)(u.Length + 1)); r.Add(3); r.AddRange(u);
             }
             return r.ToArray();
+        }
+
+        byte[] TextEvent(Tag t)
+        {
+            int k = NextFrequency();
+            return Program.Ascii($"\u0002{Program.ToHex(t.PcEpc, "")},{k},{k % 360}\r");
         }
 
         // [mode]: 1 EPC, 2 TID, 3 XEPC, 4 DATA, 5-7 with data. One ACK per tag, then ACK().
@@ -1082,6 +1091,7 @@ namespace NR800Device
                     else if (args[i] == "--tags" && i + 1 < args.Length) tags = args[++i];
                     else if (args[i] == "--key" && i + 1 < args.Length) Device.KeyRom = args[++i];
                     else if (args[i] == "--max-read" && i + 1 < args.Length) Device.MaxRead = int.Parse(args[++i]);
+                    else if (args[i] == "--text-events") Device.TextEvents = true;
                     else throw new ArgumentException("unknown argument " + args[i]);
                 }
                 var image = Enumerable.Repeat((byte)0xFF, 0x150).ToArray();
@@ -1099,7 +1109,7 @@ namespace NR800Device
             catch (Exception ex) when (ex is ArgumentException || ex is FormatException || ex is IOException || ex is SocketException)
             {
                 Console.Error.WriteLine("NR800Device: " + ex.Message);
-                Console.Error.WriteLine("usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt] [--key ROM] [--max-read N]");
+                Console.Error.WriteLine("usage: mono NR800Device.exe [--port 5800] [--eeprom image.hex] [--tags tags.txt] [--key ROM] [--max-read N] [--text-events]");
                 return 2;
             }
         }
