@@ -529,7 +529,7 @@ Partial Public Class UM800L
 
                 ' InStr and Mid are 1-based, so iStatus starts at 1 and a missing comma ends the
                 ' last field at iTotalLen + 1.
-                Do While (iStatus < iTotalLen)
+                Do While (iStatus <= iTotalLen)
                     iEndIndex = InStr(iStatus, szEvent, ",")
                     If (iEndIndex = 0) Then
                         iEndIndex = iTotalLen + 1
