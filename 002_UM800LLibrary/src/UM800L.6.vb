@@ -2,7 +2,8 @@ Partial Public Class UM800L
     Inherits System.ComponentModel.Component
 
     ''' <summary>
-    ''' Writes bytes in chunks of at most iMaxEEPRomWriteLen, capped at 128. Each query carries a
+    ''' Writes bytes in chunks of at most iMaxEEPRomWriteLen, capped at 128. A size of 0 (no length
+    ''' support) writes one byte per query, as GetEEPROM reads one. Each query carries a
     ''' big-endian 2-byte address followed by the data. It stops at the first failed chunk, leaving
     ''' earlier chunks written.
     ''' </summary>
@@ -32,6 +33,8 @@ Partial Public Class UM800L
 
                 If (iMaxReadWriteLen > MAX_EEPROM_READ_WRITE_LEN) Then
                     iMaxReadWriteLen = MAX_EEPROM_READ_WRITE_LEN
+                ElseIf (iMaxReadWriteLen < 1) Then
+                    iMaxReadWriteLen = 1
                 End If
 
                 iMaxEEPRomWriteLen = iMaxReadWriteLen
@@ -526,7 +529,7 @@ Partial Public Class UM800L
 
                 ' InStr and Mid are 1-based, so iStatus starts at 1 and a missing comma ends the
                 ' last field at iTotalLen + 1.
-                Do While (iStatus < iTotalLen)
+                Do While (iStatus <= iTotalLen)
                     iEndIndex = InStr(iStatus, szEvent, ",")
                     If (iEndIndex = 0) Then
                         iEndIndex = iTotalLen + 1
@@ -559,7 +562,7 @@ Partial Public Class UM800L
                             If (bIsGetPhaseInfo = True) Then
                                 bIsGetSupportedInfo = Integer.TryParse(szItem, iChecksum)
                             Else
-                                bIsGetSupportedInfo = Integer.TryParse(szItem, iFrequencyKHz)
+                                bIsGetSupportedInfo = Integer.TryParse(szItem, iPhaseMs)
                             End If
 
                     End Select
@@ -643,11 +646,12 @@ Partial Public Class UM800L
                             Else
                                 'Search option, ignore all EPC data.
                                 iPCEPCLen = (bBuffer.Length - iOffset)
-                                If (iPCEPCLen & 1) Then
+                                If (iPCEPCLen And 1) Then
                                     iPCEPCLen -= 1
                                 End If
 
                                 iPCEPCLen2 = (iPCEPCLen - 2)
+                                iOptionLen = 0
                             End If
                         End If
 
@@ -940,10 +944,10 @@ Partial Public Class UM800L
         bData(0) = 1
         bData(1) = 2
 
-        'Set Frequency
-        bData(2) = CByte(iFrequencyKHz And &HFF)
+        'Set Frequency, big-endian as in RadioTestContinuousWave
+        bData(2) = CByte((iFrequencyKHz And &HFF0000) >> 16)
         bData(3) = CByte((iFrequencyKHz And &HFF00) >> 8)
-        bData(4) = CByte((iFrequencyKHz And &HFF0000) >> 16)
+        bData(4) = CByte(iFrequencyKHz And &HFF)
 
         Return Me.m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
     End Function
