@@ -221,43 +221,38 @@ Public Class UM800LTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The first two tags OnNewTag raises in Auto mode (at most 3 s), then back to Command mode.
+    ''' </summary>
+    Private Shared Function AutoModeTags(ByVal u As UM800L) As IEnumerable(Of TagInfo)
+        Dim oRaised As New List(Of TagInfo)
+        AddHandler u.OnNewTag, Sub(sender, oTag) oRaised.Add(oTag)
+        Try
+            Assert.True(u.SetActiveMode(ActiveMode.Auto))
+            Dim oWatch As Stopwatch = Stopwatch.StartNew()
+            While oRaised.Count < 2 AndAlso oWatch.ElapsedMilliseconds < 3000
+                Windows.Forms.Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
+        Finally
+            u.SetActiveMode(ActiveMode.Command)
+        End Try
+        Return oRaised.Take(2)
+    End Function
+
     <Fact>
     Public Sub InAutoModeTagEventsRaiseOnNewTag()
         Using u As UM800L = F.Connect()
-            Dim oRaised As New List(Of String)
-            AddHandler u.OnNewTag, Sub(sender, oTag) oRaised.Add(oTag.EPCHex)
-            Try
-                Assert.True(u.SetActiveMode(ActiveMode.Auto))
-                Dim oWatch As Stopwatch = Stopwatch.StartNew()
-                While oRaised.Count < 2 AndAlso oWatch.ElapsedMilliseconds < 3000
-                    Windows.Forms.Application.DoEvents()
-                    Threading.Thread.Sleep(10)
-                End While
-            Finally
-                u.SetActiveMode(ActiveMode.Command)
-            End Try
-            Assert.Equal({EPC1, EPC2}, oRaised.Take(2))
+            Assert.Equal({EPC1, EPC2}, AutoModeTags(u).Select(Function(t) t.EPCHex))
         End Using
     End Sub
 
     <Fact>
     Public Sub TextTagEventsKeepTheirFrequencyAndPhase()
         Using s As New StandIn("--text-events"), u As UM800L = s.Connect()
-            Dim oRaised As New List(Of TagInfo)
-            AddHandler u.OnNewTag, Sub(sender, oTag) oRaised.Add(oTag)
-            Try
-                Assert.True(u.SetActiveMode(ActiveMode.Auto))
-                Dim oWatch As Stopwatch = Stopwatch.StartNew()
-                While oRaised.Count < 2 AndAlso oWatch.ElapsedMilliseconds < 3000
-                    Windows.Forms.Application.DoEvents()
-                    Threading.Thread.Sleep(10)
-                End While
-            Finally
-                u.SetActiveMode(ActiveMode.Command)
-            End Try
             ' A text event's frequency takes the Antenna slot and its phase the RSSI slot. The
             ' stand-in's phase at 915250 kHz is 130.
-            Assert.Equal({EPC1 & " 915250 130", EPC2 & " 915250 130"}, oRaised.Take(2).Select(Function(t) $"{t.EPCHex} {t.Antenna} {t.RSSI}"))
+            Assert.Equal({EPC1 & " 915250 130", EPC2 & " 915250 130"}, AutoModeTags(u).Select(Function(t) $"{t.EPCHex} {t.Antenna} {t.RSSI}"))
         End Using
     End Sub
 
