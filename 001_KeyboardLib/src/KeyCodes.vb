@@ -1128,179 +1128,179 @@ Public Module KeyCodes
 
         Dim Result As Integer
         Dim Result2 As Integer
-        ' pbChar2 is never written, so it stays an all-released key state for the flush calls.
-        Dim pbChar2(KEYBD_STATE_UBOUND) As Byte
+        ' pbReleasedKeyState is never written, so it stays an all-released key state for the flush calls.
+        Dim pbReleasedKeyState(KEYBD_STATE_UBOUND) As Byte
         Dim bIsNotHasALTCombination As Boolean
         Dim iChar1 As Integer
         Dim iSpaceScanCode As Integer
         Dim iResult3 As Integer
         Dim iDefineCount As Integer
         Dim iChar2 As Integer
-        Dim pbChar1(KEYBD_STATE_UBOUND) As Byte
-        Dim iMake3 As Integer
+        Dim pbKeyState(KEYBD_STATE_UBOUND) As Byte
+        Dim iKeyCode As Integer
         Dim sKeyCodes(KEYBD_STATE_UBOUND) As Short
         iDefineCount = 0
         ' The set-1 scan code of Space in this layout, used to flush pending dead keys.
         iSpaceScanCode = MapVirtualKeyEx(VK_SPACE, 0, hKeyboardLayout)
         Dim iFlagASCIICode As Integer
         Dim iVkKeyScan As Integer
-        Dim iMake1 As Integer
-        Dim iMake2 As Integer
+        Dim iVirtualKey As Integer
+        Dim iKeyFlags As Integer
         ' Codes 0 to 255 go to the ANSI VkKeyScanExA, so codes from 128 up are read in the
         ' system ANSI code page.
-        For iAsciiBit As Integer = KEYBD_STATE_LBOUND To KEYBD_STATE_UBOUND
+        For iAsciiCode As Integer = KEYBD_STATE_LBOUND To KEYBD_STATE_UBOUND
             bIsNotHasALTCombination = False
             '-1 = No Scan Code equivalent to a key.
-            iVkKeyScan = VkKeyScanEx(CByte(iAsciiBit), hKeyboardLayout)
+            iVkKeyScan = VkKeyScanEx(CByte(iAsciiCode), hKeyboardLayout)
             If -1 = iVkKeyScan Then bIsNotHasALTCombination = True
 
             ' The high byte is the shift state (1 Shift, 2 Ctrl, 4 Alt, 8 the &HF3 key) and
-            ' the low byte is the virtual key. For example, &H0141 gives iMake2 = 1 and iMake1
+            ' the low byte is the virtual key. For example, &H0141 gives iKeyFlags = 1 and iVirtualKey
             ' = &H41. A result of -1 gives 255 in both.
-            iMake2 = (iVkKeyScan >> 8) And KEYBD_STATE_UBOUND
-            iMake1 = iVkKeyScan And KEYBD_STATE_UBOUND
+            iKeyFlags = (iVkKeyScan >> 8) And KEYBD_STATE_UBOUND
+            iVirtualKey = iVkKeyScan And KEYBD_STATE_UBOUND
             ' Virtual key 3 (VK_CANCEL) is entered as Ctrl plus &H43, the virtual key of C, so
             ' character 3 gets a usable scan code. GetASCIIKeyModifierFlag makes the same
             ' exception.
-            If 3 = iMake1 Then
-                iMake2 = KB_STATE_FLAG_CTRL
-                iMake1 = &H43
+            If 3 = iVirtualKey Then
+                iKeyFlags = KB_STATE_FLAG_CTRL
+                iVirtualKey = &H43
             End If
             ' Map type 0 turns the virtual key into a set-1 scan code. It returns 0 when the
             ' layout has none, and 0 is then what gets stored.
-            iMake3 = MapVirtualKeyEx(iMake1, 0, hKeyboardLayout)
+            iKeyCode = MapVirtualKeyEx(iVirtualKey, 0, hKeyboardLayout)
 
-            Array.Clear(pbChar1, KEYBD_STATE_LBOUND, pbChar1.Length)
+            Array.Clear(pbKeyState, KEYBD_STATE_LBOUND, pbKeyState.Length)
             ' When Ctrl is needed, the &H8 state bit is dropped, so the &HF3 and left Windows
             ' slots are pressed only when Ctrl is not.
-            If 0 <> (iMake2 And KB_STATE_FLAG_CTRL) Then iMake2 = iMake2 And Not KB_STATE_FLAG_WIN
-            If 0 <> (iMake2 And KB_STATE_FLAG_WIN) Then
-                pbChar1(VK_GUI_WIN) = KEYBD_STATE_KEY_DOWN_FLAG
-                pbChar1(VK_GUI_LWIN) = KEYBD_STATE_KEY_DOWN_FLAG
+            If 0 <> (iKeyFlags And KB_STATE_FLAG_CTRL) Then iKeyFlags = iKeyFlags And Not KB_STATE_FLAG_WIN
+            If 0 <> (iKeyFlags And KB_STATE_FLAG_WIN) Then
+                pbKeyState(VK_GUI_WIN) = KEYBD_STATE_KEY_DOWN_FLAG
+                pbKeyState(VK_GUI_LWIN) = KEYBD_STATE_KEY_DOWN_FLAG
             End If
-            If 0 <> (iMake2 And KB_STATE_FLAG_SHIFT) Then
-                pbChar1(VK_SHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
-                pbChar1(VK_LSHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
+            If 0 <> (iKeyFlags And KB_STATE_FLAG_SHIFT) Then
+                pbKeyState(VK_SHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
+                pbKeyState(VK_LSHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
             End If
-            If 0 <> (iMake2 And KB_STATE_FLAG_CTRL) Then
-                pbChar1(VK_CONTROL) = KEYBD_STATE_KEY_DOWN_FLAG
-                pbChar1(VK_LCONTROL) = KEYBD_STATE_KEY_DOWN_FLAG
+            If 0 <> (iKeyFlags And KB_STATE_FLAG_CTRL) Then
+                pbKeyState(VK_CONTROL) = KEYBD_STATE_KEY_DOWN_FLAG
+                pbKeyState(VK_LCONTROL) = KEYBD_STATE_KEY_DOWN_FLAG
             End If
-            If 0 <> (iMake2 And KB_STATE_FLAG_ALT) Then
-                pbChar1(VK_MENU) = KEYBD_STATE_KEY_DOWN_FLAG
-                pbChar1(VK_LMENU) = KEYBD_STATE_KEY_DOWN_FLAG
+            If 0 <> (iKeyFlags And KB_STATE_FLAG_ALT) Then
+                pbKeyState(VK_MENU) = KEYBD_STATE_KEY_DOWN_FLAG
+                pbKeyState(VK_LMENU) = KEYBD_STATE_KEY_DOWN_FLAG
             End If
             If Not bIsNotHasALTCombination Then
                 'first step make di key can get capital
                 iChar1 = -2
                 ' The low bit of a key-state byte is the toggle state, so 1 means Caps Lock is
                 ' on but not held. iChar1 is the character the key gives with Caps Lock on.
-                pbChar1(VK_CAPITAL) = CAPS_LOCK_FLAG
-                Result = ToAsciiEx(iMake1, iMake3, pbChar1, iChar1, 1, hKeyboardLayout)
+                pbKeyState(VK_CAPITAL) = CAPS_LOCK_FLAG
+                Result = ToAsciiEx(iVirtualKey, iKeyCode, pbKeyState, iChar1, 1, hKeyboardLayout)
                 ' ToAsciiEx returns -1 for a dead key and leaves that key pending in the
                 ' layout. Translating Space with an all-released key state gives the character
                 ' the dead key produces on its own and clears the pending state. Without this,
                 ' the next lookup would combine with the leftover dead key.
                 If -1 = Result Then
-                    Result = ToAsciiEx(VK_SPACE, iSpaceScanCode, pbChar2, iChar1, 0, hKeyboardLayout)
+                    Result = ToAsciiEx(VK_SPACE, iSpaceScanCode, pbReleasedKeyState, iChar1, 0, hKeyboardLayout)
                 End If
-                pbChar1(VK_CAPITAL) = KEY_UNDEFINE
+                pbKeyState(VK_CAPITAL) = KEY_UNDEFINE
 
                 'second step make di no caps lock status
-                If 0 <> (iMake2 And KB_STATE_FLAG_SHIFT) Then
+                If 0 <> (iKeyFlags And KB_STATE_FLAG_SHIFT) Then
                     ' Shift is set opposite to what the key needs. iChar2 is what the key
                     ' gives in the other Shift state with Caps Lock off.
-                    pbChar1(VK_SHIFT) = KEY_UNDEFINE
-                    pbChar1(VK_LSHIFT) = KEY_UNDEFINE
+                    pbKeyState(VK_SHIFT) = KEY_UNDEFINE
+                    pbKeyState(VK_LSHIFT) = KEY_UNDEFINE
                 Else
-                    pbChar1(VK_SHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
-                    pbChar1(VK_LSHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
+                    pbKeyState(VK_SHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
+                    pbKeyState(VK_LSHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
                 End If
                 iChar2 = -2
-                Result2 = ToAsciiEx(iMake1, iMake3, pbChar1, iChar2, 1, hKeyboardLayout)
+                Result2 = ToAsciiEx(iVirtualKey, iKeyCode, pbKeyState, iChar2, 1, hKeyboardLayout)
                 If -1 = Result2 Then
-                    Result2 = ToAsciiEx(VK_SPACE, iSpaceScanCode, pbChar2, iChar2, 0, hKeyboardLayout)
+                    Result2 = ToAsciiEx(VK_SPACE, iSpaceScanCode, pbReleasedKeyState, iChar2, 0, hKeyboardLayout)
                 End If
 
                 'third step make di shift status
-                If 0 <> (iMake2 And KB_STATE_FLAG_SHIFT) Then
+                If 0 <> (iKeyFlags And KB_STATE_FLAG_SHIFT) Then
                     'Shift
-                    pbChar1(VK_SHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
-                    pbChar1(VK_LSHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
+                    pbKeyState(VK_SHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
+                    pbKeyState(VK_LSHIFT) = KEYBD_STATE_KEY_DOWN_FLAG
                 Else
                     'Non shift
-                    pbChar1(VK_SHIFT) = KEY_UNDEFINE
-                    pbChar1(VK_LSHIFT) = KEY_UNDEFINE
+                    pbKeyState(VK_SHIFT) = KEY_UNDEFINE
+                    pbKeyState(VK_LSHIFT) = KEY_UNDEFINE
                 End If
                 iFlagASCIICode = -2
-                iResult3 = ToAsciiEx(iMake1, iMake3, pbChar1, iFlagASCIICode, 1, hKeyboardLayout)
+                iResult3 = ToAsciiEx(iVirtualKey, iKeyCode, pbKeyState, iFlagASCIICode, 1, hKeyboardLayout)
                 If -1 = iResult3 Then
-                    iResult3 = ToAsciiEx(VK_SPACE, iSpaceScanCode, pbChar2, iFlagASCIICode, 0, hKeyboardLayout)
+                    iResult3 = ToAsciiEx(VK_SPACE, iSpaceScanCode, pbReleasedKeyState, iFlagASCIICode, 0, hKeyboardLayout)
                     ' After a dead key, the entry is marked Space only when Space completes
                     ' the wanted character. Any other outcome marks it for Alt plus the
                     ' character code.
-                    If (0 < iResult3) AndAlso (iAsciiBit = iFlagASCIICode) Then
-                        iMake2 = iMake2 Or KB_FLAG_SPACE
+                    If (0 < iResult3) AndAlso (iAsciiCode = iFlagASCIICode) Then
+                        iKeyFlags = iKeyFlags Or KB_FLAG_SPACE
                     Else
-                        iMake2 = iMake2 Or KB_FLAG_ALT_ASCII
+                        iKeyFlags = iKeyFlags Or KB_FLAG_ALT_ASCII
                         ' With bIsErrorToAltAndASCII False the character is dropped instead.
-                        ' iMake3 = -1 makes the stored entry -1.
-                        If Not bIsErrorToAltAndASCII Then iFlagASCIICode = -1 : iMake3 = -1
+                        ' iKeyCode = -1 makes the stored entry -1.
+                        If Not bIsErrorToAltAndASCII Then iFlagASCIICode = -1 : iKeyCode = -1
                     End If
                 End If
 
                 ' The Caps Lock flags apply only when Caps Lock changes the character, both
                 ' translations produced something, and no Alt code is needed.
                 If (iFlagASCIICode <> iChar1) AndAlso (0 <> Result) AndAlso (0 <> iResult3) Then
-                    If 0 = (iMake2 And KB_FLAG_ALT_ASCII) Then
+                    If 0 = (iKeyFlags And KB_FLAG_ALT_ASCII) Then
                         ' If Caps Lock gives the same character as the other Shift state, it
                         ' acts like Shift and only flag &H40 is set.
                         If iChar2 = iChar1 Then
-                            iMake2 = iMake2 Or KB_FLAG_CAPSLOCK
+                            iKeyFlags = iKeyFlags Or KB_FLAG_CAPSLOCK
                         Else
                             ' Otherwise Caps Lock has an effect of its own and must be in a
                             ' fixed state. &H20 is set, plus &H40 when the character comes out
                             ' with Caps Lock on.
-                            iMake2 = iMake2 Or KB_FLAG_SET_CAPSLOCK
-                            If iAsciiBit = iChar1 Then iMake2 = iMake2 Or KB_FLAG_CAPSLOCK
+                            iKeyFlags = iKeyFlags Or KB_FLAG_SET_CAPSLOCK
+                            If iAsciiCode = iChar1 Then iKeyFlags = iKeyFlags Or KB_FLAG_CAPSLOCK
                         End If
                     End If
                 End If
             Else
                 ' No key gives this character, so the entry is 0 and is not counted.
                 iFlagASCIICode = KEY_UNDEFINE
-                iMake3 = KEY_UNDEFINE
+                iKeyCode = KEY_UNDEFINE
             End If
 
             ' Only positive set-1 codes are converted and counted in DefineCount. 0 and -1 are
             ' stored unchanged.
-            If 0 < iMake3 Then
+            If 0 < iKeyCode Then
                 ' Set-1 codes are translated through m_tKeyTable, and a code missing from it
                 ' gives -1. For example, &H1E becomes HID &H7004 or set-2 &H1C.
                 Select Case (iCodeType And KBCodeTypeConstants.CodeTypeMask)
                     Case KBCodeTypeConstants.HIDUsageID
-                        iMake3 = ScanCode1ToHID(iMake3)
+                        iKeyCode = ScanCode1ToHID(iKeyCode)
                     Case KBCodeTypeConstants.PS2Set2
-                        iMake3 = ScanCode1To2(iMake3)
+                        iKeyCode = ScanCode1To2(iKeyCode)
                 End Select
 
                 ' Swaps bits 0 and 1 and keeps bits 2 to 7. Flags &H21 (Shift, SetCapsLock)
                 ' become &H22.
-                If 0 <> (iCodeType And KBCodeTypeConstants.ExchangeCtrlShift) Then iMake2 = (iMake2 And &HFC) Or ((iMake2 And KB_FLAG_SHIFT) << 1) Or ((iMake2 And KB_FLAG_CTRL) >> 1)
-                If KEY_ERROR_DEFINE = iMake3 Then
-                    sKeyCodes(iAsciiBit) = 0
+                If 0 <> (iCodeType And KBCodeTypeConstants.ExchangeCtrlShift) Then iKeyFlags = (iKeyFlags And &HFC) Or ((iKeyFlags And KB_FLAG_SHIFT) << 1) Or ((iKeyFlags And KB_FLAG_CTRL) >> 1)
+                If KEY_ERROR_DEFINE = iKeyCode Then
+                    sKeyCodes(iAsciiCode) = 0
                 Else
                     ' A code with &H100 set is an extended key. The flag moves to bit 7 and
                     ' only the low byte is kept: set-1 Insert &H152 gives flag &H80 and code
                     ' &H52. For HID the page byte is dropped the same way, so &H7004 leaves 4.
-                    If 0 <> (iMake3 And SCAN_CODE1_EXTENDED_KEY_FLAG) Then iMake2 = iMake2 Or KB_FLAG_EXPAND_KEY
-                    iMake3 = iMake3 And KEYBD_STATE_UBOUND
+                    If 0 <> (iKeyCode And SCAN_CODE1_EXTENDED_KEY_FLAG) Then iKeyFlags = iKeyFlags Or KB_FLAG_EXPAND_KEY
+                    iKeyCode = iKeyCode And KEYBD_STATE_UBOUND
                 End If
                 ' Entry = flags << 8 Or code. Shift (1) with set-1 code &H1E gives &H011E.
-                sKeyCodes(iAsciiBit) = CShort((iMake2 << 8) Or iMake3)
+                sKeyCodes(iAsciiCode) = CShort((iKeyFlags << 8) Or iKeyCode)
                 iDefineCount += 1
             Else
-                sKeyCodes(iAsciiBit) = CShort(iMake3)
+                sKeyCodes(iAsciiCode) = CShort(iKeyCode)
             End If
         Next
 
