@@ -1003,7 +1003,7 @@ Public Module KeyCodes
     ''' Puts the English name first, as "English - local". KeyboardLayoutTable.LayoutName(True)
     ''' uses the opposite order.
     ''' </summary>
-    Private Function GetKeybaordLayoutName(ByVal hKeyboardLayout As System.IntPtr, ByVal bIsWithEnglsihName As Boolean) As String
+    Private Function GetKeyboardLayoutName(ByVal hKeyboardLayout As System.IntPtr, ByVal bIsWithEnglsihName As Boolean) As String
         Dim Name As String = GetLayoutName(hKeyboardLayout)
         If bIsWithEnglsihName Then
             Return GetLayoutEnglishName(hKeyboardLayout) & " - " & Name
@@ -1357,7 +1357,7 @@ Public Module KeyCodes
         Dim oErrorMessage As New StringBuilder
         Dim oResult As New StringBuilder
         Dim oDefineString As New StringBuilder
-        Dim bypass As Boolean
+        Dim bIsExchangeCtrlShift As Boolean
         Dim iDefineCount1, iDefineCount2 As Integer
         Dim sLanguageName As String = Nothing
         Dim iRowCount As Integer = 0
@@ -1377,8 +1377,8 @@ Public Module KeyCodes
         Dim iDefineCount As Integer
         Dim sResult1 As String
         Dim iFlag1 As Integer
-        Dim iVirtulKey As Integer
-        Dim iFlag2 As Integer
+        Dim iScanCode1 As Integer
+        Dim iModifierStart As Integer
 
         If Not oKeyboardLayout Is Nothing Then
             With oKeyboardLayout
@@ -1386,14 +1386,14 @@ Public Module KeyCodes
                 sLanguageID = "0x" & .Handle.ToString("X").PadLeft(8, "0"c)
                 ' The And result is nonzero, and so True, only when EnglishKeyboardLayoutName
                 ' is in the mask.
-                sLanguageName = """" & KeyCodes.GetKeybaordLayoutName(.Handle, (iFlagMask And KBFlagConstants.EnglishKeyboardLayoutName)) & """"
+                sLanguageName = """" & KeyCodes.GetKeyboardLayoutName(.Handle, (iFlagMask And KBFlagConstants.EnglishKeyboardLayoutName)) & """"
             End With
             iDefineCount = iDefineCount1
             If Not (oDifferenceFromKBL Is Nothing) Then
                 With oDifferenceFromKBL
                     iDefineCount2 = .DefineCount
                     sLanguageID = sLanguageID & " difference from 0x" & .Handle.ToString("X").PadLeft(8, "0"c)
-                    sLanguageName = sLanguageName & " difference from """ & KeyCodes.GetKeybaordLayoutName(.Handle, (iFlagMask And KBFlagConstants.EnglishKeyboardLayoutName)) & """"
+                    sLanguageName = sLanguageName & " difference from """ & KeyCodes.GetKeyboardLayoutName(.Handle, (iFlagMask And KBFlagConstants.EnglishKeyboardLayoutName)) & """"
                 End With
                 If iDefineCount < iDefineCount2 Then iDefineCount = iDefineCount2
             End If
@@ -1410,10 +1410,10 @@ Public Module KeyCodes
             If 0 <> (iFlagMask And KBFlagConstants.UseWord) Then sTypeName = "DW " Else sTypeName = "DB "
         End If
 
-        bypass = False
+        bIsExchangeCtrlShift = False
         ' With ExchangeCtrlShift the table has Ctrl in bit 0 and Shift in bit 1, so the legend
         ' and the key-press text swap the two names.
-        If 0 <> (iCodeType And KBCodeTypeConstants.ExchangeCtrlShift) Then bypass = True  'Exchange_Ctrl_Shift
+        If 0 <> (iCodeType And KBCodeTypeConstants.ExchangeCtrlShift) Then bIsExchangeCtrlShift = True
 
         ' Key-press text is written only when a row holds a single entry, so KeyPressInfo
         ' forces one entry per row.
@@ -1436,8 +1436,8 @@ Public Module KeyCodes
 
             .AppendLine(sType)
             .Append(sTextFormat1) : .AppendLine(" Flag Bit Meaning: (HID: 0:Ctrl, 1:Shift, 2:Alt)")
-            .Append(sTextFormat1) : If bypass Then .AppendLine("   Bit0=1: Either CTRL key is pressed.") Else .AppendLine("   Bit0=1: Either SHIFT key is pressed.")
-            .Append(sTextFormat1) : If bypass Then .AppendLine("   Bit1=1: Either SHIFT key is pressed.") Else .AppendLine("   Bit1=1: Either CTRL key is pressed.")
+            .Append(sTextFormat1) : If bIsExchangeCtrlShift Then .AppendLine("   Bit0=1: Either CTRL key is pressed.") Else .AppendLine("   Bit0=1: Either SHIFT key is pressed.")
+            .Append(sTextFormat1) : If bIsExchangeCtrlShift Then .AppendLine("   Bit1=1: Either SHIFT key is pressed.") Else .AppendLine("   Bit1=1: Either CTRL key is pressed.")
             .Append(sTextFormat1) : .AppendLine("   Bit2=1: Either ALT key is pressed.")
             .Append(sTextFormat1) : If 0 <> (iFlagMask And KBFlagConstants.AltWithASCII) Then .AppendLine("   Bit3=1: Use Alt+ASCII Code(The Hankaku key is pressed)")
             .Append(sTextFormat1) : If 0 <> (iFlagMask And KBFlagConstants.Space) Then .AppendLine("   Bit4=1: Press the space after pessing some key")
@@ -1569,11 +1569,11 @@ Public Module KeyCodes
                                        ((128 <= iAsciiKey) AndAlso (iAsciiKey = Asc(Chr(iAsciiKey)))) Then
                                         .Append("'") : .Append(Chr(iAsciiKey)) : .Append("' ")
                                     End If
-                                    ' iFlag2 remembers where the modifier text starts. It is
+                                    ' iModifierStart remembers where the modifier text starts. It is
                                     ' never 0 here because the row already holds text.
-                                    iFlag2 = .Length
+                                    iModifierStart = .Length
                                     If 0 = (iFlag1 And KB_FLAG_ALT_ASCII) Then
-                                        If bypass Then
+                                        If bIsExchangeCtrlShift Then
                                             If (iFlag1 And KB_FLAG_CTRL) <> 0 Then .Append("+Shift")
                                             If (iFlag1 And KB_FLAG_SHIFT) <> 0 Then .Append("+Ctrl")
                                         Else
@@ -1589,23 +1589,23 @@ Public Module KeyCodes
                                     ' extended name as well.
                                     Select Case (iCodeType And KBCodeTypeConstants.CodeTypeMask)
                                         Case KBCodeTypeConstants.HIDUsageID
-                                            iVirtulKey = HIDToScanCode1(iResult)
+                                            iScanCode1 = HIDToScanCode1(iResult)
                                         Case KBCodeTypeConstants.PS2Set2
-                                            iVirtulKey = ScanCode2To1(iResult)
+                                            iScanCode1 = ScanCode2To1(iResult)
                                         Case Else
-                                            iVirtulKey = iResult
+                                            iScanCode1 = iResult
                                     End Select
                                     ' When modifiers were written, their first + becomes { and
                                     ' the key name is followed by }. "+Ctrl+Shift" turns into
                                     ' "{Ctrl+Shift+name}".
-                                    If iFlag2 < .Length Then
-                                        .Chars(iFlag2) = "{"c
+                                    If iModifierStart < .Length Then
+                                        .Chars(iModifierStart) = "{"c
                                         .Append("+")
                                     Else
-                                        iFlag2 = 0
+                                        iModifierStart = 0
                                     End If
-                                    .Append(GetKeyName(CShort(iVirtulKey), True))
-                                    If 0 <> iFlag2 Then .Append("}")
+                                    .Append(GetKeyName(CShort(iScanCode1), True))
+                                    If 0 <> iModifierStart Then .Append("}")
 
                                     'Second Key
                                     If 0 <> (iFlag1 And KB_FLAG_ALT_ASCII) Then
