@@ -1895,9 +1895,7 @@ Public Module KeyCodes
 
     ''' <summary>
     ''' Splits a table entry into its flag byte and code byte. The bit tests read the flag byte
-    ''' in place, whatever the constants are named: &amp;H100 is flag bit 0, &amp;H200 bit 1,
-    ''' &amp;H400 bit 2, &amp;H800 bit 3 and &amp;H1000 bit 4. In ExchangeCtrlShift tables,
-    ''' Shift and Ctrl swap meaning.
+    ''' in place, shifted up by 8 bits. In ExchangeCtrlShift tables, Shift and Ctrl swap meaning.
     ''' </summary>
     <Diagnostics.DebuggerNonUserCode()> _
     <Diagnostics.DebuggerDisplay("Flag: {Flag}, Code: {Code}")> _
@@ -1927,31 +1925,31 @@ Public Module KeyCodes
 
         Public ReadOnly Property Shift() As Boolean
             Get
-                Return 0 <> (KeyCode And KB_LIB_FLAG_ENGLISH_LAYOUT_NAME)
+                Return 0 <> (KeyCode And (KB_FLAG_SHIFT << 8))
             End Get
         End Property
 
         Public ReadOnly Property Ctrl() As Boolean
             Get
-                Return 0 <> (KeyCode And KB_LIB_FLAG_KEY_PRESS_INFO)
+                Return 0 <> (KeyCode And (KB_FLAG_CTRL << 8))
             End Get
         End Property
 
         Public ReadOnly Property Alt() As Boolean
             Get
-                Return 0 <> (KeyCode And KB_LIB_FLAG_USE_WORD)
+                Return 0 <> (KeyCode And (KB_FLAG_ALT << 8))
             End Get
         End Property
 
         Public ReadOnly Property UseAltWithCode() As Boolean
             Get
-                Return 0 <> (KeyCode And KB_LIB_FLAG_CURLY_BRACKETS)
+                Return 0 <> (KeyCode And (KB_FLAG_ALT_ASCII << 8))
             End Get
         End Property
 
         Public ReadOnly Property FollowSpaceKey() As Boolean
             Get
-                Return 0 <> (KeyCode And KB_LIB_FLAG_SHOW_ERROR_MESSAGE_BOX)
+                Return 0 <> (KeyCode And (KB_FLAG_SPACE << 8))
             End Get
         End Property
 
