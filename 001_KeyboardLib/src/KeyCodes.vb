@@ -303,8 +303,8 @@ Public Module KeyCodes
         Dim PS2Set2Break As Short
         Dim KeyName As String
 
-        Public Sub New(ByVal iIDUsageID As Short, ByVal iPS2Set1Make As Short, ByVal iPS2Set1Break As Short, ByVal iPS2Set2Make As Short, ByVal iPS2Set2Break As Short, ByVal szKeyName As String)
-            HIDUsageID = iIDUsageID
+        Public Sub New(ByVal iHIDUsageID As Short, ByVal iPS2Set1Make As Short, ByVal iPS2Set1Break As Short, ByVal iPS2Set2Make As Short, ByVal iPS2Set2Break As Short, ByVal szKeyName As String)
+            HIDUsageID = iHIDUsageID
             PS2Set1Make = iPS2Set1Make
             PS2Set1Break = iPS2Set1Break
             PS2Set2Make = iPS2Set2Make
@@ -931,7 +931,7 @@ Public Module KeyCodes
     ''' </summary>
     Public Function ToASCIIName(ByVal bChar As Byte) As String
         Select Case bChar
-            Case KEY_UNDEFINE To &H1F
+            Case 0 To &H1F
                 Return ASCII_TABLE(bChar)
             Case Else
                 Return Chr(bChar)
@@ -1418,9 +1418,9 @@ Public Module KeyCodes
         ' Key-press text is written only when a row holds a single entry, so KeyPressInfo
         ' forces one entry per row.
         If 0 <> (iFlagMask And KBFlagConstants.KeyPressInfo) Then iMaxCountPerRow = 1
-        iLineCount = KEY_UNDEFINE
+        iLineCount = 0
         With oResult
-            .Remove(KEY_UNDEFINE, .Length)
+            .Remove(0, .Length)
             .Append(sTextFormat1) : .Append(" Language: ") : .AppendLine(sLanguageName)
             .Append(sTextFormat1) : .Append(" LanguageID: ") : .AppendLine(sLanguageID)
             .Append(sTextFormat1) : .Append(" Code Type: ")
@@ -1628,7 +1628,7 @@ Public Module KeyCodes
                         End With
                         oResult.Append(oDefineString)
                         With oDefineString
-                            .Remove(KEY_UNDEFINE, .Length)
+                            .Remove(0, .Length)
                         End With
                     End If
                 End If
