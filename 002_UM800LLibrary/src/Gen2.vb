@@ -695,7 +695,7 @@ Public Class Gen2
             '         -------------------------------------------------------------------------
             Dim bDatas As Byte()
             Dim bHexDatas As Byte()
-            Dim szAA As String
+            Dim szHex As String
             Dim bUnread As Byte
             Dim bLock As Byte
             Dim iAddress As Integer
@@ -712,8 +712,8 @@ Public Class Gen2
                 bUnread = CByte(Asc(cUnreadChar) And &HFF)
                 bLock = CByte(Asc(cLockChar) And &HFF)
                 ' Two hex characters per byte, four per word.
-                szAA = BitConverter.ToString(BankDatas).Replace("-", "")
-                bDatas = Text.Encoding.Default.GetBytes(szAA)
+                szHex = BitConverter.ToString(BankDatas).Replace("-", "")
+                bDatas = Text.Encoding.Default.GetBytes(szHex)
                 ReDim bHexDatas(bDatas.Length - 1)
                 ' Every position starts marked unread; then the read segments are painted in, and
                 ' the locked ones last. Because locked is written last, it wins where a segment is
@@ -721,7 +721,7 @@ Public Class Gen2
                 For i = 0 To bHexDatas.Length - 1
                     bHexDatas(i) = bUnread
                 Next
-                szAA = Nothing
+                szHex = Nothing
                 ' VaildDataList and LockedList must not be Nothing when BankDatas is set, since
                 ' For Each over Nothing throws.
                 For Each oDataInfo In VaildDataList
@@ -1211,24 +1211,24 @@ Public Class Gen2
         '         -------------------------------------------------------------------------
         Public Overloads Function ToString(ByVal szDelimiter As String) As String
             '         -------------------------------------------------------------------------
-            Dim sdbTagTagInfo As TextRecordBuilder
+            Dim sdbTagInfo As TextRecordBuilder
 
-            sdbTagTagInfo = New TextRecordBuilder(szDelimiter)
-            sdbTagTagInfo.AppendNewField("EPC: ")
+            sdbTagInfo = New TextRecordBuilder(szDelimiter)
+            sdbTagInfo.AppendNewField("EPC: ")
             If EPC IsNot Nothing Then
                 ' CStr goes through the widening operator, which returns QueryEPC.
-                sdbTagTagInfo.Append(CStr(EPC))
+                sdbTagInfo.Append(CStr(EPC))
             Else
-                sdbTagTagInfo.Append("<Empty>")
+                sdbTagInfo.Append("<Empty>")
             End If
             If TIDInfo IsNot Nothing Then
-                sdbTagTagInfo.AppendNewField(TIDInfo.ToString(szDelimiter))
+                sdbTagInfo.AppendNewField(TIDInfo.ToString(szDelimiter))
             End If
             If MemBanks IsNot Nothing Then
-                sdbTagTagInfo.AppendNewField(MemBanks.ToString(szDelimiter))
+                sdbTagInfo.AppendNewField(MemBanks.ToString(szDelimiter))
             End If
 
-            Return sdbTagTagInfo.ToString()
+            Return sdbTagInfo.ToString()
         End Function
         '         -------------------------------------------------------------------------
         Public Overrides Function ToString() As String
@@ -1651,43 +1651,43 @@ Public Class Gen2
             Return oTID
         End Operator
         '         -------------------------------------------------------------------------
-        Private Shared Function GetTIDCHex(ByVal oTIDInfo As TIDInfo) As String
+        Private Shared Function GetTIDHex(ByVal oTIDInfo As TIDInfo) As String
             '         -------------------------------------------------------------------------
-            GetTIDCHex = Nothing
+            GetTIDHex = Nothing
             If oTIDInfo IsNot Nothing Then
-                GetTIDCHex = oTIDInfo.TID
+                GetTIDHex = oTIDInfo.TID
             End If
         End Function
         '         -------------------------------------------------------------------------
         Public Shared Operator &(ByVal szText As String, ByVal oTIDInfo As TIDInfo) As String
             '         -------------------------------------------------------------------------
-            Return szText & GetTIDCHex(oTIDInfo)
+            Return szText & GetTIDHex(oTIDInfo)
         End Operator
         '         -------------------------------------------------------------------------
         Public Shared Operator &(ByVal oTIDInfo As TIDInfo, ByVal szText As String) As String
             '         -------------------------------------------------------------------------
-            Return GetTIDCHex(oTIDInfo) & szText
+            Return GetTIDHex(oTIDInfo) & szText
         End Operator
         '         -------------------------------------------------------------------------
         Public Shared Operator +(ByVal szText As String, ByVal oTIDInfo As TIDInfo) As String
             '         -------------------------------------------------------------------------
-            Return szText & GetTIDCHex(oTIDInfo)
+            Return szText & GetTIDHex(oTIDInfo)
         End Operator
         '         -------------------------------------------------------------------------
         Public Shared Operator +(ByVal oTIDInfo As TIDInfo, ByVal szText As String) As String
             '         -------------------------------------------------------------------------
-            Return GetTIDCHex(oTIDInfo) & szText
+            Return GetTIDHex(oTIDInfo) & szText
         End Operator
         '         -------------------------------------------------------------------------
         Public Sub New(ByVal bBankDatas As Byte())
             '         -------------------------------------------------------------------------
-            Dim iEpcWordLength As Integer
+            Dim iByteOffset As Integer
             '         -------------------------------------------------------------
             Dim iByteLength As Integer
             Dim iSNByteLength As Integer
             Dim bIsXTIDExtendedHeader As Boolean
-            Dim bIsSupportEPC As Boolean
-            Dim bIsSupportUMI As Boolean
+            Dim bHasUserMemory As Boolean
+            Dim bHasBlockWriteErase As Boolean
 
             ' Every field starts at its "not decoded" value (False, -1 or Nothing), so any early
             ' exit leaves a TIDInfo with IsValidTID False and no half-filled fields. TID still
@@ -1744,7 +1744,7 @@ Public Class Gen2
                         Dim oBlockEraseInfo As BlockWriteEraseInfo
                         Dim iUserMemoryWordSize As Integer
                         Dim iBlockPermaLockSize As Integer
-                        iEpcWordLength = 0
+                        iByteOffset = 0
                         iUserMemoryWordSize = -1
                         iBlockPermaLockSize = -1
                         iSNWordLength = -1
@@ -1785,12 +1785,11 @@ Public Class Gen2
                                 ' clear and bits 1 to 9 are all zero. Any other header leaves the
                                 ' TID invalid.
                                 If Not bIsXTIDExtendedHeader AndAlso (iXTIDHeader And &H3FE) = 0 Then
-                                    ' iEpcWordLength serves as a byte offset into bBankDatas. It
-                                    ' starts at 6, just past the 4 fixed bytes and the 2 header
-                                    ' bytes, and each segment read below moves it forward.
-                                    iEpcWordLength = TID_BYTE_LENGTH + XTID_HEADER_BYTE_LENGTH
-                                    bIsSupportEPC = (iXTIDHeader And CInt(2 ^ 10)) <> 0
-                                    bIsSupportUMI = (iXTIDHeader And CInt(2 ^ 11)) <> 0
+                                    ' iByteOffset starts at 6, just past the 4 fixed bytes and the
+                                    ' 2 header bytes, and each segment read below moves it forward.
+                                    iByteOffset = TID_BYTE_LENGTH + XTID_HEADER_BYTE_LENGTH
+                                    bHasUserMemory = (iXTIDHeader And CInt(2 ^ 10)) <> 0
+                                    bHasBlockWriteErase = (iXTIDHeader And CInt(2 ^ 11)) <> 0
                                     ' Bits 13 to 15 give a size code from 0 to 7; a code n above
                                     ' zero means n + 2 words. Code 1 gives 3 words (6 bytes,
                                     ' XTID_SERIAL_NUMBER_MIN_BYTE_LENGTH) and code 7 gives 9 words
@@ -1808,9 +1807,9 @@ Public Class Gen2
                                     End If
                                     ' The whole serial number must be present; a TID cut short
                                     ' here stays invalid.
-                                    If iByteLength >= iEpcWordLength + iSNByteLength Then
-                                        sSerialNumber = BitConverter.ToString(bBankDatas, iEpcWordLength, iSNByteLength).Replace("-", "")
-                                        iEpcWordLength = iEpcWordLength + iSNByteLength
+                                    If iByteLength >= iByteOffset + iSNByteLength Then
+                                        sSerialNumber = BitConverter.ToString(bBankDatas, iByteOffset, iSNByteLength).Replace("-", "")
+                                        iByteOffset = iByteOffset + iSNByteLength
                                         Me.IsValidTID = True
                                     End If
                                 End If
@@ -1820,13 +1819,13 @@ Public Class Gen2
                                 ' serial number, so it needs two more bytes.
                                 If (iXTIDHeader And CInt(2 ^ 12)) <> 0 Then
                                     Me.IsValidTID = False
-                                    If iByteLength >= iEpcWordLength + 2 Then
+                                    If iByteLength >= iByteOffset + 2 Then
                                         Dim iOptionalCommands As Integer
                                         ' Read big-endian and handed whole to
                                         ' OptionalCommandsSupportedInfo, which splits out the bit
                                         ' fields.
-                                        iOptionalCommands = CInt(bBankDatas(iEpcWordLength)) << 8 Or bBankDatas(iEpcWordLength + 1)
-                                        iEpcWordLength += 2
+                                        iOptionalCommands = CInt(bBankDatas(iByteOffset)) << 8 Or bBankDatas(iByteOffset + 1)
+                                        iByteOffset += 2
 
                                         oOptionalCommandsSupport = New OptionalCommandsSupportedInfo(iOptionalCommands)
                                         Me.IsValidTID = True
@@ -1837,28 +1836,28 @@ Public Class Gen2
                             If Me.IsValidTID Then
                                 ' Bit 11 adds an 8-byte block-write/block-erase segment after the
                                 ' optional-command word.
-                                If bIsSupportUMI Then
+                                If bHasBlockWriteErase Then
                                     Me.IsValidTID = False
-                                    If iByteLength >= iEpcWordLength + 8 Then
+                                    If iByteLength >= iByteOffset + 8 Then
                                         ' Refer Figure 9-22 format: MSB first
-                                        Dim iUMI As Integer
-                                        Dim buff As Byte()
+                                        Dim iBlockInfo As Integer
+                                        Dim bBlockDatas As Byte()
 
-                                        ReDim buff(7)
-                                        Array.Copy(bBankDatas, iEpcWordLength, buff, 0, 8)
+                                        ReDim bBlockDatas(7)
+                                        Array.Copy(bBankDatas, iByteOffset, bBlockDatas, 0, 8)
                                         Me.IsValidTID = True
-                                        iEpcWordLength += 8
+                                        iByteOffset += 8
 
                                         ' After Array.Reverse, bytes b0..b7 sit as b7..b0. On a
                                         ' little-endian host ToInt32 at offset 0 then yields
                                         ' b4..b7 read big-endian, and offset 4 yields b0..b3. The
                                         ' later 32-bit word therefore feeds the block-write info
                                         ' and the earlier word the block-erase info.
-                                        Array.Reverse(buff)
-                                        iUMI = BitConverter.ToInt32(buff, 0)
-                                        oBlockWriteInfo = New BlockWriteEraseInfo(iUMI)
-                                        iUMI = BitConverter.ToInt32(buff, 4)
-                                        oBlockEraseInfo = New BlockWriteEraseInfo(iUMI)
+                                        Array.Reverse(bBlockDatas)
+                                        iBlockInfo = BitConverter.ToInt32(bBlockDatas, 0)
+                                        oBlockWriteInfo = New BlockWriteEraseInfo(iBlockInfo)
+                                        iBlockInfo = BitConverter.ToInt32(bBlockDatas, 4)
+                                        oBlockEraseInfo = New BlockWriteEraseInfo(iBlockInfo)
                                     End If
                                 End If
                             End If
@@ -1866,17 +1865,17 @@ Public Class Gen2
                                 ' Bit 10 adds a final 2-byte word whose low byte is the
                                 ' user-memory size in words and whose high byte is the
                                 ' permalock block size in words.
-                                If bIsSupportEPC Then
+                                If bHasUserMemory Then
                                     Me.IsValidTID = False
-                                    If iByteLength >= iEpcWordLength + 2 Then
-                                        Dim iEPC As Integer
-                                        iEPC = CInt(bBankDatas(iEpcWordLength)) << 8 Or bBankDatas(iEpcWordLength + 1)
-                                        iEpcWordLength += 2
+                                    If iByteLength >= iByteOffset + 2 Then
+                                        Dim iUserMemory As Integer
+                                        iUserMemory = CInt(bBankDatas(iByteOffset)) << 8 Or bBankDatas(iByteOffset + 1)
+                                        iByteOffset += 2
 
                                         ' UserMemoryWordSize is in words; ToString shows it times
                                         ' 16 as bits, e.g. 32 words as 512 bits.
-                                        iUserMemoryWordSize = iEPC And &HFF
-                                        iBlockPermaLockSize = (iEPC >> 8) And &HFF
+                                        iUserMemoryWordSize = iUserMemory And &HFF
+                                        iBlockPermaLockSize = (iUserMemory >> 8) And &HFF
 
                                         Me.IsValidTID = True
                                     End If
