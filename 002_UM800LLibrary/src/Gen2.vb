@@ -1038,7 +1038,7 @@ Public Class Gen2
                 If Reserved IsNot Nothing AndAlso Reserved.IsValid Then
                     ' Words 0 and 1 hold the kill password. It counts as locked when any locked
                     ' segment contains either word.
-                    iFindIndex = FindDataInfo(Reserved.LockedList, 0, 2)
+                    iFindIndex = FindDataInfo(Reserved.LockedList, Gen2.KILL_PASSWORD_WORD_ADDRESS, Gen2.PASSWORD_WORD_LENGTH)
                 End If
                 Return (iFindIndex <> -1)
             End Get
@@ -1402,12 +1402,12 @@ Public Class Gen2
                         ' iXPCIndex is now a byte count (words times 2), and the EPC byte length
                         ' drops by it, e.g. 14 - 2 = 12.
                         iEPCLength = iEPCLength - iXPCIndex
-                        sXPC = BitConverter.ToString(bEPCs, 2, iXPCIndex).Replace("-", "")
+                        sXPC = BitConverter.ToString(bEPCs, PC_BYTE_LENGTH, iXPCIndex).Replace("-", "")
                     End If
                     sEPC = sPC
                     ' When nothing remains after PC and XPC, EPC is just the 4-character PC text.
-                    If 2 + iXPCIndex < bEPCs.Length AndAlso 2 + iXPCIndex + iEPCLength <= bEPCs.Length Then
-                        sEPC = sEPC & (BitConverter.ToString(bEPCs, 2 + iXPCIndex, iEPCLength).Replace("-", ""))
+                    If PC_BYTE_LENGTH + iXPCIndex < bEPCs.Length AndAlso PC_BYTE_LENGTH + iXPCIndex + iEPCLength <= bEPCs.Length Then
+                        sEPC = sEPC & (BitConverter.ToString(bEPCs, PC_BYTE_LENGTH + iXPCIndex, iEPCLength).Replace("-", ""))
                     End If
                 End If
             Catch ex As Exception
@@ -1715,7 +1715,7 @@ Public Class Gen2
             End If
             ' Fewer than 4 bytes cannot hold the class byte and the 24 bits after it. ClassID then
             ' keeps its default of 0 and the TID stays invalid.
-            If iByteLength >= 4 Then
+            If iByteLength >= TID_BYTE_LENGTH Then
                 ' Any byte is accepted here. Values other than E0 and E2 fall through the Select
                 ' below, so the TID stays invalid while ClassID still shows the byte that was
                 ' read.
@@ -2083,7 +2083,7 @@ Public Class Gen2
                 szDelimiter = Environment.NewLine
                 sdbReturn.Append("Max EPC Size: ")
                 ' Converts words to bits, e.g. 31 words show as 496 bits.
-                sdbReturn.Append((CInt(Me.MaxEPCWordSize) << 4).ToString())
+                sdbReturn.Append((Me.MaxEPCWordSize << 4).ToString())
                 sdbReturn.Append(" bits")
                 If Me.IsRecomSupport Then
                     sdbSupport.Append(", Recom")
@@ -2915,7 +2915,7 @@ Public Class Gen2
             ' 0 to 31 fit the 5-bit EPC length field. Anything larger becomes &HFF, the value of
             ' UNTRACEABLE_NEW_EPC_LENGTH_UNCHANGED.
             If bNewEPCWordLength > 31 Then
-                bNewEPCWordLength = &HFF
+                bNewEPCWordLength = UNTRACEABLE_NEW_EPC_LENGTH_UNCHANGED
             ElseIf bNewEPCWordLength < 0 Then
                 bNewEPCWordLength = 0
             End If
