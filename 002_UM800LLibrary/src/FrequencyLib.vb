@@ -441,7 +441,7 @@ Public Class FrequencyLib
 		Public Shared Sub SortFrequencyList_New_need_debug(ByVal oFrequencyList As List(Of Frequency), ByVal oSortComparer As IComparer(Of Frequency))
 
 			If oFrequencyList IsNot Nothing AndAlso oSortComparer IsNot Nothing Then
-				Dim i As Integer, oItem1 As Frequency, oItem2 As Frequency, iComapareResult As Integer
+				Dim i As Integer, oItem1 As Frequency, oItem2 As Frequency, iCompareResult As Integer
 				Dim iLow As Integer, iHigh As Integer, iMiddle As Integer
 
 				With oFrequencyList
@@ -451,13 +451,13 @@ Public Class FrequencyLib
 
 						Do
 							oItem1 = .Item(iMiddle)
-							iComapareResult = oSortComparer.Compare(oItem1, oItem2)
+							iCompareResult = oSortComparer.Compare(oItem1, oItem2)
 
-							If 0 > iComapareResult Then
+							If 0 > iCompareResult Then
 								iLow = (iMiddle) + (1)
 							Else
 
-								If 0 >= iComapareResult Then
+								If 0 >= iCompareResult Then
 									Exit Do
 								Else
 									iHigh = (iMiddle) - (1)
@@ -471,7 +471,7 @@ Public Class FrequencyLib
 							iMiddle = (iLow + iHigh) >> 1
 						Loop
 
-						If 0 <= iComapareResult Then
+						If 0 <= iCompareResult Then
 							.Remove(oItem2)
 							.Insert(iMiddle, oItem2)
 						End If
@@ -1054,18 +1054,18 @@ Public Class FrequencyLib
 				If oRangeList IsNot Nothing Then
 					oProfile.FrequencyRanges.AddRange(oRangeList)
 
-					Dim oUHFFrequencyList2 As FrequencyList = oProfile.ToFrequencyList()
+					Dim oProfileFrequencyList As FrequencyList = oProfile.ToFrequencyList()
 
-					If oUHFFrequencyList2 Is Nothing Then
+					If oProfileFrequencyList Is Nothing Then
 						oProfile = Nothing
-					ElseIf oUHFFrequencyList2.Count <> oFrequencyList.Count Then
+					ElseIf oProfileFrequencyList.Count <> oFrequencyList.Count Then
 						oProfile = Nothing
 					Else
 						Dim i As Integer
 
 						For i = 0 To ((oFrequencyList.Count) - (1))
 
-							If oFrequencyList.Item(i).KHz <> oUHFFrequencyList2.Item(i).KHz Then
+							If oFrequencyList.Item(i).KHz <> oProfileFrequencyList.Item(i).KHz Then
 								oProfile = Nothing
 							End If
 						Next i
@@ -1078,13 +1078,13 @@ Public Class FrequencyLib
 		End Function
 
 		Public Shared Function ToProfileID(ByVal bValue As Byte) As FrequencyProfileIDConstants
-			Dim i As FrequencyProfileIDConstants = FrequencyProfile.FrequencyProfileIDConstants.UserDefined
+			Dim bProfileID As FrequencyProfileIDConstants = FrequencyProfile.FrequencyProfileIDConstants.UserDefined
 
 			If System.Enum.IsDefined(GetType(FrequencyProfileIDConstants), bValue) Then
-				i = CType(bValue, FrequencyProfileIDConstants)
+				bProfileID = CType(bValue, FrequencyProfileIDConstants)
 			End If
 
-			Return i
+			Return bProfileID
 		End Function
 #End Region
 
@@ -1888,10 +1888,10 @@ Public Class FrequencyLib
 #End Region
 
 		Public Overridable Function GetMergeFrequencyRange() As FrequencyRange
-			Dim iD As Integer = 0, iE As Integer = 0, [iF] As Integer = 0
+			Dim iMaxEnd As Integer = 0, iMinStart As Integer = 0, iMinIncrement As Integer = 0
 
 			If (0) < (Count) Then
-				iD = 0 : iE = Integer.MaxValue : [iF] = Integer.MaxValue
+				iMaxEnd = 0 : iMinStart = Integer.MaxValue : iMinIncrement = Integer.MaxValue
 				Dim oRange As FrequencyRange
 
 				For Each oRange In Me
@@ -1908,17 +1908,17 @@ Public Class FrequencyLib
 								iBig = .End
 							End If
 
-							If [iF] > .Increment Then
-								[iF] = .Increment
+							If iMinIncrement > .Increment Then
+								iMinIncrement = .Increment
 							End If
 						End With
 
-						If iE > iSmall Then
-							iE = iSmall
+						If iMinStart > iSmall Then
+							iMinStart = iSmall
 						End If
 
-						If iD < iBig Then
-							iD = iBig
+						If iMaxEnd < iBig Then
+							iMaxEnd = iBig
 						End If
 
 					End If
@@ -1926,7 +1926,7 @@ Public Class FrequencyLib
 
 			End If
 
-			Return (New FrequencyRange(iE, iD, [iF]))
+			Return (New FrequencyRange(iMinStart, iMaxEnd, iMinIncrement))
 		End Function
 
 	End Class
