@@ -623,7 +623,7 @@ Public Class FrequencyLib
 		End Sub
 
 		Public Sub New()
-			MyClass.New(&HFEUS, 1, 4000, 0, -40)
+			MyClass.New(FrequencyProfileIDConstants.UserDefined, 1, 4000, 0, -40)
 		End Sub
 
 		Protected Sub New(ByVal bProfileID As FrequencyProfileIDConstants)
