@@ -7,24 +7,23 @@ Public Class BytesData
     ''' and 4. Returns Nothing for a null buffer, a non-positive length or a buffer too short.
     ''' </summary>
     Shared Function GetBytesData(bIsBitEndian As Boolean, bBytes As Byte(), iByteOffset As Integer, iBitLength As Integer) As BytesData
-        Dim oTag As BytesData = Nothing
+        Dim oBytesData As BytesData = Nothing
         If bBytes IsNot Nothing AndAlso 0 < iBitLength Then
             Dim iDataByteLength = (iBitLength + 7) >> 3
             If bBytes.Length >= iByteOffset + iDataByteLength Then
                 Dim bDatas = New Byte(0 To iDataByteLength - 1) {}
                 Array.Copy(bBytes, iByteOffset, bDatas, 0, iDataByteLength)
-                oTag = New BytesData(bIsBitEndian, bDatas, iBitLength)
+                oBytesData = New BytesData(bIsBitEndian, bDatas, iBitLength)
             End If
         End If
-        Return oTag
+        Return oBytesData
     End Function
     Shared Function GetBytesData(bIsBitEndian As Boolean, bBytes As Byte()) As BytesData
-        Dim oTag As BytesData = Nothing
+        Dim oBytesData As BytesData = Nothing
         If bBytes IsNot Nothing Then
-            Dim iBytes = bBytes.Length
-            oTag = GetBytesData(bIsBitEndian, bBytes, 0, iBytes << 3)
+            oBytesData = GetBytesData(bIsBitEndian, bBytes, 0, bBytes.Length << 3)
         End If
-        Return oTag
+        Return oBytesData
     End Function
     ''' <summary>
     ''' Bit length is clamped to what the bytes can hold: 30 bits over 3 bytes becomes 24.
