@@ -39,8 +39,6 @@ Partial Public Class ParameterData : Implements IEnumerable(Of Byte)
 
     Public Sub New(ByVal iMaximum As Integer, ByVal ParamArray bParameterDatas() As Byte)
 
-        Dim iDataPreAllocateLength As Integer = DATAS_PRE_ALLOCATE_LENGTH
-
         If (0 > iMaximum) Then iMaximum = 0
         Me.Maximum = iMaximum
         m_iLength = 0
