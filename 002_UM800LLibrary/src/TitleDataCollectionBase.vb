@@ -45,10 +45,10 @@ Partial Public Class TitleDataBindingList
                 ' The serializer is built for DataCollectionType, so this instance must be of
                 ' that type, as TitleDataStringCollection is; otherwise Serialize throws and
                 ' False is returned.
-                Dim s As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
+                Dim oSerializer As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
                 ' An existing file at the path is overwritten.
-                Using write As New System.IO.StreamWriter(szFilePath)
-                    s.Serialize(write, Me)
+                Using oWriter As New System.IO.StreamWriter(szFilePath)
+                    oSerializer.Serialize(oWriter, Me)
                 End Using
                 ' True only once the whole file was written; any failure of path, access or
                 ' serializer gives False.
@@ -78,9 +78,9 @@ Partial Public Class TitleDataBindingList
         Public Shared Function LoadFromXml(ByVal szFilePath As String, ByVal bIsCreateEmptyOnFail As Boolean) As DataCollectionType
             LoadFromXml = Nothing
             Try
-                Dim s As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
-                Using read As New System.IO.StreamReader(szFilePath)
-                    LoadFromXml = CType(s.Deserialize(read), DataCollectionType)
+                Dim oSerializer As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
+                Using oReader As New System.IO.StreamReader(szFilePath)
+                    LoadFromXml = CType(oSerializer.Deserialize(oReader), DataCollectionType)
                 End Using
             Catch ex As Exception
                 LoadFromXml = Nothing
@@ -104,12 +104,12 @@ Partial Public Class TitleDataBindingList
         ''' <remarks></remarks>
         Public Function ToXmlString() As String
             Try
-                Dim s As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
-                Using write As New System.IO.MemoryStream()
-                    s.Serialize(write, Me)
+                Dim oSerializer As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
+                Using oStream As New System.IO.MemoryStream()
+                    oSerializer.Serialize(oStream, Me)
                     ' The stream bytes are decoded as UTF-8 so that FromXmlString, which
                     ' encodes with UTF-8, can read the text back.
-                    ToXmlString = System.Text.Encoding.UTF8.GetString(write.ToArray)
+                    ToXmlString = System.Text.Encoding.UTF8.GetString(oStream.ToArray)
                 End Using
             Catch ex As Exception
                 ' Nothing is returned for any serialization failure.
@@ -137,11 +137,11 @@ Partial Public Class TitleDataBindingList
         Public Shared Function FromXmlString(ByVal szXMLText As String, ByVal bIsCreateEmptyOnFail As Boolean) As DataCollectionType
             FromXmlString = Nothing
             Try
-                Dim s As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
+                Dim oSerializer As XmlSerializer = New XmlSerializer(GetType(DataCollectionType))
                 ' A Nothing string makes GetBytes throw inside the Try, so it is handled like
                 ' malformed XML.
-                Using read As New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(szXMLText))
-                    FromXmlString = CType(s.Deserialize(read), DataCollectionType)
+                Using oStream As New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(szXMLText))
+                    FromXmlString = CType(oSerializer.Deserialize(oStream), DataCollectionType)
                 End Using
             Catch ex As Exception
                 FromXmlString = Nothing
@@ -429,11 +429,11 @@ Partial Public Class TitleDataBindingList
                     End If
                 End If
             End Get
-            Set(ByVal szNewTitile As String)
+            Set(ByVal szNewTitle As String)
                 If oList IsNot Nothing Then
                     Dim oCollectionItem As DataItemType = TitleDataCollectionBase(Of DataItemType, DataCollectionType).ItemTryCast(oList.SelectedValue)
                     If oCollectionItem IsNot Nothing Then
-                        oCollectionItem.Title = szNewTitile
+                        oCollectionItem.Title = szNewTitle
                     End If
                 End If
             End Set
