@@ -64,7 +64,7 @@ Partial Public Class TitleDataBindingList
         ''' This runs on SelectedValueChanged; both flags are checked so that a text update and
         ''' an index update never run inside each other.
         ''' </summary>
-        Private Sub m_oList_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_oList.SelectedValueChanged
+        Private Sub m_oList_SelectedValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_oList.SelectedValueChanged
             ' Prevent index updating recursion.
             If m_bIsIndexUpdating OrElse m_bIsTextUpdating Then Exit Sub
             ' Index change updating start.
