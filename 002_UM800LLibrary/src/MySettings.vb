@@ -61,8 +61,8 @@ Public Class MySettings
                 Try
                     ' Convert.ChangeType uses the current culture. "True" becomes a Boolean and
                     ' "3" an Int32, but a decimal saved under another culture may fail to parse.
-                    Dim o As Object = Convert.ChangeType(szValue, oProperty.PropertyType)
-                    oProperty.SetValue(oControl, o, Nothing)
+                    Dim oValue As Object = Convert.ChangeType(szValue, oProperty.PropertyType)
+                    oProperty.SetValue(oControl, oValue, Nothing)
                 Catch ex As Exception
 
                 End Try
