@@ -1752,20 +1752,20 @@ Public Class FrequencyLib
 #Region "Convertor"
 
 		Public Function ToFrequencyList() As FrequencyList
-			Dim oList As New FrequencyList, i As Integer = Start, iIncrement As Integer = Increment
+			Dim oList As New FrequencyList, iLastKHz As Integer = Start, iIncrement As Integer = Increment
 
 			If 0 = iIncrement Then
 				oList.Add(New Frequency(Start))
 			Else
-				Dim j As Integer
+				Dim iKHz As Integer
 
-				For j = Start To Me.End Step iIncrement
-					oList.Add(New Frequency(j))
-					i = j
-				Next j
+				For iKHz = Start To Me.End Step iIncrement
+					oList.Add(New Frequency(iKHz))
+					iLastKHz = iKHz
+				Next iKHz
 			End If
 
-			If i <> Me.End Then
+			If iLastKHz <> Me.End Then
 				oList.Add(New Frequency(Me.End))
 			End If
 
