@@ -1358,18 +1358,18 @@ Public Class Gen2
                     End If
                 End If
                 If bIsValidEPC Then
-                    Dim bPC_HI As Integer
+                    Dim iPC As Integer
                     Dim iXPCIndex As Integer
                     Dim sPC As String
 
-                    bPC_HI = bEPCs(0)
+                    iPC = bEPCs(0)
                     iXPCIndex = 0
                     ' Bit 2 of the first PC byte is UMI, bit 1 announces an XPC word, and bit 0 is
                     ' tested further down.
-                    If (bPC_HI And &H4) <> 0 Then
+                    If (iPC And &H4) <> 0 Then
                         bUmi = True
                     End If
-                    If (bPC_HI And &H2) <> 0 Then
+                    If (iPC And &H2) <> 0 Then
                         iXPCIndex += 1
                         ' Bit 7 of the first XPC byte announces a second XPC word, so up to 2 XPC
                         ' words are taken off the front of the EPC.
@@ -1383,7 +1383,7 @@ Public Class Gen2
                     End If
                     ' Bit 0 is the toggle: when it is clear the tag is flagged as GS1 and AFI
                     ' stays 0. When it is set, the second PC byte is taken as the AFI.
-                    If (bPC_HI And &H1) = 0 Then
+                    If (iPC And &H1) = 0 Then
                         bIsGS1EPCglobalApplication = True
                     Else
                         iAFI = bEPCs(1)
@@ -1393,10 +1393,10 @@ Public Class Gen2
                     ' 7) = 0x32, so the PC text is "3200". The low 3 flag bits are carried over
                     ' unchanged.
                     iEPCWordSize -= iXPCIndex
-                    bPC_HI = ((iEPCWordSize << 3) Or (bPC_HI And &H7)) And &HFF
-                    ' bPC_HI is an Integer, so shifting by 8 keeps all 16 bits of the PC.
-                    bPC_HI = bPC_HI << 8 Or bEPCs(1)
-                    sPC = bPC_HI.ToString("X").PadLeft(4, "0"c)
+                    iPC = ((iEPCWordSize << 3) Or (iPC And &H7)) And &HFF
+                    ' iPC is an Integer, so shifting by 8 keeps all 16 bits of the PC.
+                    iPC = iPC << 8 Or bEPCs(1)
+                    sPC = iPC.ToString("X").PadLeft(4, "0"c)
                     If iXPCIndex > 0 Then
                         iXPCIndex = iXPCIndex << 1
                         ' iXPCIndex is now a byte count (words times 2), and the EPC byte length
