@@ -651,8 +651,7 @@ Public Class Gen2
         '         -------------------------------------------------------------------------
         Public Shadows Function ToHexString() As String
             ' The whole buffer, with '?' for words not read and '*' for locked words.
-            ToHexString = ToHexString(0, -1, "?"c, "*"c)
-            Return ToHexString
+            Return ToHexString(0, -1, "?"c, "*"c)
         End Function
 
         '         -------------------------------------------------------------------------
