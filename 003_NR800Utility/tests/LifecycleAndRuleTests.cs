@@ -1,6 +1,6 @@
-// The rest of issues 6 and 8 with MainFormTests' helpers: the program's start, disconnecting and
-// closing, a reader that goes away, the chooser following ports, LanguageForm's static calls, the
-// rules the jobs rest on, and INIFile.
+// With MainFormTests' helpers: the program's start, disconnecting and closing, a reader that goes
+// away, the chooser following ports, LanguageForm's static calls, the rules the jobs rest on, and
+// INIFile.
 using System;
 using System.Collections.Generic;
 using System.IO;
