@@ -211,15 +211,15 @@ namespace NR800Utility
 
         #region [Initialization.]
         
-        private void InitProfileList(string userDefinedFrequceStart="", string userDefinedFrequceEnd="")
+        private void InitProfileList(string userDefinedFrequencyStart="", string userDefinedFrequencyEnd="")
         {
             // The user-defined entry is added only when both the start and end bounds are given.
-            bool isVaildUserDefinedFrequence = userDefinedFrequceStart!="" && userDefinedFrequceEnd!="";
+            bool isValidUserDefinedFrequency = userDefinedFrequencyStart!="" && userDefinedFrequencyEnd!="";
 
             string userDefinedString="User Defined";
 
-            if (isVaildUserDefinedFrequence)
-                userDefinedString += (" (" + userDefinedFrequceStart + " ~ " + userDefinedFrequceEnd + ")");
+            if (isValidUserDefinedFrequency)
+                userDefinedString += (" (" + userDefinedFrequencyStart + " ~ " + userDefinedFrequencyEnd + ")");
 
             var ProfileDictionary = new Dictionary<UHFFrequencyList.FrequencyProfileIDConstants, string> 
             { 
@@ -240,7 +240,7 @@ namespace NR800Utility
                 
             };
 
-            if (isVaildUserDefinedFrequence)
+            if (isValidUserDefinedFrequency)
                 ProfileDictionary.Add(UHFFrequencyList.FrequencyProfileIDConstants.UserDefinedBand, userDefinedString);
 
             // Rebinding the DataSource and setting SelectedValue raise SelectedValueChanged. The
@@ -337,7 +337,7 @@ namespace NR800Utility
             // Visibility is re-evaluated here because it depends on the port state.
             uxRestore.Visible = HasRestoreFeature();
 
-            ShowConnectRemineder(!state);
+            ShowConnectReminder(!state);
         }
 
         private void EnableUpdatingButton(bool enabled)
@@ -367,7 +367,7 @@ namespace NR800Utility
             return IsSucceeded;
         }
 
-        private void ShowConnectRemineder(bool visible)
+        private void ShowConnectReminder(bool visible)
         {
             lblAlert.BackColor = Color.SteelBlue;
             lblAlert.Visible = visible;
