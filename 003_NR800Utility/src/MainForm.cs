@@ -406,19 +406,19 @@ namespace NR800Utility
             if (_um800l.PortOpen) return true;
             //List available port(s)
             bool state;
-            string commp = SelectConnectionTarget();
-            if (commp == "")
+            string commPort = SelectConnectionTarget();
+            if (commPort == "")
             {
                 WriteMessage("Missing COM ports.");
                 return false;
             }
             else
             {
-                state = _um800l.Connect(commp, "AUTO");
+                state = _um800l.Connect(commPort, "AUTO");
                 if (state)
                 {
                      //Open port Result
-                    _isHid = commp.IndexOf("HID") >= 0;
+                    _isHid = commPort.IndexOf("HID") >= 0;
                     uxConnect.Text = MultiLang.LookUp("U0007", "Disconnect");
                     // The result of entering command mode is not checked here.
                     GotoCommandMode();
@@ -426,7 +426,7 @@ namespace NR800Utility
                 }
                 else
                 {
-                    WriteMessage(String.Format("Fail to connect to [{0}]: {1}", commp, _um800l.LastErrorCode));
+                    WriteMessage(String.Format("Fail to connect to [{0}]: {1}", commPort, _um800l.LastErrorCode));
                 }
                 return state;
             }            
@@ -537,11 +537,11 @@ namespace NR800Utility
             // another item it would select the first one.
             uxTagEventType.SelectedIndex = 0;
             uxTagEventType.SelectedValue = _deviceSettings.TagEventType;
-            Int32 vvv =  _deviceDS.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
+            Int32 tidSeparator =  _deviceDS.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
             // A separator byte of 0xFF means the TID delimiter is disabled.
-            uxEnableTidDelimiter.Checked = vvv !=  0xFF;
-            uxTidDelimiter.Text = uxEnableTidDelimiter.Checked ? GetTidDelimiter((byte)vvv) : "";
-            _asciiTidDelimiter =uxEnableTidDelimiter.Checked ? (byte)vvv : (byte)0xFF;
+            uxEnableTidDelimiter.Checked = tidSeparator !=  0xFF;
+            uxTidDelimiter.Text = uxEnableTidDelimiter.Checked ? GetTidDelimiter((byte)tidSeparator) : "";
+            _asciiTidDelimiter =uxEnableTidDelimiter.Checked ? (byte)tidSeparator : (byte)0xFF;
 
             bool IsSelectUserDefined = true;
 
@@ -885,7 +885,7 @@ namespace NR800Utility
         {
             string iniFile = Application.StartupPath + "\\" + "NR800.ini";
             string msg = "";
-            string verStr = "";
+            string regHex = "";
             INIFile iniObj = null;
             bool isOK = true;
 
@@ -903,9 +903,9 @@ namespace NR800Utility
                 {
                     // The register block is looked up under DEVICE_NAME first, then under
                     // DEVICE_SEC_NAME for files saved with the older section name.
-                    isOK = iniObj.GetKeyValue("Registers", ref verStr, (string)null, DEVICE_NAME);
+                    isOK = iniObj.GetKeyValue("Registers", ref regHex, null, DEVICE_NAME);
                     if (!isOK)
-                        isOK = iniObj.GetKeyValue("Registers", ref verStr, (string)null, DEVICE_SEC_NAME); 
+                        isOK = iniObj.GetKeyValue("Registers", ref regHex, null, DEVICE_SEC_NAME); 
                     if (!isOK)
                         msg = "Not a valid configuration file.";
                 }
@@ -913,7 +913,7 @@ namespace NR800Utility
                 {
                     // Loads the saved hex register image into the data source before the whole
                     // image is written to the device.
-                    _deviceDS.RegisterBufferHex = verStr;
+                    _deviceDS.RegisterBufferHex = regHex;
                     isOK = WriteToEEPROM();
                     if (!isOK)
                         msg = "Fail to restore settings.";
