@@ -363,8 +363,7 @@ namespace NR800Utility
 
         private bool GotoAutoMode()
         {
-            bool IsSucceeded = _um800l.SetActiveMode(UM800L.ActiveMode.Auto);
-            return IsSucceeded;
+            return _um800l.SetActiveMode(UM800L.ActiveMode.Auto);
         }
 
         private void ShowConnectReminder(bool visible)
@@ -526,11 +525,11 @@ namespace NR800Utility
             // Assigning Value raises OnValueChanged. The matching lock bit keeps that load from
             // counting as a user edit.
             LockUpdateButtonState(ELockUpdateButtonState.PrefixLocked);
-            uxPrefix.Value = (byte[])_deviceDS.get_RegisterBytes(UM800LDeviceSettings.PrefixOffset, UM800LDeviceSettings.PrefixLength);
+            uxPrefix.Value = _deviceDS.get_RegisterBytes(UM800LDeviceSettings.PrefixOffset, UM800LDeviceSettings.PrefixLength);
             UnlockUpdateButtonState(ELockUpdateButtonState.PrefixLocked);
 
             LockUpdateButtonState(ELockUpdateButtonState.SuffixLocked);
-            uxSuffix.Value = (byte[])_deviceDS.get_RegisterBytes(UM800LDeviceSettings.SuffixOffset, UM800LDeviceSettings.SuffixLength);
+            uxSuffix.Value = _deviceDS.get_RegisterBytes(UM800LDeviceSettings.SuffixOffset, UM800LDeviceSettings.SuffixLength);
             UnlockUpdateButtonState(ELockUpdateButtonState.SuffixLocked);
             
             // From the first item, Mono clears the selection for a value no item holds; from
@@ -547,11 +546,11 @@ namespace NR800Utility
 
             if (Enum.IsDefined(typeof(UHFFrequencyList.FrequencyProfileIDConstants), (byte)_deviceSettings.FrequencyProfileID))
             {
-                uxProfile.SelectedValue = (UHFFrequencyList.FrequencyProfileIDConstants)(byte)_deviceSettings.FrequencyProfileID;
+                uxProfile.SelectedValue = (UHFFrequencyList.FrequencyProfileIDConstants)_deviceSettings.FrequencyProfileID;
                 // If the ID is defined in the enum but has no entry in the dictionary
                 // (UserDefinedBand before it is added), no item holds it and the user-defined
                 // path is taken. (Mono then selects the first item instead of none.)
-                IsSelectUserDefined = !Equals(uxProfile.SelectedValue, (UHFFrequencyList.FrequencyProfileIDConstants)(byte)_deviceSettings.FrequencyProfileID);
+                IsSelectUserDefined = !Equals(uxProfile.SelectedValue, (UHFFrequencyList.FrequencyProfileIDConstants)_deviceSettings.FrequencyProfileID);
             }
 
             if (IsSelectUserDefined)
@@ -587,7 +586,7 @@ namespace NR800Utility
             tmpValue = (byte)_deviceSettings.RepeatInterval;
             uxRepeatInterval.Value = tmpValue == 0xFF ? Default.RepeatIntervalConstant : tmpValue;
 
-            tmpValue = (byte)_deviceDS.get_RegisterByte(UM800LDeviceSettings.TagEventIntervalOffset);
+            tmpValue = _deviceDS.get_RegisterByte(UM800LDeviceSettings.TagEventIntervalOffset);
             // The register holds the tag interval in 10 ms units, and 0xFF means unset. A register
             // value of 25 shows as 250 ms, and 254 shows as 2540 ms, the control's Maximum.
             uxTagEventInterval.Value = (tmpValue == 0xFF ? Default.TagEventIntervalConstant : tmpValue) * 10;
@@ -615,7 +614,7 @@ namespace NR800Utility
             if (uxEnableTidDelimiter.Checked )
                 _deviceDS.set_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset, _asciiTidDelimiter);
             else
-                _deviceDS.set_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset, (byte)0xFF); 
+                _deviceDS.set_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset, 0xFF); 
 
             // The profile is written only when uxProfile has been enabled with the Ctrl+Alt+D
             // hotkey. The frequency list is rebuilt only when the profile ID actually changes.
@@ -625,7 +624,7 @@ namespace NR800Utility
                 if (tmpProfileValue != _deviceSettings.FrequencyProfileID)
                 {
                     _deviceSettings.FrequencyProfileID = tmpProfileValue;
-                    _deviceSettings.FrequencyList = ProfileMan.TryToGetFrequencyList((UHFFrequencyList.FrequencyProfileIDConstants)(byte)tmpProfileValue, _profileMan);
+                    _deviceSettings.FrequencyList = ProfileMan.TryToGetFrequencyList((UHFFrequencyList.FrequencyProfileIDConstants)tmpProfileValue, _profileMan);
                 }
             }
 
@@ -647,8 +646,8 @@ namespace NR800Utility
 
             // Both values are limited to 0..254 by the controls' Maximum, so the byte cast keeps
             // them whole.
-            _deviceSettings.TimeToRemove = (int)(byte)uxTimeToRemove.Value;
-            _deviceSettings.RepeatInterval = (int)(byte)uxRepeatInterval.Value;
+            _deviceSettings.TimeToRemove = (byte)uxTimeToRemove.Value;
+            _deviceSettings.RepeatInterval = (byte)uxRepeatInterval.Value;
             // Dividing by 10 turns milliseconds back into register units. The Maximum of 2540
             // gives at most 254, so a written value never reaches the 0xFF "unset" marker.
             _deviceDS.set_RegisterByte(UM800LDeviceSettings.TagEventIntervalOffset, (byte)(uxTagEventInterval.Value / 10));
