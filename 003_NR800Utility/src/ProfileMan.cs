@@ -47,7 +47,7 @@ namespace NR800Utility
         /// Step between the first two items in list order, e.g. 840.25 then 840.75 gives 0.5, and
         /// the reverse order gives -0.5. Fewer than two items gives 0.
         /// </summary>
-        public double FreqencyIncreasement
+        public double FrequencyIncrement
         {
             get
             {
@@ -103,12 +103,12 @@ namespace NR800Utility
             // list throws at ProfileID.
             _frequencyList = frequencyList;
             _frequencyList = CreateNewList(ProfileID, ListeningTime, MaxAllocationTime, IdleTime,
-                  StartFrequencyMHz, EndFrequencyMHz, FreqencyIncreasement, RSSIThreshHold);
+                  StartFrequencyMHz, EndFrequencyMHz, FrequencyIncrement, RSSIThreshHold);
         }
 
         private static UHFFrequencyList CreateNewList(UHFFrequencyList.FrequencyProfileIDConstants profileID,
             int listeningTime, int maxAllocationTime, int idleTime, double startFrequencyMHz,
-            double endFrequencyMHz, double freqencyIncreasement, int rSSIThreshHold)
+            double endFrequencyMHz, double frequencyIncrement, int rSSIThreshHold)
         {
             UHFFrequencyList frequencyList;
             // Only USER_DEFINED uses the parameters. Built-in profiles ignore them.
@@ -117,7 +117,7 @@ namespace NR800Utility
                 frequencyList = UHFFrequencyList.createFrequencyList(
                     profileID, listeningTime, maxAllocationTime,
                     idleTime, startFrequencyMHz, endFrequencyMHz,
-                    freqencyIncreasement, rSSIThreshHold );
+                    frequencyIncrement, rSSIThreshHold );
             }
             else
             {    // built-in
