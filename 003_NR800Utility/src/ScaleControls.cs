@@ -37,9 +37,9 @@ namespace NR800Utility
 
         private static void SetControlSize(Control ctrl, int ratio)
         {
-            TabControl pg = ctrl as TabControl;
-            if (pg != null)
-                pg.ItemSize = new Size(pg.ItemSize.Width * ratio / 100, pg.ItemSize.Height * ratio / 100);
+            TabControl tabControl = ctrl as TabControl;
+            if (tabControl != null)
+                tabControl.ItemSize = new Size(tabControl.ItemSize.Width * ratio / 100, tabControl.ItemSize.Height * ratio / 100);
 
             foreach (Control child in ctrl.Controls)
             {
