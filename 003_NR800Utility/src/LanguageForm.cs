@@ -48,10 +48,10 @@ namespace NR800Utility
         /// Returns false without touching the device when no layout is selected. The table always
         /// uses the JIS106 extended type.
         /// </summary>
-        public static bool SetLanguage(UM800LLibrary.UM800L um800l, ComboBox sender)
+        public static bool SetLanguage(UM800LLibrary.UM800L um800l, ComboBox languageBox)
         {
             bool retval = false;
-            IntPtr languageID = KeyCodes.GetLayoutFromLanguageBox(sender);
+            IntPtr languageID = KeyCodes.GetLayoutFromLanguageBox(languageBox);
             if (languageID != IntPtr.Zero)
             {
                 KeyboardLib.KeyCodes.KBCodeTypeConstants extendID = KeyCodes.KBCodeTypeConstants.TYPE_JIS106;
