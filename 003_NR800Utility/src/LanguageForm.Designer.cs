@@ -29,7 +29,7 @@ namespace NR800Utility
         //It can be modified using the Windows Form Designer.  
         //Do not modify it using the code editor.
         public System.Windows.Forms.TextBox txtView;
-        public System.Windows.Forms.Label _Label1_0;
+        public System.Windows.Forms.Label lblLanguage;
         internal System.Windows.Forms.Panel Panel1;
         public System.Windows.Forms.ComboBox cboLanguages;
         internal System.Windows.Forms.Button btnGet;
@@ -39,7 +39,7 @@ namespace NR800Utility
         private void InitializeComponent()
         {
             this.txtView = new System.Windows.Forms.TextBox();
-            this._Label1_0 = new System.Windows.Forms.Label();
+            this.lblLanguage = new System.Windows.Forms.Label();
             this.Panel1 = new System.Windows.Forms.Panel();
             this.cboLanguages = new System.Windows.Forms.ComboBox();
             this.btnGet = new System.Windows.Forms.Button();
@@ -67,19 +67,19 @@ namespace NR800Utility
             this.txtView.TabIndex = 33;
             this.txtView.WordWrap = false;
             //
-            // _Label1_0
+            // lblLanguage
             //
-            this._Label1_0.BackColor = System.Drawing.SystemColors.Control;
-            this._Label1_0.Cursor = System.Windows.Forms.Cursors.Default;
-            this._Label1_0.Dock = System.Windows.Forms.DockStyle.Left;
-            this._Label1_0.ForeColor = System.Drawing.SystemColors.ControlText;
-            this._Label1_0.Location = new System.Drawing.Point(0, 0);
-            this._Label1_0.Name = "_Label1_0";
-            this._Label1_0.RightToLeft = System.Windows.Forms.RightToLeft.No;
-            this._Label1_0.Size = new System.Drawing.Size(93, 28);
-            this._Label1_0.TabIndex = 29;
-            this._Label1_0.Text = "Language";
-            this._Label1_0.TextAlign = System.Drawing.ContentAlignment.MiddleRight;
+            this.lblLanguage.BackColor = System.Drawing.SystemColors.Control;
+            this.lblLanguage.Cursor = System.Windows.Forms.Cursors.Default;
+            this.lblLanguage.Dock = System.Windows.Forms.DockStyle.Left;
+            this.lblLanguage.ForeColor = System.Drawing.SystemColors.ControlText;
+            this.lblLanguage.Location = new System.Drawing.Point(0, 0);
+            this.lblLanguage.Name = "lblLanguage";
+            this.lblLanguage.RightToLeft = System.Windows.Forms.RightToLeft.No;
+            this.lblLanguage.Size = new System.Drawing.Size(93, 28);
+            this.lblLanguage.TabIndex = 29;
+            this.lblLanguage.Text = "Language";
+            this.lblLanguage.TextAlign = System.Drawing.ContentAlignment.MiddleRight;
             //
             // Panel1
             //
@@ -87,7 +87,7 @@ namespace NR800Utility
             this.Panel1.Controls.Add(this.btnGet);
             this.Panel1.Controls.Add(this.btnSet);
             this.Panel1.Controls.Add(this.btnCancel);
-            this.Panel1.Controls.Add(this._Label1_0);
+            this.Panel1.Controls.Add(this.lblLanguage);
             this.Panel1.Dock = System.Windows.Forms.DockStyle.Bottom;
             this.Panel1.Location = new System.Drawing.Point(0, 333);
             this.Panel1.Name = "Panel1";
