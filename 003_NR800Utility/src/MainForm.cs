@@ -536,11 +536,11 @@ namespace NR800Utility
             // another item it would select the first one.
             uxTagEventType.SelectedIndex = 0;
             uxTagEventType.SelectedValue = _deviceSettings.TagEventType;
-            Int32 tidSeparator =  _deviceDS.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
+            byte tidSeparator =  _deviceDS.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
             // A separator byte of 0xFF means the TID delimiter is disabled.
             uxEnableTidDelimiter.Checked = tidSeparator !=  0xFF;
-            uxTidDelimiter.Text = uxEnableTidDelimiter.Checked ? GetTidDelimiter((byte)tidSeparator) : "";
-            _asciiTidDelimiter =uxEnableTidDelimiter.Checked ? (byte)tidSeparator : (byte)0xFF;
+            uxTidDelimiter.Text = uxEnableTidDelimiter.Checked ? GetTidDelimiter(tidSeparator) : "";
+            _asciiTidDelimiter =uxEnableTidDelimiter.Checked ? tidSeparator : (byte)0xFF;
 
             bool IsSelectUserDefined = true;
 
