@@ -211,15 +211,15 @@ namespace NR800Utility
 
         #region [Initialization.]
         
-        private void InitProfileList(string userDefinedFrequceStart="", string userDefinedFrequceEnd="")
+        private void InitProfileList(string userDefinedFrequencyStart="", string userDefinedFrequencyEnd="")
         {
             // The user-defined entry is added only when both the start and end bounds are given.
-            bool isVaildUserDefinedFrequence = userDefinedFrequceStart!="" && userDefinedFrequceEnd!="";
+            bool isValidUserDefinedFrequency = userDefinedFrequencyStart!="" && userDefinedFrequencyEnd!="";
 
             string userDefinedString="User Defined";
 
-            if (isVaildUserDefinedFrequence)
-                userDefinedString += (" (" + userDefinedFrequceStart + " ~ " + userDefinedFrequceEnd + ")");
+            if (isValidUserDefinedFrequency)
+                userDefinedString += (" (" + userDefinedFrequencyStart + " ~ " + userDefinedFrequencyEnd + ")");
 
             var ProfileDictionary = new Dictionary<UHFFrequencyList.FrequencyProfileIDConstants, string> 
             { 
@@ -240,7 +240,7 @@ namespace NR800Utility
                 
             };
 
-            if (isVaildUserDefinedFrequence)
+            if (isValidUserDefinedFrequency)
                 ProfileDictionary.Add(UHFFrequencyList.FrequencyProfileIDConstants.UserDefinedBand, userDefinedString);
 
             // Rebinding the DataSource and setting SelectedValue raise SelectedValueChanged. The
@@ -337,7 +337,7 @@ namespace NR800Utility
             // Visibility is re-evaluated here because it depends on the port state.
             uxRestore.Visible = HasRestoreFeature();
 
-            ShowConnectRemineder(!state);
+            ShowConnectReminder(!state);
         }
 
         private void EnableUpdatingButton(bool enabled)
@@ -363,11 +363,10 @@ namespace NR800Utility
 
         private bool GotoAutoMode()
         {
-            bool IsSucceeded = _um800l.SetActiveMode(UM800L.ActiveMode.Auto);
-            return IsSucceeded;
+            return _um800l.SetActiveMode(UM800L.ActiveMode.Auto);
         }
 
-        private void ShowConnectRemineder(bool visible)
+        private void ShowConnectReminder(bool visible)
         {
             lblAlert.BackColor = Color.SteelBlue;
             lblAlert.Visible = visible;
@@ -406,19 +405,19 @@ namespace NR800Utility
             if (_um800l.PortOpen) return true;
             //List available port(s)
             bool state;
-            string commp = SelectConnectionTarget();
-            if (commp == "")
+            string commPort = SelectConnectionTarget();
+            if (commPort == "")
             {
                 WriteMessage("Missing COM ports.");
                 return false;
             }
             else
             {
-                state = _um800l.Connect(commp, "AUTO");
+                state = _um800l.Connect(commPort, "AUTO");
                 if (state)
                 {
                      //Open port Result
-                    _isHid = commp.IndexOf("HID") >= 0;
+                    _isHid = commPort.IndexOf("HID") >= 0;
                     uxConnect.Text = MultiLang.LookUp("U0007", "Disconnect");
                     // The result of entering command mode is not checked here.
                     GotoCommandMode();
@@ -426,7 +425,7 @@ namespace NR800Utility
                 }
                 else
                 {
-                    WriteMessage(String.Format("Fail to connect to [{0}]: {1}", commp, _um800l.LastErrorCode));
+                    WriteMessage(String.Format("Fail to connect to [{0}]: {1}", commPort, _um800l.LastErrorCode));
                 }
                 return state;
             }            
@@ -526,32 +525,32 @@ namespace NR800Utility
             // Assigning Value raises OnValueChanged. The matching lock bit keeps that load from
             // counting as a user edit.
             LockUpdateButtonState(ELockUpdateButtonState.PrefixLocked);
-            uxPrefix.Value = (byte[])_deviceDS.get_RegisterBytes(UM800LDeviceSettings.PrefixOffset, UM800LDeviceSettings.PrefixLength);
+            uxPrefix.Value = _deviceDS.get_RegisterBytes(UM800LDeviceSettings.PrefixOffset, UM800LDeviceSettings.PrefixLength);
             UnlockUpdateButtonState(ELockUpdateButtonState.PrefixLocked);
 
             LockUpdateButtonState(ELockUpdateButtonState.SuffixLocked);
-            uxSuffix.Value = (byte[])_deviceDS.get_RegisterBytes(UM800LDeviceSettings.SuffixOffset, UM800LDeviceSettings.SuffixLength);
+            uxSuffix.Value = _deviceDS.get_RegisterBytes(UM800LDeviceSettings.SuffixOffset, UM800LDeviceSettings.SuffixLength);
             UnlockUpdateButtonState(ELockUpdateButtonState.SuffixLocked);
             
             // From the first item, Mono clears the selection for a value no item holds; from
             // another item it would select the first one.
             uxTagEventType.SelectedIndex = 0;
             uxTagEventType.SelectedValue = _deviceSettings.TagEventType;
-            Int32 vvv =  _deviceDS.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
+            byte tidSeparator =  _deviceDS.get_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset);
             // A separator byte of 0xFF means the TID delimiter is disabled.
-            uxEnableTidDelimiter.Checked = vvv !=  0xFF;
-            uxTidDelimiter.Text = uxEnableTidDelimiter.Checked ? GetTidDelimiter((byte)vvv) : "";
-            _asciiTidDelimiter =uxEnableTidDelimiter.Checked ? (byte)vvv : (byte)0xFF;
+            uxEnableTidDelimiter.Checked = tidSeparator !=  0xFF;
+            uxTidDelimiter.Text = uxEnableTidDelimiter.Checked ? GetTidDelimiter(tidSeparator) : "";
+            _asciiTidDelimiter =uxEnableTidDelimiter.Checked ? tidSeparator : (byte)0xFF;
 
             bool IsSelectUserDefined = true;
 
             if (Enum.IsDefined(typeof(UHFFrequencyList.FrequencyProfileIDConstants), (byte)_deviceSettings.FrequencyProfileID))
             {
-                uxProfile.SelectedValue = (UHFFrequencyList.FrequencyProfileIDConstants)(byte)_deviceSettings.FrequencyProfileID;
+                uxProfile.SelectedValue = (UHFFrequencyList.FrequencyProfileIDConstants)_deviceSettings.FrequencyProfileID;
                 // If the ID is defined in the enum but has no entry in the dictionary
                 // (UserDefinedBand before it is added), no item holds it and the user-defined
                 // path is taken. (Mono then selects the first item instead of none.)
-                IsSelectUserDefined = !Equals(uxProfile.SelectedValue, (UHFFrequencyList.FrequencyProfileIDConstants)(byte)_deviceSettings.FrequencyProfileID);
+                IsSelectUserDefined = !Equals(uxProfile.SelectedValue, (UHFFrequencyList.FrequencyProfileIDConstants)_deviceSettings.FrequencyProfileID);
             }
 
             if (IsSelectUserDefined)
@@ -587,7 +586,7 @@ namespace NR800Utility
             tmpValue = (byte)_deviceSettings.RepeatInterval;
             uxRepeatInterval.Value = tmpValue == 0xFF ? Default.RepeatIntervalConstant : tmpValue;
 
-            tmpValue = (byte)_deviceDS.get_RegisterByte(UM800LDeviceSettings.TagEventIntervalOffset);
+            tmpValue = _deviceDS.get_RegisterByte(UM800LDeviceSettings.TagEventIntervalOffset);
             // The register holds the tag interval in 10 ms units, and 0xFF means unset. A register
             // value of 25 shows as 250 ms, and 254 shows as 2540 ms, the control's Maximum.
             uxTagEventInterval.Value = (tmpValue == 0xFF ? Default.TagEventIntervalConstant : tmpValue) * 10;
@@ -615,7 +614,7 @@ namespace NR800Utility
             if (uxEnableTidDelimiter.Checked )
                 _deviceDS.set_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset, _asciiTidDelimiter);
             else
-                _deviceDS.set_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset, (byte)0xFF); 
+                _deviceDS.set_RegisterByte(UM800LDeviceSettings.AsciiTidSeparatorOffset, 0xFF); 
 
             // The profile is written only when uxProfile has been enabled with the Ctrl+Alt+D
             // hotkey. The frequency list is rebuilt only when the profile ID actually changes.
@@ -625,7 +624,7 @@ namespace NR800Utility
                 if (tmpProfileValue != _deviceSettings.FrequencyProfileID)
                 {
                     _deviceSettings.FrequencyProfileID = tmpProfileValue;
-                    _deviceSettings.FrequencyList = ProfileMan.TryToGetFrequencyList((UHFFrequencyList.FrequencyProfileIDConstants)(byte)tmpProfileValue, _profileMan);
+                    _deviceSettings.FrequencyList = ProfileMan.TryToGetFrequencyList((UHFFrequencyList.FrequencyProfileIDConstants)tmpProfileValue, _profileMan);
                 }
             }
 
@@ -647,8 +646,8 @@ namespace NR800Utility
 
             // Both values are limited to 0..254 by the controls' Maximum, so the byte cast keeps
             // them whole.
-            _deviceSettings.TimeToRemove = (int)(byte)uxTimeToRemove.Value;
-            _deviceSettings.RepeatInterval = (int)(byte)uxRepeatInterval.Value;
+            _deviceSettings.TimeToRemove = (byte)uxTimeToRemove.Value;
+            _deviceSettings.RepeatInterval = (byte)uxRepeatInterval.Value;
             // Dividing by 10 turns milliseconds back into register units. The Maximum of 2540
             // gives at most 254, so a written value never reaches the 0xFF "unset" marker.
             _deviceDS.set_RegisterByte(UM800LDeviceSettings.TagEventIntervalOffset, (byte)(uxTagEventInterval.Value / 10));
@@ -885,7 +884,7 @@ namespace NR800Utility
         {
             string iniFile = Application.StartupPath + "\\" + "NR800.ini";
             string msg = "";
-            string verStr = "";
+            string regHex = "";
             INIFile iniObj = null;
             bool isOK = true;
 
@@ -903,9 +902,9 @@ namespace NR800Utility
                 {
                     // The register block is looked up under DEVICE_NAME first, then under
                     // DEVICE_SEC_NAME for files saved with the older section name.
-                    isOK = iniObj.GetKeyValue("Registers", ref verStr, (string)null, DEVICE_NAME);
+                    isOK = iniObj.GetKeyValue("Registers", ref regHex, null, DEVICE_NAME);
                     if (!isOK)
-                        isOK = iniObj.GetKeyValue("Registers", ref verStr, (string)null, DEVICE_SEC_NAME); 
+                        isOK = iniObj.GetKeyValue("Registers", ref regHex, null, DEVICE_SEC_NAME); 
                     if (!isOK)
                         msg = "Not a valid configuration file.";
                 }
@@ -913,7 +912,7 @@ namespace NR800Utility
                 {
                     // Loads the saved hex register image into the data source before the whole
                     // image is written to the device.
-                    _deviceDS.RegisterBufferHex = verStr;
+                    _deviceDS.RegisterBufferHex = regHex;
                     isOK = WriteToEEPROM();
                     if (!isOK)
                         msg = "Fail to restore settings.";
