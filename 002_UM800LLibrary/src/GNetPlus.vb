@@ -12,7 +12,7 @@ Partial Public Class GNetPlus
     ''' </summary>
     Public Const GNETPLUS_PACKAGE_MAX_DATA_SIZE As Integer = &HFF
     Public Const GNETPLUS_PACKAGE_MIN_DATA_SIZE As Integer = &H10
-    Private Const GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE As Integer = &H80
+    Private Const GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE As Integer = &H80
     ''' <summary>
     ''' Also the pause in milliseconds between QueryEx attempts.
     ''' </summary>
@@ -2150,7 +2150,7 @@ Partial Public Class GNetPlus
         Polling = -1
         If QueryEx(bAddress, 0) Then
             Polling = 0
-            iLowerByte = GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE
+            iLowerByte = GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE
             bParamValues = Nothing
             If GetReplyValue(bParamValues) AndAlso bParamValues IsNot Nothing AndAlso 0 < bParamValues.Length Then
                 If bParamValues.Length < 4 Then
@@ -2367,7 +2367,7 @@ Partial Public Class GNetPlus
             If iSize > GNETPLUS_PACKAGE_MAX_DATA_SIZE Then
                 iSize = GNETPLUS_PACKAGE_MAX_DATA_SIZE
             ElseIf iSize < 1 Then
-                iSize = GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE
+                iSize = GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE
             End If
             For iIndex = 0 To iLength - 1 Step iSize
                 Dim iDataSize As Integer = iLength - iIndex
@@ -2500,7 +2500,7 @@ Partial Public Class GNetPlus
             If iSize > GNETPLUS_PACKAGE_MAX_DATA_SIZE - 2 Then
                 iSize = GNETPLUS_PACKAGE_MAX_DATA_SIZE - 2
             ElseIf iSize < 1 Then
-                iSize = GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE
+                iSize = GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE
             End If
 
             For iIndex = 0 To iLength - 1 Step iSize
