@@ -44,8 +44,8 @@ Module modAMS
         IN_INVENTORY = &H32
 
         'Select Tag Report
-        OUT_SELCET_TAG = &H33
-        IN_SELCET_TAG = &H34
+        OUT_SELECT_TAG = &H33
+        IN_SELECT_TAG = &H34
 
         'Gen2 Write to Tag Report
         OUT_WRITE_TO_TAG = &H35
@@ -88,12 +88,12 @@ Module modAMS
         IN_GEN2_CONFIG = &H5A
 
         'Autotune command
-        IN_AUNTENNA_TUNER = &H5B
+        IN_ANTENNA_TUNER = &H5B
 
         'Auto scan
         OUT_AUTO_SCAN = &H5D
 
-        'Lock/Kill rerports
+        'Lock/Kill reports
         OUT_MULTI_LOCK_TAG = &H61
         OUT_KILL_TAG = &H63
 
