@@ -7,7 +7,7 @@ Option Strict On
 Friend Class CRijndael
     Private Enum KeyCodeLengthConstants
         AES_128_BITS_BYTES = 16
-        AES_196_BITS_BYTES = 24
+        AES_192_BITS_BYTES = 24
         AES_256_BITS_BYTES = 32
     End Enum
 
@@ -526,8 +526,8 @@ Friend Class CRijndael
 
             If iBlockLength <= CInt(KeyCodeLengthConstants.AES_128_BITS_BYTES) Then
                 iBlockLength = CInt(KeyCodeLengthConstants.AES_128_BITS_BYTES)
-            ElseIf iBlockLength <= CInt(KeyCodeLengthConstants.AES_196_BITS_BYTES) Then
-                iBlockLength = CInt(KeyCodeLengthConstants.AES_196_BITS_BYTES)
+            ElseIf iBlockLength <= CInt(KeyCodeLengthConstants.AES_192_BITS_BYTES) Then
+                iBlockLength = CInt(KeyCodeLengthConstants.AES_192_BITS_BYTES)
             Else
                 iBlockLength = CInt(KeyCodeLengthConstants.AES_256_BITS_BYTES)
             End If
@@ -560,7 +560,7 @@ Friend Class CRijndael
 
             iKeyLength = bKeyCodes.Length()
             If KeyCodeLengthConstants.AES_128_BITS_BYTES = iKeyLength OrElse _
-               KeyCodeLengthConstants.AES_196_BITS_BYTES = iKeyLength OrElse _
+               KeyCodeLengthConstants.AES_192_BITS_BYTES = iKeyLength OrElse _
                KeyCodeLengthConstants.AES_256_BITS_BYTES = iKeyLength Then
 
                 If bBuffer IsNot Nothing Then
@@ -607,8 +607,8 @@ Friend Class CRijndael
 
             If iBlockLength <= CInt(KeyCodeLengthConstants.AES_128_BITS_BYTES) Then
                 iBlockLength = CInt(KeyCodeLengthConstants.AES_128_BITS_BYTES)
-            ElseIf iBlockLength <= CInt(KeyCodeLengthConstants.AES_196_BITS_BYTES) Then
-                iBlockLength = CInt(KeyCodeLengthConstants.AES_196_BITS_BYTES)
+            ElseIf iBlockLength <= CInt(KeyCodeLengthConstants.AES_192_BITS_BYTES) Then
+                iBlockLength = CInt(KeyCodeLengthConstants.AES_192_BITS_BYTES)
             Else
                 iBlockLength = CInt(KeyCodeLengthConstants.AES_256_BITS_BYTES)
             End If
@@ -650,7 +650,7 @@ Friend Class CRijndael
             iKeyLength = bKeyCodes.Length()
 
             If KeyCodeLengthConstants.AES_128_BITS_BYTES = iKeyLength OrElse _
-               KeyCodeLengthConstants.AES_196_BITS_BYTES = iKeyLength OrElse _
+               KeyCodeLengthConstants.AES_192_BITS_BYTES = iKeyLength OrElse _
                KeyCodeLengthConstants.AES_256_BITS_BYTES = iKeyLength Then
 
                 If bBuffer IsNot Nothing Then
