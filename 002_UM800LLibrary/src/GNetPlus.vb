@@ -2643,7 +2643,7 @@ Partial Public Class GNetPlus
     ''' LOSTBYTE is recorded only when the call failed, no other error is already recorded, and
     ''' the reply package reports lost bytes.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal bResult As Boolean) As Boolean
         If Not bResult AndAlso 0 = m_iGNetErrorCode AndAlso m_tGNetPlus.Package.IsLostByte Then
             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE
         End If
@@ -2653,7 +2653,7 @@ Partial Public Class GNetPlus
     ''' Resets the error code, then derives it from this reply's function code. Unlike QueryEx,
     ''' the NAK code here is not masked by ErrorCodeLength.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal oGNetBuffer As GNetBuffer, ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal oGNetBuffer As GNetBuffer, ByVal bResult As Boolean) As Boolean
         Dim iErrorCode As Integer
         With oGNetBuffer
             m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK
@@ -2719,7 +2719,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2730,7 +2730,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2741,7 +2741,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2752,7 +2752,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2763,7 +2763,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2774,7 +2774,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2785,7 +2785,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2796,7 +2796,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2807,7 +2807,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2818,7 +2818,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2826,19 +2826,19 @@ Partial Public Class GNetPlus
         Return m_oGNetPlusReply
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As Byte) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value, iOffset, iLength))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value, iOffset, iLength))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As Short) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As Integer) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As String) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Function GetReplyValueSize() As Integer
         Return m_oGNetPlusReply.GetSize
