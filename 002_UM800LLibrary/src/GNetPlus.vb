@@ -211,10 +211,10 @@ Partial Public Class GNetPlus
     Public Sub AddMSComm(ByVal oMSComm As IMSComm)
         If oMSComm IsNot Nothing AndAlso Not m_oMSCommList.Contains(oMSComm) Then
             Dim bIsMyType As Boolean = False
-            Dim iType As Type = oMSComm.GetType
+            Dim oType As Type = oMSComm.GetType
             Dim iIndex As Integer
             For iIndex = 0 To m_oMSCommList.Count - 1
-                bIsMyType = iType.Equals(m_oMSCommList(iIndex).GetType)
+                bIsMyType = oType.Equals(m_oMSCommList(iIndex).GetType)
                 If bIsMyType Then
                     Exit For
                 End If
