@@ -1663,7 +1663,7 @@ Partial Public Class GNetPlus
                 End Try
             End If
 
-            Dim b As Byte
+            Dim bRxByte As Byte
             Dim iIndex As Integer
             While iBufferIndex < iCount
                 ' Once the raw buffer reaches the limit, later bytes are no longer stored
@@ -1711,9 +1711,9 @@ Partial Public Class GNetPlus
                 ' Bytes queued for reparsing are consumed before the next byte of the new
                 ' chunk, so the original byte order is kept.
                 If oRxBuffer.Size > 0 Then
-                    oRxBuffer.Take(b)
+                    oRxBuffer.Take(bRxByte)
                 Else
-                    b = bBuffer(iBufferIndex)
+                    bRxByte = bBuffer(iBufferIndex)
                     iBufferIndex += 1
                 End If
 
@@ -1723,14 +1723,14 @@ Partial Public Class GNetPlus
                 If GNetEvent = GNetEventConstants.GNetEvent_None Then
                     ' 不回傳任何事件,所有資料皆put到m_oRxBuffer
                     If bIsReceive Then
-                        m_oRxBuffer.Append(b)
+                        m_oRxBuffer.Append(bRxByte)
                         bIsReceive = False
                     End If
                 End If
 
                 Select Case m_iReceiveAction
                     Case OnReceivedConstants.OnReceived_None
-                        Select Case b
+                        Select Case bRxByte
                             Case GNET_SOH
                                 '' GNetPlus-CMD start
                                 If bIsGNetPlus Then
@@ -1748,11 +1748,11 @@ Partial Public Class GNetPlus
                         If bIsReceive AndAlso OnReceivedConstants.OnReceived_None = m_iReceiveAction Then
                             ' Start bytes that open a frame are not stored. Other bytes seen
                             ' between frames are kept for Read and Input.
-                            m_oRxBuffer.Append(b)
+                            m_oRxBuffer.Append(bRxByte)
                         End If
                     Case OnReceivedConstants.OnReceived_SOH
                         Dim bGNetPlusData() As Byte = Nothing
-                        m_oGNetBuffer.Append(b)
+                        m_oGNetBuffer.Append(bRxByte)
                         ' gnetplus-cmd 
                         iIndex = m_oGNetBuffer.Size
                         If iIndex > GNETPACKAGE_LENGTH Then
@@ -1910,7 +1910,7 @@ Partial Public Class GNetPlus
                     Case OnReceivedConstants.OnReceived_STX
                         ' gnet-cmd
                         iIndex = m_oGNetBuffer.Size
-                        Select Case b
+                        Select Case bRxByte
                             ' An SOH inside a text command starts a binary frame instead. The
                             ' unfinished text is dropped without an event.
                             Case GNET_SOH
@@ -1995,7 +1995,7 @@ Partial Public Class GNetPlus
                                 m_tGNet.IsReceived = True
                                 m_iReceiveAction = OnReceivedConstants.OnReceived_None
                             Case Else
-                                m_oGNetBuffer.Append(b)
+                                m_oGNetBuffer.Append(bRxByte)
                                 ' Each text byte restarts the SendGNetCMD timeout, so that
                                 ' timeout limits silence between bytes, not the length of the
                                 ' whole reply.
