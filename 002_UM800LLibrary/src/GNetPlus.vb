@@ -1795,7 +1795,7 @@ Partial Public Class GNetPlus
                                         bEventData = Nothing
                                     Else
                                         ' gnetplus-reply 
-                                        Dim bIsRixedReplyWithoutQuery As Boolean = False
+                                        Dim bIsHandledReplyWithoutQuery As Boolean = False
                                         ' A reply overwrites m_tGNetPlus even when no query is
                                         ' running. QueryEx clears IsReceived at the start of
                                         ' each attempt, so a stale reply cannot end a later
@@ -1827,14 +1827,14 @@ Partial Public Class GNetPlus
                                             oArgs = New OnReplyWithoutQueryArgs(bGNetPlusData(GNETPACKAGE_ADDR), bGNetPlusData(GNETPACKAGE_FUNCTION), bReplyDatas)
                                             Try
                                                 RaiseEvent OnReplyWithoutQuery(Me, oArgs)
-                                                bIsRixedReplyWithoutQuery = oArgs.Handled
+                                                bIsHandledReplyWithoutQuery = oArgs.Handled
                                             Catch ex As Exception
                                             End Try
                                             ' An unhandled stray reply goes into the raw receive
                                             ' buffer with its SOH put back in front, so Read and
                                             ' Input return the whole frame. It is dropped if the
                                             ' buffer has already reached the limit.
-                                            If Not bIsRixedReplyWithoutQuery Then
+                                            If Not bIsHandledReplyWithoutQuery Then
                                                 With m_oRxBuffer
                                                     If .Size < iRxBufferLimit Then
                                                         .Append(CType(GNET_SOH, Byte))
@@ -1856,7 +1856,7 @@ Partial Public Class GNetPlus
                                         ' Handled replies are kept out of m_oGNetPlusReplys as
                                         ' well. The list holds at most 1024 (&H400) entries,
                                         ' and later replies are dropped.
-                                        If Not bIsRixedReplyWithoutQuery Then
+                                        If Not bIsHandledReplyWithoutQuery Then
                                             SyncLock m_oGNetPlusReplys
                                                 If m_oGNetPlusReplys.Count < &H400 Then
                                                     m_oGNetPlusReplys.Add(New GNetBuffer(bGNetPlusData, 0, iIndex))
