@@ -1948,7 +1948,7 @@ Partial Public Class GNetPlus
                                     ' modulo 256. IsCheckSum first means the check was
                                     ' requested and is then overwritten with the result.
                                     If .IsCheckSum Then
-                                        Dim iTemp As String
+                                        Dim szCheckSum As String
                                         ' append data 
                                         .IsCheckSum = False
                                         ' With two stored bytes or fewer there is nothing to
@@ -1956,9 +1956,9 @@ Partial Public Class GNetPlus
                                         ' False.
                                         If iIndex > 2 Then
                                             ' calc checksum
-                                            iTemp = "&H" & Chr(m_oGNetBuffer.Buffer(iIndex - 2)) & Chr(m_oGNetBuffer.Buffer(iIndex - 1))
+                                            szCheckSum = "&H" & Chr(m_oGNetBuffer.Buffer(iIndex - 2)) & Chr(m_oGNetBuffer.Buffer(iIndex - 1))
                                             ' check gnet checksum should be [A..F] only else will parse error
-                                            If IsNumeric(iTemp) AndAlso CByte(iTemp) = GNetCheckSum(m_oGNetBuffer.Buffer, 0, iIndex - 2) Then
+                                            If IsNumeric(szCheckSum) AndAlso CByte(szCheckSum) = GNetCheckSum(m_oGNetBuffer.Buffer, 0, iIndex - 2) Then
                                                 .IsCheckSum = True
                                             End If
                                             ' copy data
