@@ -2129,9 +2129,9 @@ Partial Public Class GNetPlus
     End Sub
     Private Function GNetCheckSum(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Byte
         Dim iSum As Integer
-        Dim tempLength As Integer = bBuffer.Length - iOffset
-        If iLength = -1 OrElse iLength > tempLength Then
-            iLength = tempLength
+        Dim iMaxLength As Integer = bBuffer.Length - iOffset
+        If iLength = -1 OrElse iLength > iMaxLength Then
+            iLength = iMaxLength
         End If
         Dim i As Integer
         For i = iOffset To iOffset + iLength - 1
