@@ -2281,21 +2281,21 @@ Partial Public Class GNetPlus
     Public Function SetDateTime(ByVal dtDateAndTime As Date) As Boolean
         Dim bIsOk As Boolean = False
         Dim iYear As Integer = Year(dtDateAndTime)
-        Dim iParams() As Byte
+        Dim bParams() As Byte
         ' Only years 2000 to 2099 are accepted, sent as two BCD digits; other years set
         ' OUTOFSIZE and nothing is sent. Function 7 carries 7 BCD bytes, seconds first and
         ' year last, and the weekday counts Sunday as 1.
         Select Case iYear
             Case 2000 To 2099
-                ReDim iParams(6)
-                iParams(GNETTIME_YEAR) = CType(ValueToBCD(iYear - 2000), Byte)
-                iParams(GNETTIME_MONTH) = CType(ValueToBCD(Month(dtDateAndTime)), Byte)
-                iParams(GNETTIME_DAY) = CType(ValueToBCD(Day(dtDateAndTime)), Byte)
-                iParams(GNETTIME_DAYOFWEEK) = CType(ValueToBCD(Weekday(dtDateAndTime, FirstDayOfWeek.Sunday)), Byte)
-                iParams(GNETTIME_HOUR) = CType(ValueToBCD(Hour(dtDateAndTime)), Byte)
-                iParams(GNETTIME_MINUTE) = CType(ValueToBCD(Minute(dtDateAndTime)), Byte)
-                iParams(GNETTIME_SECOND) = CType(ValueToBCD(Second(dtDateAndTime)), Byte)
-                If Query(7, iParams) Then
+                ReDim bParams(6)
+                bParams(GNETTIME_YEAR) = CType(ValueToBCD(iYear - 2000), Byte)
+                bParams(GNETTIME_MONTH) = CType(ValueToBCD(Month(dtDateAndTime)), Byte)
+                bParams(GNETTIME_DAY) = CType(ValueToBCD(Day(dtDateAndTime)), Byte)
+                bParams(GNETTIME_DAYOFWEEK) = CType(ValueToBCD(Weekday(dtDateAndTime, FirstDayOfWeek.Sunday)), Byte)
+                bParams(GNETTIME_HOUR) = CType(ValueToBCD(Hour(dtDateAndTime)), Byte)
+                bParams(GNETTIME_MINUTE) = CType(ValueToBCD(Minute(dtDateAndTime)), Byte)
+                bParams(GNETTIME_SECOND) = CType(ValueToBCD(Second(dtDateAndTime)), Byte)
+                If Query(7, bParams) Then
                     bIsOk = True
                 End If
             Case Else
@@ -2316,20 +2316,20 @@ Partial Public Class GNetPlus
         Dim iHour As Integer
         Dim iMinute As Integer
         Dim iSecond As Integer
-        Dim iParams() As Byte
+        Dim bParams() As Byte
         dtDateTime = Nothing
         ' Function 8. A byte that is not valid BCD becomes -1, and New DateTime then throws
         ' ArgumentOutOfRangeException, which is not caught here. When the query fails, the
         ' parameterless overload returns Date's default value.
         If Query(8) Then
-            ReDim iParams(6)
-            If GetReplyValue(iParams) Then
-                iYear = BCDToValue(iParams(GNETTIME_YEAR)) + 2000
-                iMonth = BCDToValue(iParams(GNETTIME_MONTH))
-                iDay = BCDToValue(iParams(GNETTIME_DAY))
-                iHour = BCDToValue(iParams(GNETTIME_HOUR))
-                iMinute = BCDToValue(iParams(GNETTIME_MINUTE))
-                iSecond = BCDToValue(iParams(GNETTIME_SECOND))
+            ReDim bParams(6)
+            If GetReplyValue(bParams) Then
+                iYear = BCDToValue(bParams(GNETTIME_YEAR)) + 2000
+                iMonth = BCDToValue(bParams(GNETTIME_MONTH))
+                iDay = BCDToValue(bParams(GNETTIME_DAY))
+                iHour = BCDToValue(bParams(GNETTIME_HOUR))
+                iMinute = BCDToValue(bParams(GNETTIME_MINUTE))
+                iSecond = BCDToValue(bParams(GNETTIME_SECOND))
 
                 dtDateTime = New DateTime(iYear, iMonth, iDay, iHour, iMinute, iSecond)
                 bIsOk = True
