@@ -14,9 +14,9 @@ Partial Public Class GNetPlus
     Public Const GNETPLUS_PACKAGE_MIN_DATA_SIZE As Integer = &H10
     Private Const GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE As Integer = &H80
     ''' <summary>
-    ''' Also the pause in milliseconds between QueryEx attempts.
+    ''' The pause in milliseconds between QueryEx attempts.
     ''' </summary>
-    Private Const MAX_POST_EVENT_COUNT As Integer = &H32
+    Private Const QUERY_RETRY_DELAY As Integer = &H32
 
 #Region "Events"
     ' === MSComm Events ===
@@ -1301,8 +1301,8 @@ Partial Public Class GNetPlus
                                 Exit For
                             End If
                             If iRetry < GNetRetry Then
-                                ' Attempts are 50 ms apart (MAX_POST_EVENT_COUNT is &H32).
-                                Thread.Sleep(MAX_POST_EVENT_COUNT)
+                                ' Attempts are 50 ms apart (QUERY_RETRY_DELAY is &H32).
+                                Thread.Sleep(QUERY_RETRY_DELAY)
                             End If
                         Next iRetry
 
