@@ -477,7 +477,7 @@ Partial Public Class GNetPlus
                 Case IMSComm.InputModeConstants.comInputModeText
                     oData = If(bBuffer Is Nothing, String.Empty, System.Text.Encoding.Default.GetString(bBuffer))
                 Case Else
-                    oData = CType(bBuffer, Object)
+                    oData = bBuffer
             End Select
             Return oData
         End Get
@@ -789,7 +789,7 @@ Partial Public Class GNetPlus
         ' case-insensitively against the last snapshot, which is not refreshed first.
         If IsNumeric(Index) Then
             Dim iPortInfoIndex As Integer
-            If Integer.TryParse(CType(Index, String), iPortInfoIndex) Then
+            If Integer.TryParse(Index, iPortInfoIndex) Then
                 szPortClass = EnumCommPortEx(iPortInfoIndex)
             End If
         Else
@@ -1837,7 +1837,7 @@ Partial Public Class GNetPlus
                                             If Not bIsHandledReplyWithoutQuery Then
                                                 With m_oRxBuffer
                                                     If .Size < iRxBufferLimit Then
-                                                        .Append(CType(GNET_SOH, Byte))
+                                                        .Append(GNET_SOH)
                                                         .Append(bGNetPlusData, 0, iIndex)
                                                     End If
                                                 End With
@@ -2158,7 +2158,7 @@ Partial Public Class GNetPlus
                 End If
                 Polling = BitConverter.ToInt32(bParamValues, 0)
                 If 2 <= bParamValues.Length Then
-                    iLowerByte = CType(bParamValues(1), Integer)
+                    iLowerByte = bParamValues(1)
                 End If
             End If
             ' Stored without MaxPackageDataSize's clamp. GetRegister and SetRegister treat a
@@ -2866,7 +2866,7 @@ Partial Public Class GNetPlus
     Public Property IsMonitor() As Boolean
         Get
             ' True when any monitor bit is set. Setting True turns on all three kinds.
-            Return 0 <> CType(CommMonitorType, Integer)
+            Return 0 <> CommMonitorType
         End Get
         Set(ByVal value As Boolean)
             If value Then
