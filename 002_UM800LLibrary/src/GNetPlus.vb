@@ -1158,19 +1158,19 @@ Partial Public Class GNetPlus
         If iLength > GNETPLUS_PACKAGE_MAX_DATA_SIZE Then
             iLength = GNETPLUS_PACKAGE_MAX_DATA_SIZE
         End If
-        Dim bData(iLength + 5) As Byte
-        bData(0) = GNET_SOH
-        bData(1) = bAddress
-        bData(2) = bFunction
-        bData(3) = CType(iLength, Byte)
+        Dim bData(iLength + GNETPLUS_NO_DATA_SIZE - 1) As Byte
+        bData(GNETPLUS_HEADER) = GNET_SOH
+        bData(GNETPLUS_ADDRESS) = bAddress
+        bData(GNETPLUS_FUNCTION) = bFunction
+        bData(GNETPLUS_LENGTH) = CType(iLength, Byte)
         If 0 < iLength Then
-            Array.Copy(Params, iOffset, bData, 4, iLength)
+            Array.Copy(Params, iOffset, bData, GNETPLUS_DATA, iLength)
         End If
         ' The CRC starts at index 1, so SOH is excluded. It covers address, function, length
         ' and data.
         Dim iChkSum As Integer = GNetPlusCRC16(bData, 1, iLength + 3, CRC_PRESET)
-        bData(4 + iLength) = CType(iChkSum >> 8, Byte)
-        bData(4 + iLength + 1) = CType(iChkSum And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
+        bData(GNETPLUS_CRC16_H + iLength) = CType(iChkSum >> 8, Byte)
+        bData(GNETPLUS_CRC16_L + iLength) = CType(iChkSum And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
         bResult = QueryEx(bData, iTimeout, iReSendCmdTimeout, iWaitMultipleReplyTimeout)
         If bResult AndAlso 0 < bAddress AndAlso 0 < HalfDuplexTimeout Then
             m_iBusy += 1
@@ -3014,15 +3014,15 @@ Partial Public Class GNetPlus
                 iLength = GNETPLUS_PACKAGE_MAX_DATA_SIZE
             End If
             ReDim bData(GNETPLUS_MIN_LENGTH + iLength - 1)
-            bData(0) = GNET_SOH
-            bData(1) = Address
-            bData(2) = Code
-            bData(3) = CType(iLength And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
+            bData(GNETPLUS_HEADER) = GNET_SOH
+            bData(GNETPLUS_ADDRESS) = Address
+            bData(GNETPLUS_FUNCTION) = Code
+            bData(GNETPLUS_LENGTH) = CType(iLength And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
             If 0 < iLength Then
-                Array.Copy(ParameterDatas, 0, bData, 4, iLength)
+                Array.Copy(ParameterDatas, 0, bData, GNETPLUS_DATA, iLength)
             End If
             iCRC = GNetPlus.GNetPlusCRC16(bData, 1, 3 + iLength, CRC_PRESET)
-            iLength = iLength + 4
+            iLength = iLength + GNETPLUS_CRC16_H
             bData(iLength) = CType((iCRC >> 8) And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
             bData(iLength + 1) = CType(iCRC And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
             Return bData
