@@ -826,7 +826,7 @@ Partial Public Class GNetPlus
     Public Function SendGNetCMD(ByVal szCMD As String, Optional ByVal bIsRxChkSum As Boolean = False, Optional ByVal bIsTxChkSum As Boolean = False) As String
         Dim szResult As String = Nothing
         Dim bCommand() As Byte = Nothing
-        Dim bResult() As Byte
+        Dim bFrame() As Byte
         Dim iChkSum As Integer
         Dim iCMDLen As Integer
         m_iBusy += 1
@@ -850,14 +850,14 @@ Partial Public Class GNetPlus
                     If bIsTxChkSum Then
                         ' With a checksum the frame is STX, the command, two digits and CR,
                         ' which is iCMDLen + 4 bytes. Without one it is iCMDLen + 2.
-                        ReDim bResult(iCMDLen + 3)
+                        ReDim bFrame(iCMDLen + 3)
                     Else
-                        ReDim bResult(iCMDLen + 1)
+                        ReDim bFrame(iCMDLen + 1)
                     End If
                     If iCMDLen > 0 Then
-                        Array.Copy(bCommand, 0, bResult, 1, iCMDLen)
+                        Array.Copy(bCommand, 0, bFrame, 1, iCMDLen)
                     End If
-                    bResult(0) = GNET_STX
+                    bFrame(0) = GNET_STX
                     ' append checksum to GNetCMD
                     Dim iIndex As Integer
                     ' The checksum is the byte sum modulo 256 of the command alone. For "AB",
@@ -866,19 +866,19 @@ Partial Public Class GNetPlus
                         For iIndex = 0 To UBound(bCommand)
                             iChkSum = (iChkSum + bCommand(iIndex)) And GNETPLUS_PACKAGE_MAX_DATA_SIZE
                         Next
-                        bResult(iCMDLen + 1) = CType(iChkSum >> 4, Byte)
-                        bResult(iCMDLen + 2) = CType(iChkSum And &HF, Byte)
+                        bFrame(iCMDLen + 1) = CType(iChkSum >> 4, Byte)
+                        bFrame(iCMDLen + 2) = CType(iChkSum And &HF, Byte)
                         For iIndex = iCMDLen + 1 To iCMDLen + 2
                             ' Each nibble becomes an uppercase hex ASCII digit: 10 + 55 = 65
                             ' ("A"), and 3 + 48 = 51 ("3").
-                            If bResult(iIndex) > 9 Then
-                                bResult(iIndex) += CType(55, Byte)
+                            If bFrame(iIndex) > 9 Then
+                                bFrame(iIndex) += CType(55, Byte)
                             Else
-                                bResult(iIndex) = CType(bResult(iIndex) + 48, Byte)
+                                bFrame(iIndex) = CType(bFrame(iIndex) + 48, Byte)
                             End If
                         Next
                     End If
-                    bResult(UBound(bResult)) = GNET_CR
+                    bFrame(UBound(bFrame)) = GNET_CR
 
                     ' clear bCommand for memory leakage 
                     bCommand = Nothing
@@ -892,12 +892,12 @@ Partial Public Class GNetPlus
                     With m_oMSComm
                         If .PortOpen Then
                             ' Wait for receive
-                            .Output = bResult
+                            .Output = bFrame
                             Dim iMonitorType As CommMonitorTypeConstants
                             iMonitorType = CommMonitorType
                             If Not CommMonitorTypeConstants.comMonitorNone = iMonitorType Then
                                 Dim bMonitorBuffer() As Byte
-                                bMonitorBuffer = CType(bResult.Clone, Byte())
+                                bMonitorBuffer = CType(bFrame.Clone, Byte())
                                 If CommMonitorTypeConstants.comMonitorRAW = (iMonitorType And CommMonitorTypeConstants.comMonitorRAW) Then
                                     Try
                                         RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bMonitorBuffer)
