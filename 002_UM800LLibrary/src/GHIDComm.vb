@@ -13,15 +13,15 @@ Option Strict On
 Public Class GHIDComm
     Inherits MSCommBase
 
-    Private ReadOnly m_szWord As String
-    Private ReadOnly m_szRest As String
+    Private ReadOnly m_szPrefixWord As String
+    Private ReadOnly m_szPrefixRest As String
     Private m_oStream As HidSharp.HidStream
     Private ReadOnly m_oRxBuffer As New ByteBuffer
 
     Public Sub New(ByVal szPortPrefix As String)
         Dim iIndex As Integer = (szPortPrefix & " ").IndexOf(" "c)
-        m_szWord = szPortPrefix.Substring(0, iIndex)
-        m_szRest = szPortPrefix.Substring(iIndex)
+        m_szPrefixWord = szPortPrefix.Substring(0, iIndex)
+        m_szPrefixRest = szPortPrefix.Substring(iIndex)
     End Sub
     Public Sub New()
         Me.New("HID")
@@ -43,7 +43,7 @@ Public Class GHIDComm
             End If
             If value AndAlso IsMyCommPort(CommPort) Then
                 Try
-                    Dim oDevice As HidSharp.HidDevice = GetDevices().ElementAtOrDefault(CInt(System.Text.RegularExpressions.Regex.Match(CommPort.Substring(m_szWord.Length), "^\d+").Value) - 1)
+                    Dim oDevice As HidSharp.HidDevice = GetDevices().ElementAtOrDefault(CInt(System.Text.RegularExpressions.Regex.Match(CommPort.Substring(m_szPrefixWord.Length), "^\d+").Value) - 1)
                     If oDevice IsNot Nothing AndAlso oDevice.TryOpen(m_oStream) Then
                         m_oStream.ReadTimeout = System.Threading.Timeout.Infinite
                         Dim oThread As New System.Threading.Thread(AddressOf ReceiveProc)
@@ -117,7 +117,7 @@ Public Class GHIDComm
         End Try
     End Function
     Public Overrides Function IsMyCommPort(ByVal szPortName As String) As Boolean
-        Return szPortName IsNot Nothing AndAlso System.Text.RegularExpressions.Regex.IsMatch(szPortName, "^" & System.Text.RegularExpressions.Regex.Escape(m_szWord) & "\d", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        Return szPortName IsNot Nothing AndAlso System.Text.RegularExpressions.Regex.IsMatch(szPortName, "^" & System.Text.RegularExpressions.Regex.Escape(m_szPrefixWord) & "\d", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
     End Function
     Public Overrides Function NumberOfCommPorts() As Integer
         Return GetDevices().Length
@@ -132,7 +132,7 @@ Public Class GHIDComm
             szName = oDevice.GetProductName()
         Catch ex As Exception
         End Try
-        Return m_szWord & (Index + 1) & m_szRest.Replace("Name", szName)
+        Return m_szPrefixWord & (Index + 1) & m_szPrefixRest.Replace("Name", szName)
     End Function
 #End Region
 End Class
