@@ -46,10 +46,7 @@ Partial Public Class GNetPlus
     Public CurrentAddress As Byte = &H0
     Public GNetRetry As Integer = 1
     Private m_iGNetErrorCode As GNetErrorConstants = GNetErrorConstants.IDS_MF_ERR_OK
-    ''' <summary>
-    ''' The default equals GNET_EVN (18).
-    ''' </summary>
-    Private m_bGNetPlusEventCode As Byte = &H12
+    Private m_bGNetPlusEventCode As Byte = GNET_EVN
     Private m_iGNetCMDMode As GNetCMDModeConstants = GNetCMDModeConstants.GNetCMD_None
     ''' <summary>
     ''' Set at construction, so the first chunk counts as arriving after a gap only if
