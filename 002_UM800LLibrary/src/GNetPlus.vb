@@ -613,13 +613,12 @@ Partial Public Class GNetPlus
                 m_oRxBuffer.Clear()
             End If
             If m_oMSComm IsNot Nothing Then
-                Dim bIsClosed As Boolean
+                Dim bWasOpen As Boolean
                 With m_oMSComm
-                    ' bIsClosed holds whether the port was open, so OnPortOpen(False) is
-                    ' raised only for a real close.
-                    bIsClosed = .PortOpen
+                    ' OnPortOpen(False) is raised only for a real close.
+                    bWasOpen = .PortOpen
                     .PortOpen = False
-                    If bIsClosed Then
+                    If bWasOpen Then
                         Try
                             RaiseEvent OnPortOpen(Me, False)
                         Catch ex As Exception
@@ -699,11 +698,11 @@ Partial Public Class GNetPlus
         Set(ByVal value As String)
             m_szSettings = value
             With m_oMSComm
-                ' Applying settings can change the transport's open state. bIsClosed holds the
-                ' previous state, and OnPortOpen fires only when the state changed.
-                Dim bIsClosed As Boolean = .PortOpen
+                ' Applying settings can change the transport's open state. OnPortOpen fires
+                ' only when the state changed.
+                Dim bWasOpen As Boolean = .PortOpen
                 .Settings = value
-                If bIsClosed <> .PortOpen Then
+                If bWasOpen <> .PortOpen Then
                     Try
                         RaiseEvent OnPortOpen(Me, .PortOpen)
                     Catch ex As Exception
