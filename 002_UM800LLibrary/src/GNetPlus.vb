@@ -12,11 +12,11 @@ Partial Public Class GNetPlus
     ''' </summary>
     Public Const GNETPLUS_PACKAGE_MAX_DATA_SIZE As Integer = &HFF
     Public Const GNETPLUS_PACKAGE_MIN_DATA_SIZE As Integer = &H10
-    Private Const GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE As Integer = &H80
+    Private Const GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE As Integer = &H80
     ''' <summary>
-    ''' Also the pause in milliseconds between QueryEx attempts.
+    ''' The pause in milliseconds between QueryEx attempts.
     ''' </summary>
-    Private Const MAX_POST_EVENT_COUNT As Integer = &H32
+    Private Const QUERY_RETRY_DELAY As Integer = &H32
 
 #Region "Events"
     ' === MSComm Events ===
@@ -46,10 +46,7 @@ Partial Public Class GNetPlus
     Public CurrentAddress As Byte = &H0
     Public GNetRetry As Integer = 1
     Private m_iGNetErrorCode As GNetErrorConstants = GNetErrorConstants.IDS_MF_ERR_OK
-    ''' <summary>
-    ''' The default equals GNET_EVN (18).
-    ''' </summary>
-    Private m_bGNetPlusEventCode As Byte = &H12
+    Private m_bGNetPlusEventCode As Byte = GNET_EVN
     Private m_iGNetCMDMode As GNetCMDModeConstants = GNetCMDModeConstants.GNetCMD_None
     ''' <summary>
     ''' Set at construction, so the first chunk counts as arriving after a gap only if
@@ -211,10 +208,10 @@ Partial Public Class GNetPlus
     Public Sub AddMSComm(ByVal oMSComm As IMSComm)
         If oMSComm IsNot Nothing AndAlso Not m_oMSCommList.Contains(oMSComm) Then
             Dim bIsMyType As Boolean = False
-            Dim iType As Type = oMSComm.GetType
+            Dim oType As Type = oMSComm.GetType
             Dim iIndex As Integer
             For iIndex = 0 To m_oMSCommList.Count - 1
-                bIsMyType = iType.Equals(m_oMSCommList(iIndex).GetType)
+                bIsMyType = oType.Equals(m_oMSCommList(iIndex).GetType)
                 If bIsMyType Then
                     Exit For
                 End If
@@ -477,7 +474,7 @@ Partial Public Class GNetPlus
                 Case IMSComm.InputModeConstants.comInputModeText
                     oData = If(bBuffer Is Nothing, String.Empty, System.Text.Encoding.Default.GetString(bBuffer))
                 Case Else
-                    oData = CType(bBuffer, Object)
+                    oData = bBuffer
             End Select
             Return oData
         End Get
@@ -616,13 +613,12 @@ Partial Public Class GNetPlus
                 m_oRxBuffer.Clear()
             End If
             If m_oMSComm IsNot Nothing Then
-                Dim bIsClosed As Boolean
+                Dim bWasOpen As Boolean
                 With m_oMSComm
-                    ' bIsClosed holds whether the port was open, so OnPortOpen(False) is
-                    ' raised only for a real close.
-                    bIsClosed = .PortOpen
+                    ' OnPortOpen(False) is raised only for a real close.
+                    bWasOpen = .PortOpen
                     .PortOpen = False
-                    If bIsClosed Then
+                    If bWasOpen Then
                         Try
                             RaiseEvent OnPortOpen(Me, False)
                         Catch ex As Exception
@@ -702,11 +698,11 @@ Partial Public Class GNetPlus
         Set(ByVal value As String)
             m_szSettings = value
             With m_oMSComm
-                ' Applying settings can change the transport's open state. bIsClosed holds the
-                ' previous state, and OnPortOpen fires only when the state changed.
-                Dim bIsClosed As Boolean = .PortOpen
+                ' Applying settings can change the transport's open state. OnPortOpen fires
+                ' only when the state changed.
+                Dim bWasOpen As Boolean = .PortOpen
                 .Settings = value
-                If bIsClosed <> .PortOpen Then
+                If bWasOpen <> .PortOpen Then
                     Try
                         RaiseEvent OnPortOpen(Me, .PortOpen)
                     Catch ex As Exception
@@ -789,7 +785,7 @@ Partial Public Class GNetPlus
         ' case-insensitively against the last snapshot, which is not refreshed first.
         If IsNumeric(Index) Then
             Dim iPortInfoIndex As Integer
-            If Integer.TryParse(CType(Index, String), iPortInfoIndex) Then
+            If Integer.TryParse(Index, iPortInfoIndex) Then
                 szPortClass = EnumCommPortEx(iPortInfoIndex)
             End If
         Else
@@ -826,7 +822,7 @@ Partial Public Class GNetPlus
     Public Function SendGNetCMD(ByVal szCMD As String, Optional ByVal bIsRxChkSum As Boolean = False, Optional ByVal bIsTxChkSum As Boolean = False) As String
         Dim szResult As String = Nothing
         Dim bCommand() As Byte = Nothing
-        Dim bResult() As Byte
+        Dim bFrame() As Byte
         Dim iChkSum As Integer
         Dim iCMDLen As Integer
         m_iBusy += 1
@@ -850,14 +846,14 @@ Partial Public Class GNetPlus
                     If bIsTxChkSum Then
                         ' With a checksum the frame is STX, the command, two digits and CR,
                         ' which is iCMDLen + 4 bytes. Without one it is iCMDLen + 2.
-                        ReDim bResult(iCMDLen + 3)
+                        ReDim bFrame(iCMDLen + 3)
                     Else
-                        ReDim bResult(iCMDLen + 1)
+                        ReDim bFrame(iCMDLen + 1)
                     End If
                     If iCMDLen > 0 Then
-                        Array.Copy(bCommand, 0, bResult, 1, iCMDLen)
+                        Array.Copy(bCommand, 0, bFrame, 1, iCMDLen)
                     End If
-                    bResult(0) = GNET_STX
+                    bFrame(0) = GNET_STX
                     ' append checksum to GNetCMD
                     Dim iIndex As Integer
                     ' The checksum is the byte sum modulo 256 of the command alone. For "AB",
@@ -866,19 +862,19 @@ Partial Public Class GNetPlus
                         For iIndex = 0 To UBound(bCommand)
                             iChkSum = (iChkSum + bCommand(iIndex)) And GNETPLUS_PACKAGE_MAX_DATA_SIZE
                         Next
-                        bResult(iCMDLen + 1) = CType(iChkSum >> 4, Byte)
-                        bResult(iCMDLen + 2) = CType(iChkSum And &HF, Byte)
+                        bFrame(iCMDLen + 1) = CType(iChkSum >> 4, Byte)
+                        bFrame(iCMDLen + 2) = CType(iChkSum And &HF, Byte)
                         For iIndex = iCMDLen + 1 To iCMDLen + 2
                             ' Each nibble becomes an uppercase hex ASCII digit: 10 + 55 = 65
                             ' ("A"), and 3 + 48 = 51 ("3").
-                            If bResult(iIndex) > 9 Then
-                                bResult(iIndex) += CType(55, Byte)
+                            If bFrame(iIndex) > 9 Then
+                                bFrame(iIndex) += CType(55, Byte)
                             Else
-                                bResult(iIndex) = CType(bResult(iIndex) + 48, Byte)
+                                bFrame(iIndex) = CType(bFrame(iIndex) + 48, Byte)
                             End If
                         Next
                     End If
-                    bResult(UBound(bResult)) = GNET_CR
+                    bFrame(UBound(bFrame)) = GNET_CR
 
                     ' clear bCommand for memory leakage 
                     bCommand = Nothing
@@ -892,12 +888,12 @@ Partial Public Class GNetPlus
                     With m_oMSComm
                         If .PortOpen Then
                             ' Wait for receive
-                            .Output = bResult
+                            .Output = bFrame
                             Dim iMonitorType As CommMonitorTypeConstants
                             iMonitorType = CommMonitorType
                             If Not CommMonitorTypeConstants.comMonitorNone = iMonitorType Then
                                 Dim bMonitorBuffer() As Byte
-                                bMonitorBuffer = CType(bResult.Clone, Byte())
+                                bMonitorBuffer = CType(bFrame.Clone, Byte())
                                 If CommMonitorTypeConstants.comMonitorRAW = (iMonitorType And CommMonitorTypeConstants.comMonitorRAW) Then
                                     Try
                                         RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bMonitorBuffer)
@@ -1158,19 +1154,19 @@ Partial Public Class GNetPlus
         If iLength > GNETPLUS_PACKAGE_MAX_DATA_SIZE Then
             iLength = GNETPLUS_PACKAGE_MAX_DATA_SIZE
         End If
-        Dim bData(iLength + 5) As Byte
-        bData(0) = GNET_SOH
-        bData(1) = bAddress
-        bData(2) = bFunction
-        bData(3) = CType(iLength, Byte)
+        Dim bData(iLength + GNETPLUS_NO_DATA_SIZE - 1) As Byte
+        bData(GNETPLUS_HEADER) = GNET_SOH
+        bData(GNETPLUS_ADDRESS) = bAddress
+        bData(GNETPLUS_FUNCTION) = bFunction
+        bData(GNETPLUS_LENGTH) = CType(iLength, Byte)
         If 0 < iLength Then
-            Array.Copy(Params, iOffset, bData, 4, iLength)
+            Array.Copy(Params, iOffset, bData, GNETPLUS_DATA, iLength)
         End If
         ' The CRC starts at index 1, so SOH is excluded. It covers address, function, length
         ' and data.
         Dim iChkSum As Integer = GNetPlusCRC16(bData, 1, iLength + 3, CRC_PRESET)
-        bData(4 + iLength) = CType(iChkSum >> 8, Byte)
-        bData(4 + iLength + 1) = CType(iChkSum And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
+        bData(GNETPLUS_CRC16_H + iLength) = CType(iChkSum >> 8, Byte)
+        bData(GNETPLUS_CRC16_L + iLength) = CType(iChkSum And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
         bResult = QueryEx(bData, iTimeout, iReSendCmdTimeout, iWaitMultipleReplyTimeout)
         If bResult AndAlso 0 < bAddress AndAlso 0 < HalfDuplexTimeout Then
             m_iBusy += 1
@@ -1301,8 +1297,8 @@ Partial Public Class GNetPlus
                                 Exit For
                             End If
                             If iRetry < GNetRetry Then
-                                ' Attempts are 50 ms apart (MAX_POST_EVENT_COUNT is &H32).
-                                Thread.Sleep(MAX_POST_EVENT_COUNT)
+                                ' Attempts are 50 ms apart (QUERY_RETRY_DELAY is &H32).
+                                Thread.Sleep(QUERY_RETRY_DELAY)
                             End If
                         Next iRetry
 
@@ -1663,7 +1659,7 @@ Partial Public Class GNetPlus
                 End Try
             End If
 
-            Dim b As Byte
+            Dim bRxByte As Byte
             Dim iIndex As Integer
             While iBufferIndex < iCount
                 ' Once the raw buffer reaches the limit, later bytes are no longer stored
@@ -1711,9 +1707,9 @@ Partial Public Class GNetPlus
                 ' Bytes queued for reparsing are consumed before the next byte of the new
                 ' chunk, so the original byte order is kept.
                 If oRxBuffer.Size > 0 Then
-                    oRxBuffer.Take(b)
+                    oRxBuffer.Take(bRxByte)
                 Else
-                    b = bBuffer(iBufferIndex)
+                    bRxByte = bBuffer(iBufferIndex)
                     iBufferIndex += 1
                 End If
 
@@ -1723,14 +1719,14 @@ Partial Public Class GNetPlus
                 If GNetEvent = GNetEventConstants.GNetEvent_None Then
                     ' 不回傳任何事件,所有資料皆put到m_oRxBuffer
                     If bIsReceive Then
-                        m_oRxBuffer.Append(b)
+                        m_oRxBuffer.Append(bRxByte)
                         bIsReceive = False
                     End If
                 End If
 
                 Select Case m_iReceiveAction
                     Case OnReceivedConstants.OnReceived_None
-                        Select Case b
+                        Select Case bRxByte
                             Case GNET_SOH
                                 '' GNetPlus-CMD start
                                 If bIsGNetPlus Then
@@ -1748,11 +1744,11 @@ Partial Public Class GNetPlus
                         If bIsReceive AndAlso OnReceivedConstants.OnReceived_None = m_iReceiveAction Then
                             ' Start bytes that open a frame are not stored. Other bytes seen
                             ' between frames are kept for Read and Input.
-                            m_oRxBuffer.Append(b)
+                            m_oRxBuffer.Append(bRxByte)
                         End If
                     Case OnReceivedConstants.OnReceived_SOH
                         Dim bGNetPlusData() As Byte = Nothing
-                        m_oGNetBuffer.Append(b)
+                        m_oGNetBuffer.Append(bRxByte)
                         ' gnetplus-cmd 
                         iIndex = m_oGNetBuffer.Size
                         If iIndex > GNETPACKAGE_LENGTH Then
@@ -1795,7 +1791,7 @@ Partial Public Class GNetPlus
                                         bEventData = Nothing
                                     Else
                                         ' gnetplus-reply 
-                                        Dim bIsRixedReplyWithoutQuery As Boolean = False
+                                        Dim bIsHandledReplyWithoutQuery As Boolean = False
                                         ' A reply overwrites m_tGNetPlus even when no query is
                                         ' running. QueryEx clears IsReceived at the start of
                                         ' each attempt, so a stale reply cannot end a later
@@ -1827,17 +1823,17 @@ Partial Public Class GNetPlus
                                             oArgs = New OnReplyWithoutQueryArgs(bGNetPlusData(GNETPACKAGE_ADDR), bGNetPlusData(GNETPACKAGE_FUNCTION), bReplyDatas)
                                             Try
                                                 RaiseEvent OnReplyWithoutQuery(Me, oArgs)
-                                                bIsRixedReplyWithoutQuery = oArgs.Handled
+                                                bIsHandledReplyWithoutQuery = oArgs.Handled
                                             Catch ex As Exception
                                             End Try
                                             ' An unhandled stray reply goes into the raw receive
                                             ' buffer with its SOH put back in front, so Read and
                                             ' Input return the whole frame. It is dropped if the
                                             ' buffer has already reached the limit.
-                                            If Not bIsRixedReplyWithoutQuery Then
+                                            If Not bIsHandledReplyWithoutQuery Then
                                                 With m_oRxBuffer
                                                     If .Size < iRxBufferLimit Then
-                                                        .Append(CType(GNET_SOH, Byte))
+                                                        .Append(GNET_SOH)
                                                         .Append(bGNetPlusData, 0, iIndex)
                                                     End If
                                                 End With
@@ -1856,7 +1852,7 @@ Partial Public Class GNetPlus
                                         ' Handled replies are kept out of m_oGNetPlusReplys as
                                         ' well. The list holds at most 1024 (&H400) entries,
                                         ' and later replies are dropped.
-                                        If Not bIsRixedReplyWithoutQuery Then
+                                        If Not bIsHandledReplyWithoutQuery Then
                                             SyncLock m_oGNetPlusReplys
                                                 If m_oGNetPlusReplys.Count < &H400 Then
                                                     m_oGNetPlusReplys.Add(New GNetBuffer(bGNetPlusData, 0, iIndex))
@@ -1910,7 +1906,7 @@ Partial Public Class GNetPlus
                     Case OnReceivedConstants.OnReceived_STX
                         ' gnet-cmd
                         iIndex = m_oGNetBuffer.Size
-                        Select Case b
+                        Select Case bRxByte
                             ' An SOH inside a text command starts a binary frame instead. The
                             ' unfinished text is dropped without an event.
                             Case GNET_SOH
@@ -1948,7 +1944,7 @@ Partial Public Class GNetPlus
                                     ' modulo 256. IsCheckSum first means the check was
                                     ' requested and is then overwritten with the result.
                                     If .IsCheckSum Then
-                                        Dim iTemp As String
+                                        Dim szCheckSum As String
                                         ' append data 
                                         .IsCheckSum = False
                                         ' With two stored bytes or fewer there is nothing to
@@ -1956,9 +1952,9 @@ Partial Public Class GNetPlus
                                         ' False.
                                         If iIndex > 2 Then
                                             ' calc checksum
-                                            iTemp = "&H" & Chr(m_oGNetBuffer.Buffer(iIndex - 2)) & Chr(m_oGNetBuffer.Buffer(iIndex - 1))
+                                            szCheckSum = "&H" & Chr(m_oGNetBuffer.Buffer(iIndex - 2)) & Chr(m_oGNetBuffer.Buffer(iIndex - 1))
                                             ' check gnet checksum should be [A..F] only else will parse error
-                                            If IsNumeric(iTemp) AndAlso CByte(iTemp) = GNetCheckSum(m_oGNetBuffer.Buffer, 0, iIndex - 2) Then
+                                            If IsNumeric(szCheckSum) AndAlso CByte(szCheckSum) = GNetCheckSum(m_oGNetBuffer.Buffer, 0, iIndex - 2) Then
                                                 .IsCheckSum = True
                                             End If
                                             ' copy data
@@ -1995,7 +1991,7 @@ Partial Public Class GNetPlus
                                 m_tGNet.IsReceived = True
                                 m_iReceiveAction = OnReceivedConstants.OnReceived_None
                             Case Else
-                                m_oGNetBuffer.Append(b)
+                                m_oGNetBuffer.Append(bRxByte)
                                 ' Each text byte restarts the SendGNetCMD timeout, so that
                                 ' timeout limits silence between bytes, not the length of the
                                 ' whole reply.
@@ -2129,9 +2125,9 @@ Partial Public Class GNetPlus
     End Sub
     Private Function GNetCheckSum(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Byte
         Dim iSum As Integer
-        Dim tempLength As Integer = bBuffer.Length - iOffset
-        If iLength = -1 OrElse iLength > tempLength Then
-            iLength = tempLength
+        Dim iMaxLength As Integer = bBuffer.Length - iOffset
+        If iLength = -1 OrElse iLength > iMaxLength Then
+            iLength = iMaxLength
         End If
         Dim i As Integer
         For i = iOffset To iOffset + iLength - 1
@@ -2150,7 +2146,7 @@ Partial Public Class GNetPlus
         Polling = -1
         If QueryEx(bAddress, 0) Then
             Polling = 0
-            iLowerByte = GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE
+            iLowerByte = GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE
             bParamValues = Nothing
             If GetReplyValue(bParamValues) AndAlso bParamValues IsNot Nothing AndAlso 0 < bParamValues.Length Then
                 If bParamValues.Length < 4 Then
@@ -2158,7 +2154,7 @@ Partial Public Class GNetPlus
                 End If
                 Polling = BitConverter.ToInt32(bParamValues, 0)
                 If 2 <= bParamValues.Length Then
-                    iLowerByte = CType(bParamValues(1), Integer)
+                    iLowerByte = bParamValues(1)
                 End If
             End If
             ' Stored without MaxPackageDataSize's clamp. GetRegister and SetRegister treat a
@@ -2281,21 +2277,21 @@ Partial Public Class GNetPlus
     Public Function SetDateTime(ByVal dtDateAndTime As Date) As Boolean
         Dim bIsOk As Boolean = False
         Dim iYear As Integer = Year(dtDateAndTime)
-        Dim iParams() As Byte
+        Dim bParams() As Byte
         ' Only years 2000 to 2099 are accepted, sent as two BCD digits; other years set
         ' OUTOFSIZE and nothing is sent. Function 7 carries 7 BCD bytes, seconds first and
         ' year last, and the weekday counts Sunday as 1.
         Select Case iYear
             Case 2000 To 2099
-                ReDim iParams(6)
-                iParams(GNETTIME_YEAR) = CType(ValueToBCD(iYear - 2000), Byte)
-                iParams(GNETTIME_MONTH) = CType(ValueToBCD(Month(dtDateAndTime)), Byte)
-                iParams(GNETTIME_DAY) = CType(ValueToBCD(Day(dtDateAndTime)), Byte)
-                iParams(GNETTIME_DAYOFWEEK) = CType(ValueToBCD(Weekday(dtDateAndTime, FirstDayOfWeek.Sunday)), Byte)
-                iParams(GNETTIME_HOUR) = CType(ValueToBCD(Hour(dtDateAndTime)), Byte)
-                iParams(GNETTIME_MINUTE) = CType(ValueToBCD(Minute(dtDateAndTime)), Byte)
-                iParams(GNETTIME_SECOND) = CType(ValueToBCD(Second(dtDateAndTime)), Byte)
-                If Query(7, iParams) Then
+                ReDim bParams(6)
+                bParams(GNETTIME_YEAR) = CType(ValueToBCD(iYear - 2000), Byte)
+                bParams(GNETTIME_MONTH) = CType(ValueToBCD(Month(dtDateAndTime)), Byte)
+                bParams(GNETTIME_DAY) = CType(ValueToBCD(Day(dtDateAndTime)), Byte)
+                bParams(GNETTIME_DAYOFWEEK) = CType(ValueToBCD(Weekday(dtDateAndTime, FirstDayOfWeek.Sunday)), Byte)
+                bParams(GNETTIME_HOUR) = CType(ValueToBCD(Hour(dtDateAndTime)), Byte)
+                bParams(GNETTIME_MINUTE) = CType(ValueToBCD(Minute(dtDateAndTime)), Byte)
+                bParams(GNETTIME_SECOND) = CType(ValueToBCD(Second(dtDateAndTime)), Byte)
+                If Query(7, bParams) Then
                     bIsOk = True
                 End If
             Case Else
@@ -2316,20 +2312,20 @@ Partial Public Class GNetPlus
         Dim iHour As Integer
         Dim iMinute As Integer
         Dim iSecond As Integer
-        Dim iParams() As Byte
+        Dim bParams() As Byte
         dtDateTime = Nothing
         ' Function 8. A byte that is not valid BCD becomes -1, and New DateTime then throws
         ' ArgumentOutOfRangeException, which is not caught here. When the query fails, the
         ' parameterless overload returns Date's default value.
         If Query(8) Then
-            ReDim iParams(6)
-            If GetReplyValue(iParams) Then
-                iYear = BCDToValue(iParams(GNETTIME_YEAR)) + 2000
-                iMonth = BCDToValue(iParams(GNETTIME_MONTH))
-                iDay = BCDToValue(iParams(GNETTIME_DAY))
-                iHour = BCDToValue(iParams(GNETTIME_HOUR))
-                iMinute = BCDToValue(iParams(GNETTIME_MINUTE))
-                iSecond = BCDToValue(iParams(GNETTIME_SECOND))
+            ReDim bParams(6)
+            If GetReplyValue(bParams) Then
+                iYear = BCDToValue(bParams(GNETTIME_YEAR)) + 2000
+                iMonth = BCDToValue(bParams(GNETTIME_MONTH))
+                iDay = BCDToValue(bParams(GNETTIME_DAY))
+                iHour = BCDToValue(bParams(GNETTIME_HOUR))
+                iMinute = BCDToValue(bParams(GNETTIME_MINUTE))
+                iSecond = BCDToValue(bParams(GNETTIME_SECOND))
 
                 dtDateTime = New DateTime(iYear, iMonth, iDay, iHour, iMinute, iSecond)
                 bIsOk = True
@@ -2367,7 +2363,7 @@ Partial Public Class GNetPlus
             If iSize > GNETPLUS_PACKAGE_MAX_DATA_SIZE Then
                 iSize = GNETPLUS_PACKAGE_MAX_DATA_SIZE
             ElseIf iSize < 1 Then
-                iSize = GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE
+                iSize = GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE
             End If
             For iIndex = 0 To iLength - 1 Step iSize
                 Dim iDataSize As Integer = iLength - iIndex
@@ -2500,7 +2496,7 @@ Partial Public Class GNetPlus
             If iSize > GNETPLUS_PACKAGE_MAX_DATA_SIZE - 2 Then
                 iSize = GNETPLUS_PACKAGE_MAX_DATA_SIZE - 2
             ElseIf iSize < 1 Then
-                iSize = GNETPLUS_PACKAGE_DEFALUT_DATA_SIZE
+                iSize = GNETPLUS_PACKAGE_DEFAULT_DATA_SIZE
             End If
 
             For iIndex = 0 To iLength - 1 Step iSize
@@ -2643,7 +2639,7 @@ Partial Public Class GNetPlus
     ''' LOSTBYTE is recorded only when the call failed, no other error is already recorded, and
     ''' the reply package reports lost bytes.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal bResult As Boolean) As Boolean
         If Not bResult AndAlso 0 = m_iGNetErrorCode AndAlso m_tGNetPlus.Package.IsLostByte Then
             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE
         End If
@@ -2653,7 +2649,7 @@ Partial Public Class GNetPlus
     ''' Resets the error code, then derives it from this reply's function code. Unlike QueryEx,
     ''' the NAK code here is not masked by ErrorCodeLength.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal oGNetBuffer As GNetBuffer, ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal oGNetBuffer As GNetBuffer, ByVal bResult As Boolean) As Boolean
         Dim iErrorCode As Integer
         With oGNetBuffer
             m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK
@@ -2719,7 +2715,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2730,7 +2726,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2741,7 +2737,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2752,7 +2748,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2763,7 +2759,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2774,7 +2770,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2785,7 +2781,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2796,7 +2792,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2807,7 +2803,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
             bReplyCode = oMsg.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
@@ -2818,7 +2814,7 @@ Partial Public Class GNetPlus
         oMsg = m_oGNetPlusReplys(iIndex)
         If oMsg IsNot Nothing Then
             bResult = (0 <> oMsg.GNetCopyTo(Value))
-            bResult = m_bCheckLostByte(oMsg, bResult)
+            bResult = CheckLostByte(oMsg, bResult)
         End If
         Return bResult
     End Function
@@ -2826,19 +2822,19 @@ Partial Public Class GNetPlus
         Return m_oGNetPlusReply
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As Byte) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value, iOffset, iLength))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value, iOffset, iLength))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As Short) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As Integer) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Overloads Function GetReplyValue(ByRef Value As String) As Boolean
-        Return m_bCheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(0 <> m_oGNetPlusReply.CopyTo(Value))
     End Function
     Public Function GetReplyValueSize() As Integer
         Return m_oGNetPlusReply.GetSize
@@ -2866,7 +2862,7 @@ Partial Public Class GNetPlus
     Public Property IsMonitor() As Boolean
         Get
             ' True when any monitor bit is set. Setting True turns on all three kinds.
-            Return 0 <> CType(CommMonitorType, Integer)
+            Return 0 <> CommMonitorType
         End Get
         Set(ByVal value As Boolean)
             If value Then
@@ -3014,15 +3010,15 @@ Partial Public Class GNetPlus
                 iLength = GNETPLUS_PACKAGE_MAX_DATA_SIZE
             End If
             ReDim bData(GNETPLUS_MIN_LENGTH + iLength - 1)
-            bData(0) = GNET_SOH
-            bData(1) = Address
-            bData(2) = Code
-            bData(3) = CType(iLength And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
+            bData(GNETPLUS_HEADER) = GNET_SOH
+            bData(GNETPLUS_ADDRESS) = Address
+            bData(GNETPLUS_FUNCTION) = Code
+            bData(GNETPLUS_LENGTH) = CType(iLength And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
             If 0 < iLength Then
-                Array.Copy(ParameterDatas, 0, bData, 4, iLength)
+                Array.Copy(ParameterDatas, 0, bData, GNETPLUS_DATA, iLength)
             End If
             iCRC = GNetPlus.GNetPlusCRC16(bData, 1, 3 + iLength, CRC_PRESET)
-            iLength = iLength + 4
+            iLength = iLength + GNETPLUS_CRC16_H
             bData(iLength) = CType((iCRC >> 8) And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
             bData(iLength + 1) = CType(iCRC And GNETPLUS_PACKAGE_MAX_DATA_SIZE, Byte)
             Return bData
