@@ -65,7 +65,7 @@ Partial Public Class GNetPlus
 End Class
 
 ''' <summary>
-''' Written unqualified in UM800L.2.vb, which has no Imports, so these enums are top-level.
+''' Written unqualified in UM800L.PortAndInventory.vb, which has no Imports, so these enums are top-level.
 ''' </summary>
 Public Enum QueryCodes As Byte
     SELECT_TAG = &H33
@@ -77,7 +77,7 @@ Public Enum CommandGroupConstants As Byte
 End Enum
 
 ''' <summary>
-''' EEPROM addresses (written unqualified in UM800L.6.vb).
+''' EEPROM addresses (written unqualified in UM800L.EEPROMAndEvents.vb).
 ''' </summary>
 Public Enum RegisterIDConstants As Byte
     BAUDRATE = &H10
@@ -86,7 +86,7 @@ Public Enum RegisterIDConstants As Byte
 End Enum
 
 ''' <summary>
-''' RF chip registers (written unqualified in UM800L.5.vb).
+''' RF chip registers (written unqualified in UM800L.FrequencyAndRF.vb).
 ''' </summary>
 Public Enum To800L_Registers As Byte
     RFHPOWRREG = 34

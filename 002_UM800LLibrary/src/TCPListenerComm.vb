@@ -1,7 +1,7 @@
 Option Strict On
 ''' <summary>
 ''' stand-in: no code creates one; UM800L only tests for this type, to skip its device check on
-''' open (UM800L.2.vb:189). It inherits TCPClientComm so that it is a working IMSComm; waiting
+''' open (UM800L.PortAndInventory.vb:189). It inherits TCPClientComm so that it is a working IMSComm; waiting
 ''' for a device to connect in is not written.
 ''' </summary>
 <DebuggerNonUserCode()> _

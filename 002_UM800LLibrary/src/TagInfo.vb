@@ -1,6 +1,6 @@
 ''' <summary>
 ''' One tag as the reader reports it: PC + EPC bytes, optional TID bytes and the report fields.
-''' Callers reuse the report slots for other data (UM800L.6.vb), so they are stored as given.
+''' Callers reuse the report slots for other data (UM800L.EEPROMAndEvents.vb), so they are stored as given.
 ''' </summary>
 <DebuggerNonUserCode(), _
  DebuggerDisplay("EPC: {EPCHex}, TID: {TIDHex}")> _
@@ -24,7 +24,7 @@ Public Class TagInfo
     End Sub
 
     ''' <summary>
-    ''' Index -1, RSSI Integer.MinValue and frequency 0 mark "not reported", as in UM800L.2.vb.
+    ''' Index -1, RSSI Integer.MinValue and frequency 0 mark "not reported", as in UM800L.PortAndInventory.vb.
     ''' </summary>
     Public Sub New(ByVal iDeviceID As Integer, ByVal bEPCs As Byte(), ByVal bTIDs As Byte(), ByVal iAntenna As Integer)
         Me.New(iDeviceID, -1, Integer.MinValue, 0, bTIDs IsNot Nothing, bEPCs, bTIDs, Nothing, iAntenna)

@@ -444,7 +444,7 @@ Partial Public Class UM800L
         GetFromRegister = 2
         GetFromEEPROM = 3
         ''' <summary>
-        ''' A set mode plus 2 is the mode that reads the result back (UM800L.7.vb GPIOConfig).
+        ''' A set mode plus 2 is the mode that reads the result back (UM800L.GPIOAndTagData.vb GPIOConfig).
         ''' </summary>
         Set_PinInput = 0
         Set_PinOutput = 1
@@ -602,7 +602,7 @@ Partial Public Class UM800L
         <ComponentModel.Description("Search Status")> _
         SearchStatus = &HFF
         ''' <summary>
-        ''' Sent alone like StartSearch and StopSearch, whose values they share (UM800L.4.vb).
+        ''' Sent alone like StartSearch and StopSearch, whose values they share (UM800L.Gen2Commands.vb).
         ''' </summary>
         Inventory_Mode = StartSearch
         Inventory_Command = StopSearch
