@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.IO.Ports
-Imports UM800LLibrary.XGNet
 
 Partial Public Class UM800L
     Inherits Component

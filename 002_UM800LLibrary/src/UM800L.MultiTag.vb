@@ -1,8 +1,6 @@
 Option Explicit On
 Option Strict On
 
-Imports GNetLibrary
-
 
 Partial Public Class UM800L
     Inherits System.ComponentModel.Component
