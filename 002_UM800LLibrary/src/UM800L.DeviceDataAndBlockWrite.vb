@@ -332,10 +332,10 @@ Partial Public Class UM800L
                 Dim bCommandValue(3 + iCopyByteLen) As Byte
                 bCommandValue(0) = 0
                 bCommandValue(1) = 0
-                ' Byte 1 holds MAX_EEPROM_READ_WRITE_LEN only for a full 250-byte chunk; shorter
-                ' chunks leave it 0.
+                ' Byte 1 holds the no-reply flag only for a full 250-byte chunk; shorter chunks
+                ' leave it 0.
                 If (250 = iCopyAvailableByteLen) Then
-                    bCommandValue(1) = MAX_EEPROM_READ_WRITE_LEN
+                    bCommandValue(1) = BLOCK_COMMAND_SUB_FUNCTION_NO_REPLY_FLAG
                 End If
 
                 ' The address is in words, so byte offsets 0, 250 and 500 become word addresses 0,

@@ -871,7 +871,7 @@ Partial Public Class UM800L
                     If iPA_VRC_EN_Value = 0 AndAlso RFHPOWRREG = 17 Then
                         gvalue = 26
                         GoTo Exit_Func
-                    ElseIf iPA_VRC_EN_Value = 1 AndAlso RFHPOWRREG = GPIO_DEFAULT_MAX_PINS Then
+                    ElseIf iPA_VRC_EN_Value = 1 AndAlso RFHPOWRREG = 14 Then
                         gvalue = 50
                         GoTo Exit_Func
                     ElseIf iPA_VRC_EN_Value = 3 AndAlso RFHPOWRREG = 12 Then

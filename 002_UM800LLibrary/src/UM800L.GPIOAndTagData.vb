@@ -728,9 +728,9 @@ Partial Public Class UM800L
 
         If TagDataCount > 0 Then
             Const XEPCExternFlagMask As TagDataTypeConstants = &H7F
-            ' This is the same 128 as the write command number. As a flag it is bit 7 (&H80)
-            ' of the data type byte, and the low 7 bits are the type.
-            Const XEPCExternFlag As TagDataTypeConstants = MAX_EEPROM_READ_WRITE_LEN
+            ' As a flag it is bit 7 (&H80) of the data type byte, and the low 7 bits are the
+            ' type.
+            Const XEPCExternFlag As TagDataTypeConstants = REPLY_TAG_DATA_WITH_TID
             Dim iOffset As Integer = 0
             Dim oData As Byte() = Nothing
 
@@ -758,12 +758,12 @@ Partial Public Class UM800L
                     ' For EPC writes the first data byte is reported back as the word count;
                     ' other types report -1.
                     iWordCount = bTagDatas(0)
-                    If False = QueryWithReplyEPC(MAX_EEPROM_READ_WRITE_LEN, _
+                    If False = QueryWithReplyEPC(UM800L_WRITE_TAG_DATA, _
                                                  oData) Then
                         errCode = ToUM800LErrorCode(m_oGNetPlus.LastErrorCode, True)
                     End If
                 Else
-                    If m_oGNetPlus.Query(MAX_EEPROM_READ_WRITE_LEN, oData) Then
+                    If m_oGNetPlus.Query(UM800L_WRITE_TAG_DATA, oData) Then
                         Dim Reply As Byte() = Nothing
                         If m_oGNetPlus.GetReplyValue(Reply) AndAlso _
                             Reply IsNot Nothing AndAlso _
@@ -899,7 +899,7 @@ Partial Public Class UM800L
                                   ByVal bTagDataType As TagDataTypeConstants, _
                                   ByVal bTagDatas As Byte()) As TagDataResult
         Const XEPCExternFlagMask As TagDataTypeConstants = &H7F
-        Const XEPCExternFlag As TagDataTypeConstants = MAX_EEPROM_READ_WRITE_LEN
+        Const XEPCExternFlag As TagDataTypeConstants = REPLY_TAG_DATA_WITH_TID
         ' Sets or clears bit 7 of the data type. The public WriteTagData overloads always pass
         ' True, so they always request the TID.
         If bIsResultWithTID Then
@@ -1069,7 +1069,7 @@ Partial Public Class UM800L
                                  ByVal bIsResultWithTID As Boolean, _
                                  ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
         Const XEPCExternFlagMask As TagDataTypeConstants = &H7F
-        Const XEPCExternFlag As TagDataTypeConstants = MAX_EEPROM_READ_WRITE_LEN
+        Const XEPCExternFlag As TagDataTypeConstants = REPLY_TAG_DATA_WITH_TID
         If bIsResultWithTID Then
             'EPC data with TID
             bTagDataType = XEPCExternFlag Or _

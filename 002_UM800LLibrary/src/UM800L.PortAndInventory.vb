@@ -674,9 +674,9 @@ Partial Public Class UM800L
 
                 ReDim bParams(iLen - 1)
 
-                ' 128 is &H80. The high bit marks that password bytes follow, and the low 7 bits
-                ' are filled below with the EPC length or &H7F.
-                bParams(0) = MAX_EEPROM_READ_WRITE_LEN
+                ' The high bit marks that password bytes follow, and the low 7 bits are filled
+                ' below with the EPC length or &H7F.
+                bParams(0) = EPCLEN_PASSWORD_FLAG
 
                 Array.Copy(bPassWord, 0, bParams, 1, iPasswordLen)
             End If
