@@ -44,7 +44,7 @@ Partial Public Class UM800L
                 Array.Copy(bBuffer, 0, bCommandValue, 3, iDeviceDataLength)
             End If
 
-            bResult = m_oGNetPlus.Query(221, bCommandValue, -1, 0, 0, 0, -1)
+            bResult = m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommandValue, -1, 0, 0, 0, -1)
         End If
 
         Return bResult
@@ -68,7 +68,7 @@ Partial Public Class UM800L
         bCommandValue(1) = bDataIndex
 
         Dim oDeviceData As DeviceData = Nothing
-        If (m_oGNetPlus.Query(221, bCommandValue, -1, 0, 0, 0, -1)) Then
+        If (m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommandValue, -1, 0, 0, 0, -1)) Then
             Dim oBytes As ByteBuffer = m_oGNetPlus.GetReplyValue
 
             If (Not oBytes Is Nothing) Then
@@ -107,7 +107,7 @@ Partial Public Class UM800L
             bCommand(1) = bDataIndex
             Array.Copy(bKeys, 0, bCommand, 2, iKeyLength)
 
-            bResult = m_oGNetPlus.Query(221, bCommand, -1, 0, 0, 0, -1)
+            bResult = m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommand, -1, 0, 0, 0, -1)
         End If
 
         Return bResult
@@ -132,7 +132,7 @@ Partial Public Class UM800L
             Array.Copy(bCommands, 0, bExtraCommand, 2, iExtraCommandLength)
         End If
 
-        Return m_oGNetPlus.QueryEx(bAddress, 234, bExtraCommand, bExtraCommand.Length, 0, 0, 0, iMultiReplayTimeout)
+        Return m_oGNetPlus.QueryEx(bAddress, UM800L_EXTRA_CMD, bExtraCommand, bExtraCommand.Length, 0, 0, 0, iMultiReplayTimeout)
     End Function
 
     Public Function ExtraCommand(ByVal bExtraId As ExtraIdConstants, ByVal bCommands As Byte()) As Boolean
@@ -161,7 +161,7 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function ProtectTagPrivacy(ByVal bParams As Byte()) As ProtectTagPrivacy.ProtectTagResult
         Dim oResult As ProtectTagPrivacy.ProtectTagResult = Nothing
-        Dim bResult As Boolean = QueryWithReplyEPC(&H71, bParams, -1, 0, 0, 0)
+        Dim bResult As Boolean = QueryWithReplyEPC(UM800L_PROTECT_TAG_PRIVACY, bParams, -1, 0, 0, 0)
 
         If (bResult) Then
             bResult = False
@@ -289,7 +289,7 @@ Partial Public Class UM800L
         bParams(1) = 0
         bParams(2) = CByte(iMode And &HFF)
 
-        Return m_oGNetPlus.Query(&HF0, bParams, -1, 0, 0, 0, -1)
+        Return m_oGNetPlus.Query(UE600_CMD_TEST, bParams, -1, 0, 0, 0, -1)
     End Function
 #End Region
 
@@ -310,7 +310,7 @@ Partial Public Class UM800L
             bCommandValue(0) = 0
             bCommandValue(1) = 0
 
-            oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(&H73, bCommandValue))
+            oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(BLOCK_COMMAND_CODE, bCommandValue))
         Else
             Dim iCopyByteLen, iEePromAddress As Integer
             Dim iBytePos, iCopyAvailableByteLen As Integer
@@ -346,7 +346,7 @@ Partial Public Class UM800L
                 bCommandValue(3) = CByte(iEePromAddress And &HFF)
 
                 Array.Copy(bBuffer, iBytePos, bCommandValue, 4, iCopyAvailableByteLen)
-                oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(&H73, bCommandValue))
+                oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(BLOCK_COMMAND_CODE, bCommandValue))
             Next
         End If
 
@@ -554,7 +554,7 @@ Partial Public Class UM800L
                 Next
                 ' A failed query gives the NAK's code, mapped as LastErrorCode. A successful one starts
                 ' from UNKNOWN until a tag info reply is read.
-                If (m_oGNetPlus.Query(&H73, oParamsList.ToArray, -1, 0, 0, 0, -1)) Then
+                If (m_oGNetPlus.Query(BLOCK_COMMAND_CODE, oParamsList.ToArray, -1, 0, 0, 0, -1)) Then
 
                     iErrorCode = UM800LErrorCode.UNKNOWN
                     Dim oReplyBuffer As ReplyWithTagInfoBuffer = GetReplyWithTagInfo()

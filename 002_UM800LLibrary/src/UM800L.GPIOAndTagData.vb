@@ -571,7 +571,7 @@ Partial Public Class UM800L
         Dim oData As Byte() = New Byte(1) {}
         oData(0) = CByte(iType) And &HFF
         oData(1) = bAction
-        BuzzerControl = m_oGNetPlus.Query(176, oData)
+        BuzzerControl = m_oGNetPlus.Query(UM800L_BUZZER_CONTROL, oData)
     End Function
 #End Region
 
@@ -618,7 +618,7 @@ Partial Public Class UM800L
         oData(1) = CByte(bMode) And &HFF
 
         '   Send query
-        If m_oGNetPlus.Query(30, oData) Then
+        If m_oGNetPlus.Query(UM800L_SELECT_ANTENNA_MODE, oData) Then
             Dim Reply As Byte() = Nothing
             If m_oGNetPlus.GetReplyValue(Reply) AndAlso _
                 Reply IsNot Nothing AndAlso _
@@ -664,7 +664,7 @@ Partial Public Class UM800L
         GetAntennaInfo = Nothing
 
         '   Send query
-        If m_oGNetPlus.Query(30) Then
+        If m_oGNetPlus.Query(UM800L_SELECT_ANTENNA_MODE) Then
             '   Get reply value from GNetPlus instance
             Dim Reply As Byte() = Nothing
             If m_oGNetPlus.GetReplyValue(Reply) AndAlso _
@@ -975,7 +975,7 @@ Partial Public Class UM800L
         oData(0) = CByte(bEPCLen)
         oData(1) = bDataType
 
-        If m_oGNetPlus.Query(129, oData) Then
+        If m_oGNetPlus.Query(UM800L_READ_TAG_DATA, oData) Then
             Dim val As Byte() = Nothing
             ' Stays UNKNOWN unless the data block parses.
             errCode = UM800LErrorCode.UNKNOWN

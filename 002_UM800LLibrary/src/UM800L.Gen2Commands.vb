@@ -405,7 +405,7 @@ Partial Public Class UM800L
             ReDim Preserve Params(0 To iOffset + 9 - 1)
             Params(iOffset + 0) = &HE2 : Params(iOffset + 1) = 0
             CopyUntraceableInfoToBytes(oUntraceableInfo, Params, iOffset + 2)
-            bResult = Me.QueryWithReplyEPC(105, Params)
+            bResult = Me.QueryWithReplyEPC(GEN2_EXTRA_COMMAND_CODE, Params)
         End If
         Return bResult
     End Function
