@@ -878,9 +878,9 @@ Partial Public Class UM800L
         Select Case bEPCLen
             ' Only 0 and 127 are accepted, and 127 maps to PREVIOUS_EPC. Any other length
             ' gives a PARAMETER error without a query.
-            Case 0, 127
+            Case EPCLEN_ANY_EPC, EPCLEN_PREVIOUS_EPC
                 Dim szEPC As String = Nothing
-                If 127 = bEPCLen Then
+                If EPCLEN_PREVIOUS_EPC = bEPCLen Then
                     szEPC = PREVIOUS_EPC
                 End If
                 WriteTagData = WriteTagDataEx(Nothing, _
@@ -918,9 +918,9 @@ Partial Public Class UM800L
     Public Function WriteTagData(ByVal bIsPreviousTag As Boolean, _
                                 ByVal bTagDataType As TagDataTypeConstants, _
                                 ByVal bTagDatas As Byte()) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         WriteTagData = WriteTagData(bEPCLen, True, _
@@ -936,9 +936,9 @@ Partial Public Class UM800L
     Public Function WriteTagData(ByVal bIsPreviousTag As Boolean, _
                                 ByVal bTagDataType As TagDataTypeConstants, _
                                ByVal szTagData As String) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         WriteTagData = WriteTagData(bEPCLen, True, _
@@ -1048,10 +1048,10 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function ReadTagDataEx(ByVal bIsPreviousTag As Boolean, _
                                   ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
 
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         ReadTagDataEx = ReadTagDataEx(bEPCLen, bTagDataType)
@@ -1096,16 +1096,16 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function ReadTagData(ByVal bIsPreviousTag As Boolean, _
                                  ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         ReadTagData = ReadTagData(bEPCLen, True, bTagDataType)
     End Function
 
     Public Function ReadTagData(ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
-        ReadTagData = ReadTagData(0, True, bTagDataType)
+        ReadTagData = ReadTagData(EPCLEN_ANY_EPC, True, bTagDataType)
     End Function
 #End Region
 

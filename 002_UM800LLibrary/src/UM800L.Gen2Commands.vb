@@ -22,7 +22,7 @@ Partial Public Class UM800L
         Dim bResult As Boolean, iStatus As Byte, Value() As Byte
         Dim j As Integer
         Dim bGetTagInfo As Boolean = False
-        If (Not (Params Is Nothing)) AndAlso ((Params(0) And &H7F) <> &H7F) Then
+        If (Not (Params Is Nothing)) AndAlso ((Params(0) And EPCLEN_LENGTH_MASK) <> EPCLEN_PREVIOUS_EPC) Then
             Me.m_oCurrentTag = Nothing
             bGetTagInfo = True
         End If

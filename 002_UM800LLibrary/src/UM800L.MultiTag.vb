@@ -476,7 +476,7 @@ Partial Public Class UM800L
                                     oEachPackageBuffer.Add(bBuffer)
                                     ReDim bBuffer(0)
                                     iParamCount = 1
-                                    bBuffer(0) = &H7F    '表示完了
+                                    bBuffer(0) = EPCLEN_PREVIOUS_EPC    '表示完了
                                 Else
                                     ReDim Preserve bBuffer(iParamCount + iBlockLength - 1)
                                     iBlockLength -= 5

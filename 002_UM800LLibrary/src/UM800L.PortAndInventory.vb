@@ -688,7 +688,7 @@ Partial Public Class UM800L
             If szEPC = PREVIOUS_EPC Then
                 ' &H7F in the low 7 bits is sent instead of any EPC bytes, and m_oCurrentTag is
                 ' left as it is.
-                bParams(0) = bParams(0) Or &H7F
+                bParams(0) = bParams(0) Or EPCLEN_PREVIOUS_EPC
             Else
                 bEPC = HexToBytes(szEPC)
 
@@ -709,7 +709,7 @@ Partial Public Class UM800L
             iTotalLen = iLen
             If 0 < iEPCLen Then
                 iTotalLen += iEPCLen
-                bParams(0) = CByte(bParams(0) Or (iEPCLen And &H7F))
+                bParams(0) = CByte(bParams(0) Or (iEPCLen And EPCLEN_LENGTH_MASK))
             End If
 
             If bExternFlag <> 0 Then
@@ -724,8 +724,8 @@ Partial Public Class UM800L
                 ' (EPC length or &H7F) move to the byte after the flag. Example: a password and a
                 ' 12-byte EPC give &H8C, which becomes &HFE. It is followed by 4 password bytes,
                 ' the flag, &H0C and the 12 EPC bytes, 19 bytes in all.
-                bParams(0) = (&H80 And bTemp) Or &H7E
-                bTemp = bTemp And &H7F
+                bParams(0) = (EPCLEN_PASSWORD_FLAG And bTemp) Or EPCLEN_EXTERN_HEADER
+                bTemp = bTemp And EPCLEN_LENGTH_MASK
                 bParams(iLen) = bExternFlag
                 bParams(iLen + 1) = bTemp
                 iLen += 2
