@@ -646,12 +646,12 @@ Partial Public Class UM800L
                     ' Bit &H20 marks a locked bank and bit &H40 the end of the bank, and both are
                     ' removed from the stored bank. For example, &H63 gives bank 3, locked and at
                     ' the end of the bank.
-                    If ((bMemBank And CType(&H20, Gen2.MemBank)) <> 0) Then
+                    If ((bMemBank And CType(MEM_BANK_LOCK_FLAG, Gen2.MemBank)) <> 0) Then
                         bIsLocked = True
                         bMemBank = bMemBank And CType(&HDF, Gen2.MemBank)
                     End If
 
-                    If ((bMemBank And CType(&H40, Gen2.MemBank)) <> 0) Then
+                    If ((bMemBank And CType(MEM_BANK_END_OF_DATA_FLAG, Gen2.MemBank)) <> 0) Then
                         bIsEndOfMemBank = True
                         bMemBank = bMemBank And CType(&HBF, Gen2.MemBank)
                     End If

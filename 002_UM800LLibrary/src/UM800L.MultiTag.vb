@@ -74,13 +74,13 @@ Partial Public Class UM800L
                 Dim bBankBlocks() As Byte = Nothing
                 For iIndex As Integer = 0 To .GetReplyValuesCount() - 1
                     bBuffer = Nothing
-                    bCode = &H15
+                    bCode = GNET_NAK
                     If .GetReplyValues(iIndex, bCode, bBuffer, -1, 0) AndAlso Not bBuffer Is Nothing Then
-                        If bCode = &H6 Then
+                        If bCode = GNET_ACK Then
                             If bBuffer.Length >= 5 Then
                                 iValue = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
                                 iErrorCode = bBuffer(0)
-                                If (iErrorCode And &H20) <> 0 Then
+                                If (iErrorCode And MEM_BANK_LOCK_FLAG) <> 0 Then
                                     'Lock_XX
                                     Dim iValueLock As Integer = (CInt(bBuffer(3)) << 8) Or bBuffer(4)
                                     If iBankValue <> -1 AndAlso Not bBankBlocks Is Nothing Then
@@ -94,7 +94,7 @@ Partial Public Class UM800L
                                 Else
                                     If Not bBuffer(0) = &H81 Then
                                         iLen = bBuffer.Length - 3
-                                        If (iBankValue And &H1F) <> (iErrorCode And &H1F) OrElse iValue <> (iBankOffset + (iBankLength >> 1)) Then
+                                        If (iBankValue And MEM_BANK_BANKS_MASK) <> (iErrorCode And MEM_BANK_BANKS_MASK) OrElse iValue <> (iBankOffset + (iBankLength >> 1)) Then
                                             If iBankValue <> -1 AndAlso Not bBankBlocks Is Nothing Then
                                                 oResults.Add(New MultiResultItem(CType(CByte(iBankValue), ResultMemBank), iBankOffset, bBankBlocks))
                                             End If
@@ -109,7 +109,7 @@ Partial Public Class UM800L
                                     End If
                                 End If
                             End If
-                        ElseIf bCode = &H15 Then
+                        ElseIf bCode = GNET_NAK Then
                             If iBankLength > 0 Then
                                 oResults.Add(New MultiResultItem(CType(CByte(iBankValue), ResultMemBank), iBankOffset, bBankBlocks))
                                 bBankBlocks = Nothing
@@ -484,7 +484,7 @@ Partial Public Class UM800L
 
                                     If IsWriteCheckMode Then
                                         'Set to register and write check...
-                                        bBuffer(iParamCount) = CByte(&H80 Or oBankData.MemBank)
+                                        bBuffer(iParamCount) = CByte(MULTI_WRITE_MEM_BANK_WRITE_CHECK_FLAG Or oBankData.MemBank)
                                     Else
                                         bBuffer(iParamCount) = CByte(oBankData.MemBank)
                                     End If
@@ -521,21 +521,21 @@ Partial Public Class UM800L
                             Exit For
                         End If
                     End If
-                    iErrorCode = &H15
+                    iErrorCode = GNET_NAK
                     For iIndex As Integer = 0 To iLen - 1
                         bBuffer = Nothing
                         If .GetReplyValues(iIndex, iErrorCode, bBuffer, -1, 0) AndAlso Not bBuffer Is Nothing Then
                             Try
-                                If bBuffer.Length = 1 AndAlso iErrorCode = &H15 Then
+                                If bBuffer.Length = 1 AndAlso iErrorCode = GNET_NAK Then
                                     oReplyResults.Add(New MultiResultItem(ToUM800LErrorCode(bBuffer(0))))
                                 Else
                                     Dim iMemBank As Gen2.LockMemBank = CType(bBuffer(0), Gen2.LockMemBank)
                                     Dim iStartWordAddress As Integer = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
                                     Dim iWordLength As Integer = (CInt(bBuffer(3)) << 8) Or bBuffer(4)
-                                    If iErrorCode = &H6 Then
+                                    If iErrorCode = GNET_ACK Then
                                         'Lock_XX
                                         If bBuffer(0) <> &H81 Then
-                                            If (iMemBank And CType(&H20, Gen2.LockMemBank)) <> 0 AndAlso (iMemBank And CType(&H1F, Gen2.LockMemBank)) = 0 Then
+                                            If (iMemBank And CType(MEM_BANK_LOCK_FLAG, Gen2.LockMemBank)) <> 0 AndAlso (iMemBank And CType(MEM_BANK_BANKS_MASK, Gen2.LockMemBank)) = 0 Then
                                                 Select Case iStartWordAddress
                                                     Case 0 To 1
                                                         iMemBank = Gen2.LockMemBank.KillPassword
