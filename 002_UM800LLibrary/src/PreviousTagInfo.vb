@@ -45,7 +45,7 @@
         If (Not szXEPC Is Nothing) Then
             ' String.Compare here is case-sensitive, so only the exact text "PREVIOUS EPC"
             ' makes a marker. Nothing returns Nothing.
-            If (0 = String.Compare("PREVIOUS EPC", szXEPC)) Then
+            If (0 = String.Compare(UM800L.PREVIOUS_EPC, szXEPC)) Then
                 oReturns = New PreviousTagInfo()
             Else
                 oReturns = TagInfo.Parse(szXEPC)
@@ -64,7 +64,7 @@
             Dim bEPCs() As Byte, bTIDs() As Byte
             bEPCs = Nothing : bTIDs = Nothing
             If (Not szXEPC Is Nothing) Then
-                If (0 = String.Compare(szXEPC, "PREVIOUS EPC")) Then
+                If (0 = String.Compare(szXEPC, UM800L.PREVIOUS_EPC)) Then
                     oReturns = New PreviousTagInfo()
                 Else
                     bEPCs = modByte.HexToBytes(szXEPC)

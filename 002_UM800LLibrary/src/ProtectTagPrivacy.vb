@@ -118,7 +118,7 @@ Public Class ProtectTagPrivacy
         End Sub
 
         Public Sub New()
-            Me.New(CType(CByte(0I), WritePersistenceConstants), Nothing)
+            Me.New(WritePersistenceConstants.VolatileMemory, Nothing)
         End Sub
 
         Public Function GetArgumentBytes() As Byte() Implements IProtectCommandArgs.GetArgumentBytes

@@ -35,13 +35,13 @@ Partial Public Class UM800L
 
             ' The value is three header bytes plus the data, so 5 data bytes make 8 bytes and null
             ' data sends the header alone.
-            Dim bCommandValue(3 + iDeviceDataLength - 1) As Byte
-            bCommandValue(0) = 1
+            Dim bCommandValue(DEVICE_DATA_SET_HEADER_LENGTH + iDeviceDataLength - 1) As Byte
+            bCommandValue(0) = DeviceDataCmdSubCmdConstants.SetData
             bCommandValue(1) = CByte(bDeviceDataIndex)
             bCommandValue(2) = CByte(bEncryptionType)
 
             If (iDeviceDataLength > 0) Then
-                Array.Copy(bBuffer, 0, bCommandValue, 3, iDeviceDataLength)
+                Array.Copy(bBuffer, 0, bCommandValue, DEVICE_DATA_CMD_SET_DATA_OFFSET, iDeviceDataLength)
             End If
 
             bResult = m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommandValue, -1, 0, 0, 0, -1)
@@ -64,7 +64,7 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function GetDeviceData(ByVal bDataIndex As Byte) As DeviceData
         Dim bCommandValue(1) As Byte
-        bCommandValue(0) = 0
+        bCommandValue(0) = DeviceDataCmdSubCmdConstants.GetData
         bCommandValue(1) = bDataIndex
 
         Dim oDeviceData As DeviceData = Nothing
@@ -103,9 +103,9 @@ Partial Public Class UM800L
         If (Not bKeys Is Nothing) Then
             Dim iKeyLength As Integer = bKeys.Length
             Dim bCommand(1 + iKeyLength) As Byte
-            bCommand(0) = 2
+            bCommand(0) = DeviceDataCmdSubCmdConstants.Unlock
             bCommand(1) = bDataIndex
-            Array.Copy(bKeys, 0, bCommand, 2, iKeyLength)
+            Array.Copy(bKeys, 0, bCommand, DEVICE_DATA_CMD_UNLOCK_KEY_OFFSET, iKeyLength)
 
             bResult = m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommand, -1, 0, 0, 0, -1)
         End If
@@ -307,7 +307,7 @@ Partial Public Class UM800L
         ' address or data.
         If (0 >= iBufferLen) Then
             Dim bCommandValue(1) As Byte
-            bCommandValue(0) = 0
+            bCommandValue(0) = BLOCK_COMMAND_SUB_FUNCTION_BLOCK_BUFFER
             bCommandValue(1) = 0
 
             oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(BLOCK_COMMAND_CODE, bCommandValue))
@@ -330,7 +330,7 @@ Partial Public Class UM800L
                 ' The value is four header bytes plus the padded data, so a 250-byte chunk gives
                 ' 254 bytes and a 7-byte chunk gives 12.
                 Dim bCommandValue(3 + iCopyByteLen) As Byte
-                bCommandValue(0) = 0
+                bCommandValue(0) = BLOCK_COMMAND_SUB_FUNCTION_BLOCK_BUFFER
                 bCommandValue(1) = 0
                 ' Byte 1 holds the no-reply flag only for a full 250-byte chunk; shorter chunks
                 ' leave it 0.
@@ -502,7 +502,7 @@ Partial Public Class UM800L
             If (MakePasswordWithXEPCHeader(bParams, iParamLength, AccessPassword, EPC, m_bXEPCExternFlag)) Then
                 Dim oParamsList As New List(Of Byte)
                 oParamsList.AddRange(bParams)
-                oParamsList.Add(1)
+                oParamsList.Add(BLOCK_COMMAND_SUB_FUNCTION_BLOCK_WRITE)
                 oParamsList.Add(bOneBlockWords)
 
                 oParamsList.Add(bWriteSpacingTime)

@@ -896,7 +896,7 @@ Partial Public Class UM800L
         ' The second payload byte selects the test: 0 stop, 1 continuous wave, 2 modulation, 3
         ' hopping.
         Return Me.m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST,
-                                    New Byte() {1, 0}, -1, 0, 0, 0, -1)
+                                    New Byte() {1, RADIO_TEST_MODE_STOP}, -1, 0, 0, 0, -1)
     End Function
 
     Public Function RadioTestContinuousWave(ByVal dblFrequencyMHz As Double) As Boolean
@@ -914,7 +914,7 @@ Partial Public Class UM800L
                 Case 0 To 255
                     bData = New Byte(2) {}
                     bData(0) = 1
-                    bData(1) = 1
+                    bData(1) = RADIO_TEST_MODE_CONTINUOUS_WAVE
 
                     bData(2) = CByte(iFrequencyKHzOrIndex And &HFF)
                     bRet = .m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
@@ -923,7 +923,7 @@ Partial Public Class UM800L
                     bData = New Byte(4) {}
                     Dim iFrequencyKHz As Integer = iFrequencyKHzOrIndex
                     bData(0) = 1
-                    bData(1) = 1
+                    bData(1) = RADIO_TEST_MODE_CONTINUOUS_WAVE
 
                     ' The frequency is sent big-endian in 3 bytes. Example: 915250 gives 0D F7 32.
                     ' Values outside both ranges send nothing and return False.
@@ -942,7 +942,7 @@ Partial Public Class UM800L
         Dim iFrequencyKHz As Integer = CInt(dblFrequencyMHz * 1000)
 
         bData(0) = 1
-        bData(1) = 2
+        bData(1) = RADIO_TEST_MODE_MODULATION
 
         'Set Frequency, big-endian as in RadioTestContinuousWave
         bData(2) = CByte((iFrequencyKHz And &HFF0000) >> 16)
@@ -960,7 +960,7 @@ Partial Public Class UM800L
             Select Case (iFrequencyIndex)
                 Case 0 To 255
                     bData(0) = 1
-                    bData(1) = 2
+                    bData(1) = RADIO_TEST_MODE_MODULATION
                     bData(2) = CByte((iFrequencyIndex And &HFF))
                     bRet = .m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
 
@@ -979,7 +979,7 @@ Partial Public Class UM800L
         Dim bData(1) As Byte
 
         bData(0) = 1
-        bData(1) = 3
+        bData(1) = RADIO_TEST_MODE_HOPPING
 
         Return Me.m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
     End Function

@@ -470,7 +470,7 @@ Partial Public Class UM800L
         End Select
 
         If bBaudrateRegister <> Nothing Then
-            bResult = SetEEPROM(16, bBaudrateRegister)
+            bResult = SetEEPROM(RegisterIDConstants.BAUDRATE, bBaudrateRegister)
 
             If bResult Then
                 bResult = UpdateEEPRomToRegister(-1, iBaudrate)

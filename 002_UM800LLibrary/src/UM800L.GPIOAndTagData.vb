@@ -606,11 +606,11 @@ Partial Public Class UM800L
         SetSelectAntennaMode = -1
 
         'Check mode
-        If bMode > 4 Then
+        If bMode > SelectAntennaModes.SetAntennaWithAuto Then
             bMode = SelectAntennaModes.Auto
         End If
         ' Only modes 3 and 4 carry an antenna number; lower modes always send antenna 0.
-        If bMode < 3 Then
+        If bMode < SelectAntennaModes.SetAntenna Then
             bAntenna = 0
         End If
 
@@ -643,7 +643,7 @@ Partial Public Class UM800L
 
     Public Function SetSelectAntenna(ByVal bAntenna As Byte) As Integer
         ' Mode 3 sends the antenna number as given.
-        SetSelectAntenna = SetSelectAntennaMode(CType(3, SelectAntennaModes), bAntenna)
+        SetSelectAntenna = SetSelectAntennaMode(SelectAntennaModes.SetAntenna, bAntenna)
     End Function
 
     Public Function SetSelectAntenna(ByVal bAntenna As Byte, ByVal bIsAutoAntenna As Boolean) As Integer

@@ -402,7 +402,7 @@ Partial Public Class UM800L
         If bResult Then
             ' Nine bytes follow the header: E2, 00, then the seven untraceable bytes. The command
             ' is sent as function 105.
-            ReDim Preserve Params(0 To iOffset + 9 - 1)
+            ReDim Preserve Params(0 To iOffset + GEN2_UNTRACEABLE_COMMAND_BYTE_LENGTH - 1)
             Params(iOffset + 0) = &HE2 : Params(iOffset + 1) = 0
             CopyUntraceableInfoToBytes(oUntraceableInfo, Params, iOffset + 2)
             bResult = Me.QueryWithReplyEPC(GEN2_EXTRA_COMMAND_CODE, Params)
@@ -452,7 +452,7 @@ Partial Public Class UM800L
         Dim bResult As Boolean = False : iSearchTagMode = SearchTagMode.StopSearch
         ' The mode is the first reply byte. On any failure it stays StopSearch and False is
         ' returned.
-        If Me.SearchTag(CType(&HFF, SearchTagCommand), DirectCast(Nothing, Gen2.SelectTagInfo)) Then
+        If Me.SearchTag(SearchTagCommand.SearchStatus, DirectCast(Nothing, Gen2.SelectTagInfo)) Then
             Dim Value() As Byte = Nothing
             If (Me.m_oGNetPlus.GetReplyValue(Value, -1, 0)) AndAlso (Not (Value Is Nothing)) AndAlso (0 < Value.Length) Then
                 iSearchTagMode = Value(0) : bResult = True
