@@ -699,7 +699,7 @@ Partial Public Class UM800L
     ''' The first four values are single bits, but &amp;H11 equals &amp;H10 Or RSSIScan. These
     ''' values cannot be combined as flags.
     ''' </summary>
-    Private Enum FrequencyOperationContstants As Byte
+    Private Enum FrequencyOperationConstants As Byte
         RSSIScan = &H1
         ReflectedPowerScan = &H2
         AddToFrequencyList = &H4

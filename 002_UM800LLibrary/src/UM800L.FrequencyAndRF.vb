@@ -54,7 +54,7 @@ Partial Public Class UM800L
 
                     If bIsFirstFrequency Then
                         bIsFirstFrequency = False
-                        bResult = OperateFrequency(UM800L.FrequencyOperationContstants.CreateFrequencyList, bSentData)
+                        bResult = OperateFrequency(UM800L.FrequencyOperationConstants.CreateFrequencyList, bSentData)
 
                         ' A count of 0 right after the first pick means the caller gave a single
                         ' channel, which is then added a second time.
@@ -64,12 +64,12 @@ Partial Public Class UM800L
                             If bResult AndAlso oTmpUHFFrequencyList.Count = 0 Then
 
                                 ' Add one more channel
-                                bResult = OperateFrequency(UM800L.FrequencyOperationContstants.AddToFrequencyList, bSentData)
+                                bResult = OperateFrequency(UM800L.FrequencyOperationConstants.AddToFrequencyList, bSentData)
                             End If
                         End If
                     Else
                         ' Add all frequencies to list
-                        bResult = bResult AndAlso OperateFrequency(UM800L.FrequencyOperationContstants.AddToFrequencyList, bSentData)
+                        bResult = bResult AndAlso OperateFrequency(UM800L.FrequencyOperationConstants.AddToFrequencyList, bSentData)
                     End If
                     bSentData = Nothing
                 Loop
@@ -227,7 +227,7 @@ Partial Public Class UM800L
     ''' The frame is the operation code followed by bParams; e.g. six parameter bytes give a
     ''' seven-byte frame with the code at index 0.
     ''' </summary>
-    Private Function OperateFrequency(ByVal bOperation As UM800L.FrequencyOperationContstants,
+    Private Function OperateFrequency(ByVal bOperation As UM800L.FrequencyOperationConstants,
                                       Optional ByVal bParams() As Byte = Nothing) As Boolean
         Dim bSentData() As Byte
         Dim bResult As Boolean
@@ -282,7 +282,7 @@ Partial Public Class UM800L
         oArgs(4 + iWordOffset) = CType(iIdleTime >> 8 And &HFF, Byte)
 
         If iStoreInMemory = UM800L.StoreInMemoryConstants.InRegisterOnly Then
-            bResult = OperateFrequency(UM800L.FrequencyOperationContstants.SetFrequencyHoppingParameters, oArgs)
+            bResult = OperateFrequency(UM800L.FrequencyOperationConstants.SetFrequencyHoppingParameters, oArgs)
         Else
             bResult = SetEEPROM(32, oArgs.Length, oArgs, 0)
             If bResult AndAlso iStoreInMemory = UM800L.StoreInMemoryConstants.InEEPROMAndRegister Then
