@@ -665,7 +665,7 @@ Partial Public Class UM800L
 
     Private Enum TestCommandConstants As Byte
         SupportDevice = &H0
-        RadioReguation = &H1
+        RadioRegulation = &H1
     End Enum
 
     Private Enum DeviceVersionIndexConstants As Byte
