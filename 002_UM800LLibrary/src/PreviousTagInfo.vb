@@ -86,7 +86,7 @@
     Public Overloads Shared Function Parse(ByVal bXEPCs() As Byte, ByVal bTIDs() As Byte) As TagInfo
 
         Dim iEPCsLength As Integer
-        Dim iLength As Object
+        Dim iLength As Integer
 
         iLength = 0
         If (Not bTIDs Is Nothing) Then iLength = bTIDs.Length

@@ -428,7 +428,7 @@ Partial Public Class UM800L
 
 #Region "Get reflect power"
 
-    Private m_iReflectPowerGValue As Object = -1
+    Private m_iReflectPowerGValue As Integer = -1
     Private m_oReflectPowerGValueTimeout As New Timeout(INVENTORY_TAG_TIMEOUT)
 #End Region
 
