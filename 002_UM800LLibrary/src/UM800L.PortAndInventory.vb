@@ -702,7 +702,7 @@ Partial Public Class UM800L
 
         End If
 
-        Dim bKeepInvent As Boolean
+        Dim bIsXEPCWithTID As Boolean
         If MakePasswordWithXEPCHeader Then
             Dim iTotalLen As Integer
             Dim bTemp As Byte
@@ -735,24 +735,23 @@ Partial Public Class UM800L
                 Array.Copy(bEPC, 0, bParams, iLen, iEPCLen)
                 iLen += iEPCLen
 
-                Dim bUIDN2Byte() As Byte
+                Dim bTIDs() As Byte
                 Dim iPCEPCLen As Integer
 
-                bUIDN2Byte = Nothing
+                bTIDs = Nothing
                 iPCEPCLen = Gen2.GetPCEPCByteLength(bEPC(0))
                 ' Bytes beyond the length GetPCEPCByteLength derives from the first byte are kept
                 ' as TID bytes in m_oCurrentTag. The full EPC, including them, is still sent.
                 If iEPCLen > iPCEPCLen Then
-                    Dim iUIDN2Len As Integer
-                    iUIDN2Len = iEPCLen - iPCEPCLen
-                    ReDim bUIDN2Byte(iUIDN2Len - 1)
-                    bKeepInvent = True
-                    Array.Copy(bEPC, iPCEPCLen, bUIDN2Byte, 0, iUIDN2Len)
+                    Dim iTIDLen As Integer
+                    iTIDLen = iEPCLen - iPCEPCLen
+                    ReDim bTIDs(iTIDLen - 1)
+                    bIsXEPCWithTID = True
+                    Array.Copy(bEPC, iPCEPCLen, bTIDs, 0, iTIDLen)
                     ReDim Preserve bEPC(iPCEPCLen - 1)
                 End If
-                ' bKeepInvent sits where SelectTagGetReplyTagInfo passes bIsTIDExists, so it is
-                ' True only when trailing TID bytes were split off.
-                m_oCurrentTag = NewTagInfo(-1, -1, Integer.MinValue, 0, bKeepInvent, bEPC, bUIDN2Byte, -1)
+                ' bIsXEPCWithTID is True only when trailing TID bytes were split off.
+                m_oCurrentTag = NewTagInfo(-1, -1, Integer.MinValue, 0, bIsXEPCWithTID, bEPC, bTIDs, -1)
             End If
         End If
     End Function
