@@ -495,11 +495,11 @@ Partial Public Class UM800L
         oResult = Nothing
         bOutputs = Nothing
         iAddress = m_oGNetPlus.CurrentAddress
-        Dim iRxBitLen As Integer
+        Dim iDataLen As Integer
         With m_oGNetPlus
             If .GetReplyValue(bOutputs, -1, 0) Then
-                If bOutputs.Length >= 3 Then iRxBitLen = bOutputs(0)
-                If 0 < iRxBitLen Then
+                If bOutputs.Length >= 3 Then iDataLen = bOutputs(0)
+                If 0 < iDataLen Then
                     Dim bEPCs() As Byte
                     Dim bTIDs() As Byte
                     Dim iUIIByteLen As Integer
@@ -520,14 +520,14 @@ Partial Public Class UM800L
                     ' When byte 0 exceeds the PC+EPC length, the excess bytes are TID data right
                     ' after the EPC. Example: byte 0 = 20 with a 14-byte PC+EPC puts 6 TID bytes
                     ' at offset 15.
-                    If iRxBitLen > iUIIByteLen Then
-                        iTIDByteCount = iRxBitLen - iUIIByteLen
+                    If iDataLen > iUIIByteLen Then
+                        iTIDByteCount = iDataLen - iUIIByteLen
                         iOffset = 1 + iUIIByteLen
                         bIsTIDExists = True
                     Else
                         ' Otherwise the byte following byte-0 bytes of EPC data holds the TID byte
                         ' count.
-                        iOffset = 1 + iRxBitLen
+                        iOffset = 1 + iDataLen
                         If iOffset < bOutputs.Length Then
                             iTIDByteCount = bOutputs(iOffset)
                             iOffset += 1
@@ -561,7 +561,7 @@ Partial Public Class UM800L
                             m_oCurrentTag = oResult
                         End If
                     Else
-                        iRxBitLen = 0
+                        iDataLen = 0
                     End If
                 End If
             End If
