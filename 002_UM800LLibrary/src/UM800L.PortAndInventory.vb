@@ -256,7 +256,7 @@ Partial Public Class UM800L
 
 #End Region
 
-#Region "Invetory Tags"
+#Region "Inventory Tags"
 
     Public Function InventoryTags() As List(Of TagInfo)
         Return InventoryTags(False, INVENTORY_TAG_TIMEOUT, True)
@@ -283,14 +283,14 @@ Partial Public Class UM800L
     End Function
 
     Public Function InventoryTags(ByVal bIsReplyTagWithTID As Boolean, ByVal iWaitNextTagTimeout As Integer, ByVal bIsRaiseNewTagEvent As Boolean) As List(Of TagInfo)
-        Dim bInvetoryMode As InvetoryTagModeConstants
+        Dim bInventoryMode As InvetoryTagModeConstants
 
-        bInvetoryMode = InvetoryTagModeConstants.EPC
+        bInventoryMode = InvetoryTagModeConstants.EPC
         ' Asking for TID switches to XEPC mode; otherwise plain EPC is used.
         If bIsReplyTagWithTID Then
-            bInvetoryMode = InvetoryTagModeConstants.XEPC
+            bInventoryMode = InvetoryTagModeConstants.XEPC
         End If
-        Return InventoryTags(bInvetoryMode, iWaitNextTagTimeout, bIsRaiseNewTagEvent)
+        Return InventoryTags(bInventoryMode, iWaitNextTagTimeout, bIsRaiseNewTagEvent)
     End Function
 
     ''' <summary>
