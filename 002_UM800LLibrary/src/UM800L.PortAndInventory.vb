@@ -17,20 +17,20 @@ Partial Public Class UM800L
         ' Returns False on any exception. An already open port is closed first, with a 250 ms wait
         ' before the new name and settings apply.
         Dim Port As GNetPlus
-        Dim iSetting As String
+        Dim szBaudrate As String
         Dim iBaudrate As Integer
         Try
             Connect = False
 
             m_iMaxEEPRomReadWriteLen = MAX_EEPROM_READ_WRITE_LEN
 
-            iSetting = Settings
+            szBaudrate = Settings
             ' The baud rate is the first comma-separated field of Settings, e.g. "9600,n,8,1"
             ' gives 9600. Unparseable text counts as 19200.
-            Dim iPos As Integer = InStr(iSetting, ",")
-            If iPos > 0 Then iSetting = Mid(iSetting, 1, iPos - 1)
+            Dim iPos As Integer = InStr(szBaudrate, ",")
+            If iPos > 0 Then szBaudrate = Mid(szBaudrate, 1, iPos - 1)
 
-            If Not Integer.TryParse(iSetting, iBaudrate) Then iBaudrate = 19200
+            If Not Integer.TryParse(szBaudrate, iBaudrate) Then iBaudrate = 19200
 
             Port = m_oGNetPlus
             'if -1 then port is open
@@ -156,8 +156,8 @@ Partial Public Class UM800L
     Private Sub m_oGNetPlus_OnPortOpen(ByVal sender As Object, ByVal bIsPortOpened As Boolean) Handles m_oGNetPlus.OnPortOpen
         ' Every cached per-connection value goes back to its default on open, before
         ' IsCYTERENDevice is read below.
-        Dim IsOpen As Boolean
-        IsOpen = True
+        Dim bIsOpen As Boolean
+        bIsOpen = True
         If bIsPortOpened = True Then
             m_oCurrentTag = Nothing
             m_iMaxEEPRomReadWriteLen = MAX_EEPROM_READ_WRITE_LEN
@@ -185,13 +185,13 @@ Partial Public Class UM800L
             If Not TypeOf m_oGNetPlus.CurrentMSComm Is TCPListenerComm Then
                 If (IsCYTERENDevice = False) Then
                     m_oGNetPlus.PortOpen = False
-                    IsOpen = False
+                    bIsOpen = False
                 End If
             End If
 
         End If
 
-        If IsOpen = True Then
+        If bIsOpen = True Then
             Try
                 RaiseEvent OnPortOpen(Me, bIsPortOpened)
             Catch ex As Exception
