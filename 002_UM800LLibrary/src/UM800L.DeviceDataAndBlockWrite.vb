@@ -595,10 +595,6 @@ Partial Public Class UM800L
 #End Region
 #End Region
 
-#Region "HP HP HP"
-
-#End Region
-
 #Region "Extra Commands"
 
 

@@ -131,7 +131,7 @@ Partial Public Class UM800L
         Return m_oGNetPlus.EnumCommPort
     End Function
 
-#Region "8.3.New Events"
+#Region "GNetPlus Events"
     ''' <summary>
     ''' Subscriber exceptions are swallowed so they do not reach m_oGNetPlus.
     ''' </summary>
