@@ -26,7 +26,7 @@ Partial Public Class UM800L
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal ParamArray TagMemBankList() As Gen2.MemBankData) As MultiResultList
         Dim bSuccess As Boolean = False
         Dim oResults As MultiResultList = Nothing
-        Dim iErrorCode As Integer
+        Dim iMemBankValue As Integer
         With (m_oGNetPlus)
             Dim iLen As Integer
             Dim bBuffer() As Byte
@@ -79,8 +79,8 @@ Partial Public Class UM800L
                         If bCode = GNET_ACK Then
                             If bBuffer.Length >= 5 Then
                                 iValue = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
-                                iErrorCode = bBuffer(0)
-                                If (iErrorCode And MEM_BANK_LOCK_FLAG) <> 0 Then
+                                iMemBankValue = bBuffer(0)
+                                If (iMemBankValue And MEM_BANK_LOCK_FLAG) <> 0 Then
                                     'Lock_XX
                                     Dim iValueLock As Integer = (CInt(bBuffer(3)) << 8) Or bBuffer(4)
                                     If iBankValue <> -1 AndAlso Not bBankBlocks Is Nothing Then
@@ -90,16 +90,16 @@ Partial Public Class UM800L
                                         iBankLength = 0
                                         bBankBlocks = Nothing
                                     End If
-                                    oResults.Add(New MultiResultItem(CType(CByte(iErrorCode), ResultMemBank), iValue, iValueLock))
+                                    oResults.Add(New MultiResultItem(CType(CByte(iMemBankValue), ResultMemBank), iValue, iValueLock))
                                 Else
                                     If Not bBuffer(0) = &H81 Then
                                         iLen = bBuffer.Length - 3
-                                        If (iBankValue And MEM_BANK_BANKS_MASK) <> (iErrorCode And MEM_BANK_BANKS_MASK) OrElse iValue <> (iBankOffset + (iBankLength >> 1)) Then
+                                        If (iBankValue And MEM_BANK_BANKS_MASK) <> (iMemBankValue And MEM_BANK_BANKS_MASK) OrElse iValue <> (iBankOffset + (iBankLength >> 1)) Then
                                             If iBankValue <> -1 AndAlso Not bBankBlocks Is Nothing Then
                                                 oResults.Add(New MultiResultItem(CType(CByte(iBankValue), ResultMemBank), iBankOffset, bBankBlocks))
                                             End If
                                             bBankBlocks = Nothing
-                                            iBankValue = iErrorCode
+                                            iBankValue = iMemBankValue
                                             iBankOffset = iValue
                                             iBankLength = 0
                                         End If
@@ -118,7 +118,7 @@ Partial Public Class UM800L
                             End If
                             If bBuffer.Length >= 4 Then
                                 Dim iAckSize As Integer = 0
-                                iErrorCode = bBuffer(0)
+                                iMemBankValue = bBuffer(0)
                                 iValue = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
                                 Dim eErrorCode As UM800LErrorCode
                                 If bBuffer.Length >= 6 Then
@@ -128,7 +128,7 @@ Partial Public Class UM800L
                                     eErrorCode = ToUM800LErrorCode(bBuffer(3))
                                 End If
                                 If eErrorCode <> 0 Then
-                                    oResults.Add(New MultiResultItem(CType(CByte(iErrorCode), ResultMemBank), iValue, iAckSize, eErrorCode))
+                                    oResults.Add(New MultiResultItem(CType(CByte(iMemBankValue), ResultMemBank), iValue, iAckSize, eErrorCode))
                                 End If
                             ElseIf bBuffer.Length = 1 Then
                                 oResults.Add(New MultiResultItem(ToUM800LErrorCode(bBuffer(0))))
@@ -506,7 +506,7 @@ Partial Public Class UM800L
                     End If
                 End If
             End If
-            Dim iErrorCode As Byte
+            Dim bReplyCode As Byte
             If bSuccess = True Then
                 Dim iLen As Integer
                 Dim oReplyResults As New MultiResultList
@@ -521,18 +521,18 @@ Partial Public Class UM800L
                             Exit For
                         End If
                     End If
-                    iErrorCode = GNET_NAK
+                    bReplyCode = GNET_NAK
                     For iIndex As Integer = 0 To iLen - 1
                         bBuffer = Nothing
-                        If .GetReplyValues(iIndex, iErrorCode, bBuffer, -1, 0) AndAlso Not bBuffer Is Nothing Then
+                        If .GetReplyValues(iIndex, bReplyCode, bBuffer, -1, 0) AndAlso Not bBuffer Is Nothing Then
                             Try
-                                If bBuffer.Length = 1 AndAlso iErrorCode = GNET_NAK Then
+                                If bBuffer.Length = 1 AndAlso bReplyCode = GNET_NAK Then
                                     oReplyResults.Add(New MultiResultItem(ToUM800LErrorCode(bBuffer(0))))
                                 Else
                                     Dim iMemBank As Gen2.LockMemBank = CType(bBuffer(0), Gen2.LockMemBank)
                                     Dim iStartWordAddress As Integer = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
                                     Dim iWordLength As Integer = (CInt(bBuffer(3)) << 8) Or bBuffer(4)
-                                    If iErrorCode = GNET_ACK Then
+                                    If bReplyCode = GNET_ACK Then
                                         'Lock_XX
                                         If bBuffer(0) <> &H81 Then
                                             If (iMemBank And CType(MEM_BANK_LOCK_FLAG, Gen2.LockMemBank)) <> 0 AndAlso (iMemBank And CType(MEM_BANK_BANKS_MASK, Gen2.LockMemBank)) = 0 Then
