@@ -126,7 +126,7 @@ Partial Public Class UM800L
     ''' the raw query result, so a False return can still leave tag data behind.
     ''' </summary>
     Public Function QueryExWithReplyEPC(ByVal bAddress As Byte, ByVal bFunction As Byte, ByVal Params() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0, Optional ByVal iTimeout As Integer = 0, Optional ByVal iReSendCmdTimeout As Integer = 0) As Boolean
-        Dim iLength2 As Integer, iLength3 As Integer
+        Dim iBlockLength As Integer, iRestLength As Integer
         ' Both buffers and the current tag are cleared first, so a failed or malformed reply never
         ' leaves the previous command's data readable.
         Me.m_oGNetPlusBitsReplyWithoutEPC.Clear()
@@ -156,46 +156,46 @@ Partial Public Class UM800L
             ' On failure the reply starts with the echoed host function byte, so parsing starts
             ' one byte later.
             If (Not bResult) Then iOffset = 1 ' HostCmd(Function) - x will set in reply(hardware/firmware issue).
-            Dim Params2() As Byte = Nothing
+            Dim bReply() As Byte = Nothing
             ' The reply must reach past iOffset so that the EPC length byte at iOffset exists.
-            If (.GetReplyValueSize > iOffset) AndAlso (.GetReplyValue(Params2, -1, 0)) Then
+            If (.GetReplyValueSize > iOffset) AndAlso (.GetReplyValue(bReply, -1, 0)) Then
                 ' The first byte is the EPC block length; zero means there is no EPC block.
-                iLength2 = Params2(iOffset) : iOffset += 1
-                If (0 < iLength2) Then
+                iBlockLength = bReply(iOffset) : iOffset += 1
+                If (0 < iBlockLength) Then
                     ' The EPC is parsed only when the whole block fits. The offset still advances
                     ' by the declared length, so a short reply leaves NewTag as Nothing.
-                    If (iOffset + iLength2 <= Params2.Length) Then
+                    If (iOffset + iBlockLength <= bReply.Length) Then
                         Dim NewValue() As Byte
-                        ReDim NewValue(0 To iLength2 - 1)
-                        Array.Copy(Params2, iOffset, NewValue, 0, iLength2)
+                        ReDim NewValue(0 To iBlockLength - 1)
+                        Array.Copy(bReply, iOffset, NewValue, 0, iBlockLength)
                         NewTag = TagInfo.Parse(NewValue, Me.m_oNewTagType)
                     End If
-                    iOffset = iOffset + iLength2
+                    iOffset = iOffset + iBlockLength
                 End If
                 ' What remains is the tag-command result. In byte form a count byte equals the
                 ' remaining length including itself, e.g. 05 AA BB CC DD gives four data bytes.
                 ' The byte form is tested first.
-                iLength3 = Params2.Length - iOffset
-                If (0 < iLength3) Then
-                    If Params2(iOffset) = iLength3 Then
-                        iOffset += 1 : iLength3 -= 1
-                        If 0 < iLength3 Then Me.m_oGNetPlusBytesReplyWithoutEPC.Append(Params2, iOffset, iLength3)
-                    ElseIf (2 <= iLength3) Then
+                iRestLength = bReply.Length - iOffset
+                If (0 < iRestLength) Then
+                    If bReply(iOffset) = iRestLength Then
+                        iOffset += 1 : iRestLength -= 1
+                        If 0 < iRestLength Then Me.m_oGNetPlusBytesReplyWithoutEPC.Append(bReply, iOffset, iRestLength)
+                    ElseIf (2 <= iRestLength) Then
                         ' In bit form a big-endian 16-bit bit count is followed by ceil(bits / 8)
                         ' bytes, e.g. 00 0C then two bytes for 12 bits. Any other length marks the
                         ' reply inconsistent.
-                        iLength2 = (CInt(Params2(iOffset)) << 8) Or Params2(iOffset + 1) : iOffset += 2
-                        iLength3 = Params2.Length - iOffset
-                        If iLength3 <> ((iLength2 + 7) >> 3) Then
-                            iLength3 = -1
+                        iBlockLength = (CInt(bReply(iOffset)) << 8) Or bReply(iOffset + 1) : iOffset += 2
+                        iRestLength = bReply.Length - iOffset
+                        If iRestLength <> ((iBlockLength + 7) >> 3) Then
+                            iRestLength = -1
                         Else
-                            Me.m_oGNetPlusBitsReplyWithoutEPC.Append(Params2, iOffset, iLength3)
+                            Me.m_oGNetPlusBitsReplyWithoutEPC.Append(bReply, iOffset, iRestLength)
                         End If
                     End If
                 End If
                 ' This is negative only after a bit-count mismatch; an empty remainder or a lone
                 ' byte still accepts the tag.
-                If (0 <= iLength3) Then
+                If (0 <= iRestLength) Then
                     Me.m_oCurrentTag = NewTag
                 End If
             End If
