@@ -476,19 +476,19 @@ Partial Public Class UM800L
             Case SearchTagCommand.NewSearch, SearchTagCommand.AddSearch
                 If (Not (oSelectTagInfo Is Nothing)) AndAlso (Not (oSelectTagInfo.MemBanks Is Nothing)) Then
                     ReDim Params(0 To 256 - 1)
-                    Dim i As Integer, iLength2 As Integer, iLength3 As Integer
+                    Dim i As Integer, iMaskBitLen As Integer, iMaskByteLen As Integer
                     Dim iOffset As Integer = 0
 
                     For i = 0 To oSelectTagInfo.MemBanks.Length - 1
-                        iLength2 = oSelectTagInfo.MemBanks(i).MaskBitLength
+                        iMaskBitLen = oSelectTagInfo.MemBanks(i).MaskBitLength
                         ' Mask bits are rounded up to whole bytes, e.g. 20 bits gives 3 bytes, and
                         ' each entry takes 7 plus that many bytes.
-                        iLength3 = ((iLength2 + 7) >> 3)
+                        iMaskByteLen = ((iMaskBitLen + 7) >> 3)
                         ' A zero-length mask stops the loop with iOffset at 0, so nothing more is
                         ' sent and False is returned. Packets already flushed stay sent.
-                        If iLength3 = 0 Then
+                        If iMaskByteLen = 0 Then
                             iOffset = 0 : bResult = False : Exit For
-                        ElseIf iOffset + iLength3 + 7 >= 255 Then
+                        ElseIf iOffset + iMaskByteLen + 7 >= 255 Then
                             ' Adding this entry would reach 255 bytes, so the packet built so far
                             ' is sent first and a fresh 256-byte buffer is started.
                             ReDim Preserve Params(0 To iOffset - 1)
@@ -520,11 +520,11 @@ Partial Public Class UM800L
                             Params(iOffset + 4) = (iStartBit >> 8) And &HFF
                             Params(iOffset + 5) = iStartBit And &HFF
                             ' Only the low byte of the bit length fits this field.
-                            Params(iOffset + 6) = iLength2 And &HFF
+                            Params(iOffset + 6) = iMaskBitLen And &HFF
                             iOffset += 7
                             ' MaskDatas must hold at least the rounded byte count.
-                            Array.Copy(.MaskDatas, 0, Params, iOffset, iLength3)
-                            iOffset += iLength3
+                            Array.Copy(.MaskDatas, 0, Params, iOffset, iMaskByteLen)
+                            iOffset += iMaskByteLen
                         End With
                     Next i
                     If iOffset > 0 Then
