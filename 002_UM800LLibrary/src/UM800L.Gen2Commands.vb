@@ -60,14 +60,14 @@ Partial Public Class UM800L
     ''' With no parameters no tag reply is expected.
     ''' </summary>
     Private Function QueryExMultiReply(ByVal bAddress As Byte, ByVal bFunction As Byte) As Boolean
-        Dim iBytes() As Byte = Nothing
-        Return Me.QueryExMultiReply(bAddress, bFunction, iBytes)
+        Dim bParams() As Byte = Nothing
+        Return Me.QueryExMultiReply(bAddress, bFunction, bParams)
     End Function
 
     Private Function QueryExMultiReply(ByVal bAddress As Byte, ByVal bFunction As Byte, ByVal Param As Byte) As Boolean
-        Dim iBytes(0 To 0) As Byte
-        iBytes(0) = Param
-        Return Me.QueryExMultiReply(bAddress, bFunction, iBytes)
+        Dim bParams(0 To 0) As Byte
+        bParams(0) = Param
+        Return Me.QueryExMultiReply(bAddress, bFunction, bParams)
     End Function
 
     Private Function QueryExMultiReply(ByVal bAddress As Byte, ByVal bFunction As Byte, ByVal Param As Short) As Boolean
@@ -360,14 +360,14 @@ Partial Public Class UM800L
         ' trailing zero.
         Dim bResult As Boolean = False, Params() As Byte = Nothing, iOffset As Integer = 0
         If (Not (KillPassword Is Nothing)) Then
-            Dim iTemp() As Byte = modByte.HexToBytes(KillPassword)
+            Dim bKillPassword() As Byte = modByte.HexToBytes(KillPassword)
             ' The kill password must decode to exactly four bytes. When HexToBytes yields Nothing,
             ' the command still goes out with zero password bytes.
-            If (iTemp Is Nothing) OrElse (iTemp.Length = 4) Then
+            If (bKillPassword Is Nothing) OrElse (bKillPassword.Length = 4) Then
                 bResult = MakePasswordWithXEPCHeader(Params, iOffset, AccessPassword, EPC, Me.m_bXEPCExternFlag)
                 If bResult Then
                     ReDim Preserve Params(0 To iOffset + 4)
-                    If Not (iTemp Is Nothing) Then Array.Copy(iTemp, 0, Params, iOffset, iTemp.Length)
+                    If Not (bKillPassword Is Nothing) Then Array.Copy(bKillPassword, 0, Params, iOffset, bKillPassword.Length)
                     iOffset += 5
                     bResult = Me.QueryWithReplyEPC(99, Params)
                 End If
