@@ -521,21 +521,21 @@ Partial Public Class UM800L
             If (bIsGetSupportedInfo = True) Then
                 Dim szItem As String
                 Dim iEndIndex As Integer
-                Dim iStatus As Integer
+                Dim iFieldStart As Integer
 
                 iEventIndex = 0
-                iStatus = 1
+                iFieldStart = 1
                 iTotalLen = szEvent.Length
 
-                ' InStr and Mid are 1-based, so iStatus starts at 1 and a missing comma ends the
+                ' InStr and Mid are 1-based, so iFieldStart starts at 1 and a missing comma ends the
                 ' last field at iTotalLen + 1.
-                Do While (iStatus <= iTotalLen)
-                    iEndIndex = InStr(iStatus, szEvent, ",")
+                Do While (iFieldStart <= iTotalLen)
+                    iEndIndex = InStr(iFieldStart, szEvent, ",")
                     If (iEndIndex = 0) Then
                         iEndIndex = iTotalLen + 1
                     End If
 
-                    szItem = Mid(szEvent, iStatus, iEndIndex - iStatus)
+                    szItem = Mid(szEvent, iFieldStart, iEndIndex - iFieldStart)
 
                     Select Case (iEventIndex)
                         Case 0
@@ -568,7 +568,7 @@ Partial Public Class UM800L
                     End Select
 
                     iEventIndex = (iEventIndex + 1)
-                    iStatus = (iEndIndex + 1)
+                    iFieldStart = (iEndIndex + 1)
 
                     If (bIsGetSupportedInfo = False) Then
                         Exit Do
