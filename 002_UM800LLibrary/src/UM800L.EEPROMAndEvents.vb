@@ -609,7 +609,7 @@ Partial Public Class UM800L
                     Dim bIsReadOneBank As Boolean
                     Dim iAntenna As Integer
                     Dim iRSSI As Integer
-                    Dim iFrequencyIndex As Integer
+                    Dim iFrequencyKHz As Integer
                     Dim bPCEPCs() As Byte = Nothing
                     Dim bANCs() As Byte = Nothing
                     Dim iConfigurationBits As Integer = -1
@@ -621,17 +621,17 @@ Partial Public Class UM800L
                     iRSSI = SByteToInteger(bBuffer(iOffset + 1))
                     ' The frequency is big-endian over bytes 2 to 4. Example: 0D F7 32 gives
                     ' 915250.
-                    iFrequencyIndex = (CInt(bBuffer((iOffset + 4))) Or (CInt(bBuffer(iOffset + 3)) << 8) Or (CInt(bBuffer(iOffset + 2)) << 16))
+                    iFrequencyKHz = (CInt(bBuffer((iOffset + 4))) Or (CInt(bBuffer(iOffset + 3)) << 8) Or (CInt(bBuffer(iOffset + 2)) << 16))
 
                     bIsReadOneBank = False
 
                     iOffset += 6
                     If (iPCEPCLen > 0) Then
-                        Dim iPCEPCLen2 As Integer
+                        Dim iPCEPCLenFromPC As Integer
                         Dim iANCLen As Integer = 0
                         'Get PC EPC length
                         'Update for GNetPlus DEV03
-                        iPCEPCLen2 = Gen2.GetPCEPCByteLength(bBuffer(iOffset))
+                        iPCEPCLenFromPC = Gen2.GetPCEPCByteLength(bBuffer(iOffset))
 
                         ' These are the bytes left after the declared block. Counts of 0 or 1 mean
                         ' there is no option block.
@@ -640,9 +640,9 @@ Partial Public Class UM800L
                         If (iOptionLen <= 1) Then
                             iOptionLen = 0
                         ElseIf (iOptionLen >= 3) Then
-                            Dim iTemp As Integer = bBuffer((iOffset + iPCEPCLen))
-                            If (iTemp < iOptionLen) Then
-                                iOptionLen = iTemp
+                            Dim iOptionLenByte As Integer = bBuffer((iOffset + iPCEPCLen))
+                            If (iOptionLenByte < iOptionLen) Then
+                                iOptionLen = iOptionLenByte
                             Else
                                 'Search option, ignore all EPC data.
                                 iPCEPCLen = (bBuffer.Length - iOffset)
@@ -650,26 +650,26 @@ Partial Public Class UM800L
                                     iPCEPCLen -= 1
                                 End If
 
-                                iPCEPCLen2 = (iPCEPCLen - 2)
+                                iPCEPCLenFromPC = (iPCEPCLen - 2)
                                 iOptionLen = 0
                             End If
                         End If
 
                         'ANC no more
-                        If (iPCEPCLen > iPCEPCLen2) Then
+                        If (iPCEPCLen > iPCEPCLenFromPC) Then
                             ' The declared block is longer than the PC word says, so the excess is
                             ' ANC data and the report counts as a one-bank read.
                             bIsReadOneBank = True
-                            iANCLen = (iPCEPCLen - iPCEPCLen2)
-                        ElseIf (iPCEPCLen < iPCEPCLen2) Then
+                            iANCLen = (iPCEPCLen - iPCEPCLenFromPC)
+                        ElseIf (iPCEPCLen < iPCEPCLenFromPC) Then
                             ' The declared block is shorter than the PC word says, so only the
                             ' declared bytes are taken.
-                            iPCEPCLen2 = iPCEPCLen
+                            iPCEPCLenFromPC = iPCEPCLen
                         End If
 
-                        ReDim bPCEPCs(iPCEPCLen2 - 1)
-                        Array.Copy(bBuffer, iOffset, bPCEPCs, 0, iPCEPCLen2)
-                        iOffset += iPCEPCLen2
+                        ReDim bPCEPCs(iPCEPCLenFromPC - 1)
+                        Array.Copy(bBuffer, iOffset, bPCEPCs, 0, iPCEPCLenFromPC)
+                        iOffset += iPCEPCLenFromPC
 
                         If (iANCLen > 0) Then
                             ReDim bANCs(iANCLen - 1)
@@ -708,7 +708,7 @@ Partial Public Class UM800L
                         iConfigurationBits = bBuffer(iOffset)
                     End If
 
-                    oTagInfo = NewTagInfo(iAddress, iAntenna, iRSSI, iFrequencyIndex,
+                    oTagInfo = NewTagInfo(iAddress, iAntenna, iRSSI, iFrequencyKHz,
                                           bIsReadOneBank, bPCEPCs, bANCs, oExtraData, iConfigurationBits)
                 End If
             End If
