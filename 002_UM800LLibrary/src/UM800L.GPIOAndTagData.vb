@@ -967,7 +967,7 @@ Partial Public Class UM800L
         Dim oData(1) As Byte
         Dim szTID As String = Nothing
         Dim bReadTagResult As Byte() = Nothing
-        Dim szXPC As Byte() = Nothing
+        Dim bXPCHeader As Byte() = Nothing
         Dim errCode As UM800LErrorCode
 
         Dim iWordCount As Integer = -1
@@ -976,22 +976,22 @@ Partial Public Class UM800L
         oData(1) = bDataType
 
         If m_oGNetPlus.Query(UM800L_READ_TAG_DATA, oData) Then
-            Dim val As Byte() = Nothing
+            Dim bReply As Byte() = Nothing
             ' Stays UNKNOWN unless the data block parses.
             errCode = UM800LErrorCode.UNKNOWN
-            If m_oGNetPlus.GetReplyValue(val) AndAlso _
-               val IsNot Nothing AndAlso _
-               0 < val.Length Then
+            If m_oGNetPlus.GetReplyValue(bReply) AndAlso _
+               bReply IsNot Nothing AndAlso _
+               0 < bReply.Length Then
                 Dim iOffset As Integer = 0
                 If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
-                    iWordCount = val(2)
+                    iWordCount = bReply(2)
                     iOffset = 3
                 End If
-                Dim iTagDataLen As Integer = val(iOffset)
+                Dim iTagDataLen As Integer = bReply(iOffset)
                 If iTagDataLen > iOffset AndAlso _
-                   iOffset + iTagDataLen + 1 <= val.Length Then
+                   iOffset + iTagDataLen + 1 <= bReply.Length Then
                     ReDim bReadTagResult(iTagDataLen - 1)
-                    Array.Copy(val, iOffset + 1, bReadTagResult, 0, iTagDataLen)
+                    Array.Copy(bReply, iOffset + 1, bReadTagResult, 0, iTagDataLen)
                     iOffset += iTagDataLen + 1
                     errCode = UM800LErrorCode.SUCCESS
                 End If
@@ -1002,17 +1002,17 @@ Partial Public Class UM800L
                 If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader AndAlso _
                    iWordCount = 48 Then
                     Dim iHdrLen As Integer = 3
-                    If iOffset + iHdrLen <= val.Length Then
-                        Dim iUserLen As Integer = val(iOffset + 2)
+                    If iOffset + iHdrLen <= bReply.Length Then
+                        Dim iUserLen As Integer = bReply(iOffset + 2)
                         If iUserLen > 0 Then
                             iHdrLen = iHdrLen + _
                                       ((iUserLen + 7) >> 3)
                         End If
                     End If
                     ' The header must fit in the reply, or the whole read fails.
-                    If iOffset + iHdrLen <= val.Length Then
-                        ReDim szXPC(iHdrLen - 1)
-                        Array.Copy(val, iOffset, szXPC, 0, iHdrLen)
+                    If iOffset + iHdrLen <= bReply.Length Then
+                        ReDim bXPCHeader(iHdrLen - 1)
+                        Array.Copy(bReply, iOffset, bXPCHeader, 0, iHdrLen)
                         iOffset += iHdrLen
                     Else
                         errCode = UM800LErrorCode.UNKNOWN
@@ -1022,10 +1022,10 @@ Partial Public Class UM800L
                 ' A trailing TID is optional here. A missing or overrunning one leaves szTID
                 ' Nothing without failing the read.
                 If errCode = UM800LErrorCode.SUCCESS AndAlso _
-                   iOffset < val.Length Then
-                    iTagDataLen = val(iOffset)
-                    If iOffset + iTagDataLen + 1 <= val.Length Then
-                        szTID = BitConverter.ToString(val, iOffset + 1, iTagDataLen).Replace("-", "")
+                   iOffset < bReply.Length Then
+                    iTagDataLen = bReply(iOffset)
+                    If iOffset + iTagDataLen + 1 <= bReply.Length Then
+                        szTID = BitConverter.ToString(bReply, iOffset + 1, iTagDataLen).Replace("-", "")
                     End If
                 End If
 
@@ -1035,7 +1035,7 @@ Partial Public Class UM800L
         End If
 
         If errCode = UM800LErrorCode.SUCCESS Then
-            ReadTagDataEx = New TagDataWithHeaderResult(bDataType, iWordCount, bReadTagResult, szXPC, szTID)
+            ReadTagDataEx = New TagDataWithHeaderResult(bDataType, iWordCount, bReadTagResult, bXPCHeader, szTID)
         Else
             ReadTagDataEx = New TagDataWithHeaderResult(bDataType, _
                                                         errCode)
