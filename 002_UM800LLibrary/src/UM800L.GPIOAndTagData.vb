@@ -281,8 +281,6 @@ Partial Public Class UM800L
     End Function
 
     Public Function GPIOSetOutputAction(ByVal ParamArray oGPIOActions As GPIOAction()) As Boolean
-        Const cmdHdrLen As Integer = 2
-
         'Initialize return value
         GPIOSetOutputAction = False
 
