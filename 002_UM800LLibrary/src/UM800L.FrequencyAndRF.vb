@@ -78,16 +78,16 @@ Partial Public Class UM800L
                 ' EEPROM path: the channel bytes go to address 38, then the profile ID and channel
                 ' count go to 30 and 31. SetFrequencyProfile itself copies EEPROM to the register,
                 ' so the register is updated even for InEEPROM.
-                Dim bNumOfChnnels As Byte
+                Dim bNumOfChannels As Byte
 
-                bNumOfChnnels = CType(oUHFFrequencyList.Count, Byte)
+                bNumOfChannels = CType(oUHFFrequencyList.Count, Byte)
                 Dim bArrayByteList() As Byte = UHFFrequencyList.UHFFrequenciesToBytes(False, oUHFFrequencyList)
                 ' Write to EEPROM
                 bResult = SetEEPROM(38, bArrayByteList.Length, bArrayByteList, 0)
 
                 If bResult AndAlso iStoreInMemory <> UM800L.StoreInMemoryConstants.InRegisterOnly Then
                     ' Update profileid
-                    bResult = SetFrequencyProfile(bProfileID, bNumOfChnnels)
+                    bResult = SetFrequencyProfile(bProfileID, bNumOfChannels)
 
                     If bResult AndAlso iStoreInMemory = UM800L.StoreInMemoryConstants.InEEPROMAndRegister Then
                         bResult = UpdateEEPRomToRegister()
@@ -784,7 +784,7 @@ Partial Public Class UM800L
     ''' <summary>
     ''' Reads one register by address and returns the first reply byte.
     ''' </summary>
-    Private Function ReadRegister(ByVal bRegAddress As Byte, ByRef bReplayValue As Byte) As Boolean
+    Private Function ReadRegister(ByVal bRegAddress As Byte, ByRef bReplyValue As Byte) As Boolean
         Dim bResult As Boolean = False
         With m_oGNetPlus
             If .Query(UM800LLibrary.GNetPlus.GNetCommandConstants.IDS_GNET_SET, bRegAddress) Then
@@ -795,7 +795,7 @@ Partial Public Class UM800L
                 bResult = False
                 Dim bTemp() As Byte = Nothing
                 If .GetReplyValue(bTemp, -1, 0) Then
-                    bReplayValue = bTemp(0)
+                    bReplyValue = bTemp(0)
                     bResult = True
                 End If
             End If
