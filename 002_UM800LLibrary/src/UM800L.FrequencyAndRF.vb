@@ -829,7 +829,7 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function GetReflectPowerGValue() As Integer
 
-        Const m_iTestFrequency As Integer = 915
+        Const iTestFrequency As Integer = 915
         Dim iPA_VRC_EN_Value As Integer
         Dim gvalue As Integer
         Dim iSecondTXA_VRC_EN_Value As Integer
@@ -852,7 +852,7 @@ Partial Public Class UM800L
         SetEEPROM(&H8000, 2, bBuff, 0)
 
         ' Test 915000
-        RadioTestContinuousWave(m_iTestFrequency)
+        RadioTestContinuousWave(iTestFrequency)
 
         ' Read register 13
         iSecondTXA_VRC_EN_Value = GetRFChipRegister(13)
