@@ -51,13 +51,13 @@ Public Class TagData
 
     Public ReadOnly Property Hex(szDelimiter As String) As String
         Get
-            Dim sz As String = Nothing
-            Dim _Datas = Datas
-            If _Datas IsNot Nothing Then
+            Dim szHex As String = Nothing
+            Dim bDatas = Datas
+            If bDatas IsNot Nothing Then
                 ' BitConverter separates bytes with dashes, so {&HAB,&HCD} with ":" gives "AB:CD".
-                sz = BitConverter.ToString(_Datas).Replace("-", szDelimiter)
+                szHex = BitConverter.ToString(bDatas).Replace("-", szDelimiter)
             End If
-            Return sz
+            Return szHex
         End Get
     End Property
     Public ReadOnly Property Hex As String
@@ -67,13 +67,13 @@ Public Class TagData
     End Property
     Public ReadOnly Property Text(oEncoding As System.Text.Encoding) As String
         Get
-            Dim sz As String = Nothing
-            Dim _Datas = Datas
-            If _Datas IsNot Nothing Then
+            Dim szText As String = Nothing
+            Dim bDatas = Datas
+            If bDatas IsNot Nothing Then
                 ' oEncoding must not be Nothing once Datas is set.
-                sz = oEncoding.GetString(_Datas)
+                szText = oEncoding.GetString(bDatas)
             End If
-            Return sz
+            Return szText
         End Get
     End Property
     Public ReadOnly Property Text As String
@@ -91,19 +91,19 @@ Public Class TagData
         szText = MyBase.ToString
         Dim bDatas = Me.Datas
         If bDatas IsNot Nothing Then
-            Dim icbDatas = bDatas.Length
-            Dim bText As Boolean = False
-            For icDatas = 0 To icbDatas - 1
-                Dim b = bDatas(icDatas)
+            Dim iDataLength = bDatas.Length
+            Dim bIsText As Boolean = False
+            For iIndex = 0 To iDataLength - 1
+                Dim bData = bDatas(iIndex)
                 ' One byte outside &H20 to &H7F renders the whole value as hex.
-                If &H20 <= b AndAlso &H7F >= b Then
-                    bText = True
+                If &H20 <= bData AndAlso &H7F >= bData Then
+                    bIsText = True
                 Else
-                    bText = False
+                    bIsText = False
                     Exit For
                 End If
             Next
-            If bText Then
+            If bIsText Then
                 szText = Me.Text
             Else
                 szText = Me.Hex
