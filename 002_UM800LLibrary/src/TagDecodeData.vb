@@ -34,8 +34,8 @@ Public Class TagDecodeData
     ''' Private, so every instance comes from GetDecodeData and holds its own copy of at least one
     ''' byte.
     ''' </summary>
-    Private Sub New(iDataType As Integer, bIsBitEndian As Boolean, bBytes As Byte(), iBitLength As Integer)
-        MyBase.New(bIsBitEndian, bBytes, iBitLength)
+    Private Sub New(iDataType As Integer, bIsBigEndian As Boolean, bBytes As Byte(), iBitLength As Integer)
+        MyBase.New(bIsBigEndian, bBytes, iBitLength)
         DataType = CType(iDataType, TagDecodeInfo.DataTypeConstants)
     End Sub
 #End Region
