@@ -55,9 +55,9 @@ Public Class TagDecodeInfo
                 iOffset += 1
                 ' This length counts bytes. It is shifted to bits for the copy, and the offset
                 ' advances by it unshifted, so 12 means 12 bytes.
-                Dim iDataBitLength As Integer = bDecodeDatas(iOffset)
+                Dim iDataByteLength As Integer = bDecodeDatas(iOffset)
                 iOffset += 1
-                Dim oData = TagDecodeData.GetDecodeData(iDataType, True, bDecodeDatas, iOffset, iDataBitLength << 3)
+                Dim oData = TagDecodeData.GetDecodeData(iDataType, True, bDecodeDatas, iOffset, iDataByteLength << 3)
                 ' A field with zero length or data running past the buffer is dropped. The offset
                 ' still advances, so the loop ends once it passes the end.
                 If oData IsNot Nothing Then
@@ -73,7 +73,7 @@ Public Class TagDecodeInfo
                             bEPCDatas = oData.Bytes
                     End Select
                 End If
-                iOffset += iDataBitLength
+                iOffset += iDataByteLength
             Loop
             ' A PC_EPC field is used as is. Otherwise EPCs is rebuilt from a PC field and an EPC
             ' or ASCII EPC field.
