@@ -127,8 +127,8 @@ Public Class ProtectTagPrivacy
 
             If WriteQTConfig IsNot Nothing Then
                 'QT Write:
-                bArgs = MakeProtectCommandArgumentHeader(ProtectTagPrivacy.ProtectMethodConstants.Impinj_QT, 6I)
-                Dim bOption As Byte = &H0S
+                bArgs = MakeProtectCommandArgumentHeader(ProtectTagPrivacy.ProtectMethodConstants.Impinj_QT, 6)
+                Dim bOption As Byte = &H0
 
                 If WritePersistence <> WritePersistenceConstants.VolatileMemory Then
                     bOption = CByte(bOption Or (1 << OPTION_PERSISTENCE_BIT))
@@ -137,12 +137,12 @@ Public Class ProtectTagPrivacy
                 Dim iQTConfig As Integer = WriteQTConfig.QTConfig
 
                 bArgs(3) = bOption
-                bArgs(4) = CByte((iQTConfig >> &H8S) And &HFF)
+                bArgs(4) = CByte((iQTConfig >> 8) And &HFF)
                 bArgs(5) = CByte(iQTConfig And &HFF)
 
             Else
                 'QT Read;
-                bArgs = MakeProtectCommandArgumentHeader(ProtectTagPrivacy.ProtectMethodConstants.Impinj_QT, 3I)
+                bArgs = MakeProtectCommandArgumentHeader(ProtectTagPrivacy.ProtectMethodConstants.Impinj_QT, 3)
             End If
 
             Return bArgs
@@ -196,7 +196,7 @@ Public Class ProtectTagPrivacy
             Get
 
                 Dim iOption As ImpinjRangeOptionConstants = ImpinjRangeOptionConstants.NormalRange
-                If (Me.QTConfig And &H8000I) <> 0 Then
+                If (Me.QTConfig And &H8000) <> 0 Then
                     iOption = ImpinjRangeOptionConstants.ShortRange
                 End If
 
@@ -218,7 +218,7 @@ Public Class ProtectTagPrivacy
             Get
 
                 Dim iMemory As ImpinjMemoryProfileConstants = ImpinjMemoryProfileConstants.PrivateMemory
-                If (Me.QTConfig And &H4000I) <> 0 Then
+                If (Me.QTConfig And &H4000) <> 0 Then
                     iMemory = ImpinjMemoryProfileConstants.PublicMemory
                 End If
                 Return iMemory
@@ -267,7 +267,7 @@ Public Class ProtectTagPrivacy
             Dim bArgs() As Byte
 
             bArgs = ProtectTagPrivacy.MakeProtectCommandArgumentHeader(ProtectMethodConstants.Impinj_ShortRange, _
-                                                               4I)
+                                                               4)
 
             bArgs(3) = CByte(Me.Range)
 
