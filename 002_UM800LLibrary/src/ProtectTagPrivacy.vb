@@ -45,10 +45,10 @@ Public Class ProtectTagPrivacy
             Dim oSymbol As FieldInfo = oEnumType.GetField(sSymbol)
             If oSymbol IsNot Nothing Then
 
-                Dim oObj As Object = Attribute.GetCustomAttribute(oSymbol, GetType(DescriptionAttribute))
-                If oObj IsNot Nothing Then
+                Dim oAttribute As Object = Attribute.GetCustomAttribute(oSymbol, GetType(DescriptionAttribute))
+                If oAttribute IsNot Nothing Then
 
-                    sDesc = CType(oObj, DescriptionAttribute).Description
+                    sDesc = CType(oAttribute, DescriptionAttribute).Description
 
                 End If
             End If
