@@ -341,7 +341,7 @@ Partial Public Class UM800L
                 ' The address is in words, so byte offsets 0, 250 and 500 become word addresses 0,
                 ' 125 and 250. Because the step of 250 is even, every chunk starts on a word
                 ' boundary.
-                iEePromAddress = CInt(iBytePos >> 1)
+                iEePromAddress = iBytePos >> 1
                 bCommandValue(2) = CByte((iEePromAddress >> 8) And &HFF)
                 bCommandValue(3) = CByte(iEePromAddress And &HFF)
 

@@ -604,7 +604,7 @@ Partial Public Class UM800L
         Try
             If (bBuffer IsNot Nothing) AndAlso
                 ((bBuffer.Length - iOffset) > 6) Then
-                Dim iPCEPCLen As Integer = CInt(bBuffer(iOffset + 5))
+                Dim iPCEPCLen As Integer = bBuffer(iOffset + 5)
                 If (iPCEPCLen > 0) Then
                     Dim bIsReadOneBank As Boolean
                     Dim iAntenna As Integer

@@ -715,7 +715,7 @@ Partial Public Class UM800L
 
     Public ReadOnly Property LastErrorCode() As UM800LErrorCode
         Get
-            Return ToUM800LErrorCode(CType(m_oGNetPlus.LastErrorCode, Integer), True)
+            Return ToUM800LErrorCode(m_oGNetPlus.LastErrorCode, True)
         End Get
     End Property
 

@@ -214,7 +214,7 @@ Partial Public Class UM800L
     ''' ErrorCodeLength of 1 set in the constructor.
     ''' </summary>
     Public Shared Function ToUM800LErrorCode(ByVal bErrorCode As Byte) As UM800LErrorCode
-        ToUM800LErrorCode = ToUM800LErrorCode(CInt(bErrorCode), True)
+        ToUM800LErrorCode = ToUM800LErrorCode(bErrorCode, True)
     End Function
 
 #End Region
