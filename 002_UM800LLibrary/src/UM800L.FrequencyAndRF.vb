@@ -995,13 +995,11 @@ Exit_Func:
     ''' </summary>
     Public Function SetRegisterValue(ByVal bRegister As Byte, ByVal bValue As Byte) As Boolean
         Dim bArgument() As Byte
-        Dim bResult As Boolean
 
         ReDim bArgument(1)
         bArgument(0) = bRegister
         bArgument(1) = bValue
-        bResult = m_oGNetPlus.Query(GNetPlus.GNetCommandConstants.IDS_GNET_CLEAR, bArgument, -1, 0, 0, 0, -1)
-        Return bResult
+        Return m_oGNetPlus.Query(GNetPlus.GNetCommandConstants.IDS_GNET_CLEAR, bArgument, -1, 0, 0, 0, -1)
     End Function
 
 #End Region

@@ -657,8 +657,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function SetActiveMode(ByVal iActiveMode As ActiveMode, ByVal iTagEventType As TagEventTypeConstants) As ActiveModeSettings
-        Dim Settings As New ActiveModeSettings(iActiveMode, iTagEventType)
-        Return Me.SetActiveMode(Settings)
+        Return Me.SetActiveMode(New ActiveModeSettings(iActiveMode, iTagEventType))
     End Function
 
     Public Function GetActiveMode() As ActiveModeSettings
