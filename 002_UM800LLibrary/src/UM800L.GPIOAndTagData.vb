@@ -185,28 +185,28 @@ Partial Public Class UM800L
 
         'Send query
         If m_oGNetPlus.Query(220, oData) Then
-            Dim returnValue As Byte() = Nothing
-            If m_oGNetPlus.GetReplyValue(returnValue) AndAlso _
-                    returnValue IsNot Nothing AndAlso _
-                    returnValue.Length >= 6 AndAlso returnValue(0) >= 6 Then
-                Dim GPIOStatus As Integer
+            Dim bReply As Byte() = Nothing
+            If m_oGNetPlus.GetReplyValue(bReply) AndAlso _
+                    bReply IsNot Nothing AndAlso _
+                    bReply.Length >= 6 AndAlso bReply(0) >= 6 Then
+                Dim iGPIOStatus As Integer
                 GPIOGetStatus = New GPIOStatusList()
                 ' Example: byte 4 = &H05 and byte 5 = &H80 give &H8005, so GPIO0, GPIO2 and
                 ' GPIO15 are high.
-                GPIOStatus = (CInt(returnValue(5)) << 8) Or returnValue(4)
+                iGPIOStatus = (CInt(bReply(5)) << 8) Or bReply(4)
                 If bGPIONoCount <= 0 Then
                     'Get status from GPIO 0 to GPIO 15
                     Dim iBit As Integer
                     For iBit = GPIOPinNoConstants.GPIO0 To GPIOPinNoConstants.GPIO15
                         GPIOGetStatus.Add(New GPIOStatus(iBit, _
-                                                         (GPIOStatus >> iBit) And 1))
+                                                         (iGPIOStatus >> iBit) And 1))
                     Next
                 Else
                     'Get status from specified GPIO
                     For i As Integer = 0 To bGPIONoCount - 1
                         ' Only 16 status bits exist, so pin numbers 16 to 31 always read as 0.
                         GPIOGetStatus.Add(New GPIOStatus(bGPIONos(i), _
-                                                         (GPIOStatus >> bGPIONos(i)) And 1))
+                                                         (iGPIOStatus >> bGPIONos(i)) And 1))
                     Next
                 End If
             End If
