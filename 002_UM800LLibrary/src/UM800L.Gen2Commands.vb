@@ -212,9 +212,9 @@ Partial Public Class UM800L
     ''' previous tag is kept.
     ''' </summary>
     Private Function GetReplyWithTagInfo() As ReplyWithTagInfoBuffer
-        Dim Rtb As ReplyWithTagInfoBuffer = ReplyWithTagInfoBuffer.Parse(Me.m_oGNetPlus.GetReplyValues(0), Me.m_oNewTagType)
-        If (Not Rtb Is Nothing) AndAlso (Not Rtb.Tag Is Nothing) Then Me.m_oCurrentTag = Rtb.Tag
-        Return Rtb
+        Dim oReplyBuffer As ReplyWithTagInfoBuffer = ReplyWithTagInfoBuffer.Parse(Me.m_oGNetPlus.GetReplyValues(0), Me.m_oNewTagType)
+        If (Not oReplyBuffer Is Nothing) AndAlso (Not oReplyBuffer.Tag Is Nothing) Then Me.m_oCurrentTag = oReplyBuffer.Tag
+        Return oReplyBuffer
     End Function
 
     ''' <summary>
