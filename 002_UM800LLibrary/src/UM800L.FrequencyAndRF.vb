@@ -1019,7 +1019,7 @@ Exit_Func:
             With m_oGNetPlus
                 If .Query(GNetPlus.GNetCommandConstants.IDS_GNET_SET, GNetCommandArgumentTypeConstants.Register_RFPLLLCKDETSUPMUXREG) Then
                     If .GetReplyValue(bBuff, -1, 0) AndAlso bBuff IsNot Nothing AndAlso bBuff.Length >= 3 Then
-                        Dim iTemp As Integer
+                        Dim iPLLWord As Integer
                         Dim iQDiv As Integer
                         Dim iRSDiv As Integer
                         Dim iRDiv As Integer
@@ -1028,10 +1028,10 @@ Exit_Func:
                             ReDim Preserve bBuff(3)
                         End If
 
-                        iTemp = BitConverter.ToInt32(bBuff, 0) And &H7FFFFF
-                        iQDiv = iTemp And &H3FF ' R & R1
-                        iRSDiv = (iTemp >> 10) And &H3FF ' RS
-                        iRDiv = (iTemp >> 20) And 7 ' RR
+                        iPLLWord = BitConverter.ToInt32(bBuff, 0) And &H7FFFFF
+                        iQDiv = iPLLWord And &H3FF ' R & R1
+                        iRSDiv = (iPLLWord >> 10) And &H3FF ' RS
+                        iRDiv = (iPLLWord >> 20) And 7 ' RR
 
                         iRDiv = m_iUHFMainRTable(iRDiv)
 
