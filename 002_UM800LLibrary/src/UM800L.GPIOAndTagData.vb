@@ -485,7 +485,7 @@ Partial Public Class UM800L
                         ' is too short to parse. TriggerMaxSourceCount then stops retrying and
                         ' reports 2.
                         m_bIsCheckTriggerMaxSourceCount = True
-                        m_iTriggerMaxSourceCount = 2
+                        m_iTriggerMaxSourceCount = TRIGGER_MAX_SOURCE_COUNT
                         'Extract trigger source config from reply
                         If Reply IsNot Nothing AndAlso Reply.Length >= 2 Then
                             Dim oItems As TriggerSourceConfigInfo() = New TriggerSourceConfigInfo(Reply.Length - 1) {} : TriggerSourceConfig = oItems

@@ -259,27 +259,27 @@ Partial Public Class UM800L
 #Region "Inventory Tags"
 
     Public Function InventoryTags() As List(Of TagInfo)
-        Return InventoryTags(False, INVENTORY_TAG_TIMEOUT, True)
+        Return InventoryTags(False, INVENTORY_TAG_TIMEOUT, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal iWaitNextTagTimeout As Integer) As List(Of TagInfo)
-        Return InventoryTags(False, iWaitNextTagTimeout, True)
+        Return InventoryTags(False, iWaitNextTagTimeout, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bIsReplyTagWithTID As Boolean) As List(Of TagInfo)
-        Return InventoryTags(bIsReplyTagWithTID, INVENTORY_TAG_TIMEOUT, True)
+        Return InventoryTags(bIsReplyTagWithTID, INVENTORY_TAG_TIMEOUT, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bInvetoryTagMode As InvetoryTagModeConstants) As List(Of TagInfo)
-        Return InventoryTags(bInvetoryTagMode, INVENTORY_TAG_TIMEOUT, True)
+        Return InventoryTags(bInvetoryTagMode, INVENTORY_TAG_TIMEOUT, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bIsReplyTagWithTID As Boolean, ByVal iWaitNextTagTimeout As Integer) As List(Of TagInfo)
-        Return InventoryTags(bIsReplyTagWithTID, iWaitNextTagTimeout, True)
+        Return InventoryTags(bIsReplyTagWithTID, iWaitNextTagTimeout, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bInvetoryTagMode As InvetoryTagModeConstants, ByVal iWaitNextTagTimeout As Integer) As List(Of TagInfo)
-        Return InventoryTags(bInvetoryTagMode, iWaitNextTagTimeout, True)
+        Return InventoryTags(bInvetoryTagMode, iWaitNextTagTimeout, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bIsReplyTagWithTID As Boolean, ByVal iWaitNextTagTimeout As Integer, ByVal bIsRaiseNewTagEvent As Boolean) As List(Of TagInfo)
@@ -860,7 +860,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(Nothing, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(Nothing, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList
@@ -879,7 +879,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(AccessPassword, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(AccessPassword, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList
@@ -895,7 +895,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(AccessPassword, EPC, New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(AccessPassword, EPC, New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList
@@ -907,7 +907,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal oTag As TagInfo, ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(AccessPassword, GetTagXEPC(oTag), New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(AccessPassword, GetTagXEPC(oTag), New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal oTag As TagInfo, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList
