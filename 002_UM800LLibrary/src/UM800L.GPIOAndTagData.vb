@@ -185,28 +185,28 @@ Partial Public Class UM800L
 
         'Send query
         If m_oGNetPlus.Query(220, oData) Then
-            Dim returnValue As Byte() = Nothing
-            If m_oGNetPlus.GetReplyValue(returnValue) AndAlso _
-                    returnValue IsNot Nothing AndAlso _
-                    returnValue.Length >= 6 AndAlso returnValue(0) >= 6 Then
-                Dim GPIOStatus As Integer
+            Dim bReply As Byte() = Nothing
+            If m_oGNetPlus.GetReplyValue(bReply) AndAlso _
+                    bReply IsNot Nothing AndAlso _
+                    bReply.Length >= 6 AndAlso bReply(0) >= 6 Then
+                Dim iGPIOStatus As Integer
                 GPIOGetStatus = New GPIOStatusList()
                 ' Example: byte 4 = &H05 and byte 5 = &H80 give &H8005, so GPIO0, GPIO2 and
                 ' GPIO15 are high.
-                GPIOStatus = (CInt(returnValue(5)) << 8) Or returnValue(4)
+                iGPIOStatus = (CInt(bReply(5)) << 8) Or bReply(4)
                 If bGPIONoCount <= 0 Then
                     'Get status from GPIO 0 to GPIO 15
                     Dim iBit As Integer
                     For iBit = GPIOPinNoConstants.GPIO0 To GPIOPinNoConstants.GPIO15
                         GPIOGetStatus.Add(New GPIOStatus(iBit, _
-                                                         (GPIOStatus >> iBit) And 1))
+                                                         (iGPIOStatus >> iBit) And 1))
                     Next
                 Else
                     'Get status from specified GPIO
                     For i As Integer = 0 To bGPIONoCount - 1
                         ' Only 16 status bits exist, so pin numbers 16 to 31 always read as 0.
                         GPIOGetStatus.Add(New GPIOStatus(bGPIONos(i), _
-                                                         (GPIOStatus >> bGPIONos(i)) And 1))
+                                                         (iGPIOStatus >> bGPIONos(i)) And 1))
                     Next
                 End If
             End If
@@ -281,8 +281,6 @@ Partial Public Class UM800L
     End Function
 
     Public Function GPIOSetOutputAction(ByVal ParamArray oGPIOActions As GPIOAction()) As Boolean
-        Const cmdHdrLen As Integer = 2
-
         'Initialize return value
         GPIOSetOutputAction = False
 
@@ -487,7 +485,7 @@ Partial Public Class UM800L
                         ' is too short to parse. TriggerMaxSourceCount then stops retrying and
                         ' reports 2.
                         m_bIsCheckTriggerMaxSourceCount = True
-                        m_iTriggerMaxSourceCount = 2
+                        m_iTriggerMaxSourceCount = TRIGGER_MAX_SOURCE_COUNT
                         'Extract trigger source config from reply
                         If Reply IsNot Nothing AndAlso Reply.Length >= 2 Then
                             Dim oItems As TriggerSourceConfigInfo() = New TriggerSourceConfigInfo(Reply.Length - 1) {} : TriggerSourceConfig = oItems
@@ -571,7 +569,7 @@ Partial Public Class UM800L
         Dim oData As Byte() = New Byte(1) {}
         oData(0) = CByte(iType) And &HFF
         oData(1) = bAction
-        BuzzerControl = m_oGNetPlus.Query(176, oData)
+        BuzzerControl = m_oGNetPlus.Query(UM800L_BUZZER_CONTROL, oData)
     End Function
 #End Region
 
@@ -606,11 +604,11 @@ Partial Public Class UM800L
         SetSelectAntennaMode = -1
 
         'Check mode
-        If bMode > 4 Then
+        If bMode > SelectAntennaModes.SetAntennaWithAuto Then
             bMode = SelectAntennaModes.Auto
         End If
         ' Only modes 3 and 4 carry an antenna number; lower modes always send antenna 0.
-        If bMode < 3 Then
+        If bMode < SelectAntennaModes.SetAntenna Then
             bAntenna = 0
         End If
 
@@ -618,7 +616,7 @@ Partial Public Class UM800L
         oData(1) = CByte(bMode) And &HFF
 
         '   Send query
-        If m_oGNetPlus.Query(30, oData) Then
+        If m_oGNetPlus.Query(UM800L_SELECT_ANTENNA_MODE, oData) Then
             Dim Reply As Byte() = Nothing
             If m_oGNetPlus.GetReplyValue(Reply) AndAlso _
                 Reply IsNot Nothing AndAlso _
@@ -643,7 +641,7 @@ Partial Public Class UM800L
 
     Public Function SetSelectAntenna(ByVal bAntenna As Byte) As Integer
         ' Mode 3 sends the antenna number as given.
-        SetSelectAntenna = SetSelectAntennaMode(CType(3, SelectAntennaModes), bAntenna)
+        SetSelectAntenna = SetSelectAntennaMode(SelectAntennaModes.SetAntenna, bAntenna)
     End Function
 
     Public Function SetSelectAntenna(ByVal bAntenna As Byte, ByVal bIsAutoAntenna As Boolean) As Integer
@@ -664,7 +662,7 @@ Partial Public Class UM800L
         GetAntennaInfo = Nothing
 
         '   Send query
-        If m_oGNetPlus.Query(30) Then
+        If m_oGNetPlus.Query(UM800L_SELECT_ANTENNA_MODE) Then
             '   Get reply value from GNetPlus instance
             Dim Reply As Byte() = Nothing
             If m_oGNetPlus.GetReplyValue(Reply) AndAlso _
@@ -728,9 +726,9 @@ Partial Public Class UM800L
 
         If TagDataCount > 0 Then
             Const XEPCExternFlagMask As TagDataTypeConstants = &H7F
-            ' This is the same 128 as the write command number. As a flag it is bit 7 (&H80)
-            ' of the data type byte, and the low 7 bits are the type.
-            Const XEPCExternFlag As TagDataTypeConstants = MAX_EEPROM_READ_WRITE_LEN
+            ' As a flag it is bit 7 (&H80) of the data type byte, and the low 7 bits are the
+            ' type.
+            Const XEPCExternFlag As TagDataTypeConstants = REPLY_TAG_DATA_WITH_TID
             Dim iOffset As Integer = 0
             Dim oData As Byte() = Nothing
 
@@ -758,12 +756,12 @@ Partial Public Class UM800L
                     ' For EPC writes the first data byte is reported back as the word count;
                     ' other types report -1.
                     iWordCount = bTagDatas(0)
-                    If False = QueryWithReplyEPC(MAX_EEPROM_READ_WRITE_LEN, _
+                    If False = QueryWithReplyEPC(UM800L_WRITE_TAG_DATA, _
                                                  oData) Then
                         errCode = ToUM800LErrorCode(m_oGNetPlus.LastErrorCode, True)
                     End If
                 Else
-                    If m_oGNetPlus.Query(MAX_EEPROM_READ_WRITE_LEN, oData) Then
+                    If m_oGNetPlus.Query(UM800L_WRITE_TAG_DATA, oData) Then
                         Dim Reply As Byte() = Nothing
                         If m_oGNetPlus.GetReplyValue(Reply) AndAlso _
                             Reply IsNot Nothing AndAlso _
@@ -878,9 +876,9 @@ Partial Public Class UM800L
         Select Case bEPCLen
             ' Only 0 and 127 are accepted, and 127 maps to PREVIOUS_EPC. Any other length
             ' gives a PARAMETER error without a query.
-            Case 0, 127
+            Case EPCLEN_ANY_EPC, EPCLEN_PREVIOUS_EPC
                 Dim szEPC As String = Nothing
-                If 127 = bEPCLen Then
+                If EPCLEN_PREVIOUS_EPC = bEPCLen Then
                     szEPC = PREVIOUS_EPC
                 End If
                 WriteTagData = WriteTagDataEx(Nothing, _
@@ -899,7 +897,7 @@ Partial Public Class UM800L
                                   ByVal bTagDataType As TagDataTypeConstants, _
                                   ByVal bTagDatas As Byte()) As TagDataResult
         Const XEPCExternFlagMask As TagDataTypeConstants = &H7F
-        Const XEPCExternFlag As TagDataTypeConstants = MAX_EEPROM_READ_WRITE_LEN
+        Const XEPCExternFlag As TagDataTypeConstants = REPLY_TAG_DATA_WITH_TID
         ' Sets or clears bit 7 of the data type. The public WriteTagData overloads always pass
         ' True, so they always request the TID.
         If bIsResultWithTID Then
@@ -918,9 +916,9 @@ Partial Public Class UM800L
     Public Function WriteTagData(ByVal bIsPreviousTag As Boolean, _
                                 ByVal bTagDataType As TagDataTypeConstants, _
                                 ByVal bTagDatas As Byte()) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         WriteTagData = WriteTagData(bEPCLen, True, _
@@ -936,9 +934,9 @@ Partial Public Class UM800L
     Public Function WriteTagData(ByVal bIsPreviousTag As Boolean, _
                                 ByVal bTagDataType As TagDataTypeConstants, _
                                ByVal szTagData As String) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         WriteTagData = WriteTagData(bEPCLen, True, _
@@ -967,7 +965,7 @@ Partial Public Class UM800L
         Dim oData(1) As Byte
         Dim szTID As String = Nothing
         Dim bReadTagResult As Byte() = Nothing
-        Dim szXPC As Byte() = Nothing
+        Dim bXPCHeader As Byte() = Nothing
         Dim errCode As UM800LErrorCode
 
         Dim iWordCount As Integer = -1
@@ -975,23 +973,23 @@ Partial Public Class UM800L
         oData(0) = CByte(bEPCLen)
         oData(1) = bDataType
 
-        If m_oGNetPlus.Query(129, oData) Then
-            Dim val As Byte() = Nothing
+        If m_oGNetPlus.Query(UM800L_READ_TAG_DATA, oData) Then
+            Dim bReply As Byte() = Nothing
             ' Stays UNKNOWN unless the data block parses.
             errCode = UM800LErrorCode.UNKNOWN
-            If m_oGNetPlus.GetReplyValue(val) AndAlso _
-               val IsNot Nothing AndAlso _
-               0 < val.Length Then
+            If m_oGNetPlus.GetReplyValue(bReply) AndAlso _
+               bReply IsNot Nothing AndAlso _
+               0 < bReply.Length Then
                 Dim iOffset As Integer = 0
                 If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
-                    iWordCount = val(2)
+                    iWordCount = bReply(2)
                     iOffset = 3
                 End If
-                Dim iTagDataLen As Integer = val(iOffset)
+                Dim iTagDataLen As Integer = bReply(iOffset)
                 If iTagDataLen > iOffset AndAlso _
-                   iOffset + iTagDataLen + 1 <= val.Length Then
+                   iOffset + iTagDataLen + 1 <= bReply.Length Then
                     ReDim bReadTagResult(iTagDataLen - 1)
-                    Array.Copy(val, iOffset + 1, bReadTagResult, 0, iTagDataLen)
+                    Array.Copy(bReply, iOffset + 1, bReadTagResult, 0, iTagDataLen)
                     iOffset += iTagDataLen + 1
                     errCode = UM800LErrorCode.SUCCESS
                 End If
@@ -1002,17 +1000,17 @@ Partial Public Class UM800L
                 If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader AndAlso _
                    iWordCount = 48 Then
                     Dim iHdrLen As Integer = 3
-                    If iOffset + iHdrLen <= val.Length Then
-                        Dim iUserLen As Integer = val(iOffset + 2)
+                    If iOffset + iHdrLen <= bReply.Length Then
+                        Dim iUserLen As Integer = bReply(iOffset + 2)
                         If iUserLen > 0 Then
                             iHdrLen = iHdrLen + _
                                       ((iUserLen + 7) >> 3)
                         End If
                     End If
                     ' The header must fit in the reply, or the whole read fails.
-                    If iOffset + iHdrLen <= val.Length Then
-                        ReDim szXPC(iHdrLen - 1)
-                        Array.Copy(val, iOffset, szXPC, 0, iHdrLen)
+                    If iOffset + iHdrLen <= bReply.Length Then
+                        ReDim bXPCHeader(iHdrLen - 1)
+                        Array.Copy(bReply, iOffset, bXPCHeader, 0, iHdrLen)
                         iOffset += iHdrLen
                     Else
                         errCode = UM800LErrorCode.UNKNOWN
@@ -1022,10 +1020,10 @@ Partial Public Class UM800L
                 ' A trailing TID is optional here. A missing or overrunning one leaves szTID
                 ' Nothing without failing the read.
                 If errCode = UM800LErrorCode.SUCCESS AndAlso _
-                   iOffset < val.Length Then
-                    iTagDataLen = val(iOffset)
-                    If iOffset + iTagDataLen + 1 <= val.Length Then
-                        szTID = BitConverter.ToString(val, iOffset + 1, iTagDataLen).Replace("-", "")
+                   iOffset < bReply.Length Then
+                    iTagDataLen = bReply(iOffset)
+                    If iOffset + iTagDataLen + 1 <= bReply.Length Then
+                        szTID = BitConverter.ToString(bReply, iOffset + 1, iTagDataLen).Replace("-", "")
                     End If
                 End If
 
@@ -1035,7 +1033,7 @@ Partial Public Class UM800L
         End If
 
         If errCode = UM800LErrorCode.SUCCESS Then
-            ReadTagDataEx = New TagDataWithHeaderResult(bDataType, iWordCount, bReadTagResult, szXPC, szTID)
+            ReadTagDataEx = New TagDataWithHeaderResult(bDataType, iWordCount, bReadTagResult, bXPCHeader, szTID)
         Else
             ReadTagDataEx = New TagDataWithHeaderResult(bDataType, _
                                                         errCode)
@@ -1048,10 +1046,10 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function ReadTagDataEx(ByVal bIsPreviousTag As Boolean, _
                                   ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
 
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         ReadTagDataEx = ReadTagDataEx(bEPCLen, bTagDataType)
@@ -1069,7 +1067,7 @@ Partial Public Class UM800L
                                  ByVal bIsResultWithTID As Boolean, _
                                  ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
         Const XEPCExternFlagMask As TagDataTypeConstants = &H7F
-        Const XEPCExternFlag As TagDataTypeConstants = MAX_EEPROM_READ_WRITE_LEN
+        Const XEPCExternFlag As TagDataTypeConstants = REPLY_TAG_DATA_WITH_TID
         If bIsResultWithTID Then
             'EPC data with TID
             bTagDataType = XEPCExternFlag Or _
@@ -1096,16 +1094,16 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function ReadTagData(ByVal bIsPreviousTag As Boolean, _
                                  ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
-        Dim bEPCLen As Byte = 0
+        Dim bEPCLen As Byte = EPCLEN_ANY_EPC
         If bIsPreviousTag Then
-            bEPCLen = 127
+            bEPCLen = EPCLEN_PREVIOUS_EPC
         End If
 
         ReadTagData = ReadTagData(bEPCLen, True, bTagDataType)
     End Function
 
     Public Function ReadTagData(ByVal bTagDataType As TagDataTypeConstants) As TagDataResult
-        ReadTagData = ReadTagData(0, True, bTagDataType)
+        ReadTagData = ReadTagData(EPCLEN_ANY_EPC, True, bTagDataType)
     End Function
 #End Region
 

@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.IO.Ports
-Imports UM800LLibrary.XGNet
 
 Partial Public Class UM800L
     Inherits Component
@@ -36,16 +35,16 @@ Partial Public Class UM800L
 
             ' The value is three header bytes plus the data, so 5 data bytes make 8 bytes and null
             ' data sends the header alone.
-            Dim bCommandValue(3 + iDeviceDataLength - 1) As Byte
-            bCommandValue(0) = 1
+            Dim bCommandValue(DEVICE_DATA_SET_HEADER_LENGTH + iDeviceDataLength - 1) As Byte
+            bCommandValue(0) = DeviceDataCmdSubCmdConstants.SetData
             bCommandValue(1) = CByte(bDeviceDataIndex)
             bCommandValue(2) = CByte(bEncryptionType)
 
             If (iDeviceDataLength > 0) Then
-                Array.Copy(bBuffer, 0, bCommandValue, 3, iDeviceDataLength)
+                Array.Copy(bBuffer, 0, bCommandValue, DEVICE_DATA_CMD_SET_DATA_OFFSET, iDeviceDataLength)
             End If
 
-            bResult = m_oGNetPlus.Query(221, bCommandValue, -1, 0, 0, 0, -1)
+            bResult = m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommandValue, -1, 0, 0, 0, -1)
         End If
 
         Return bResult
@@ -65,11 +64,11 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function GetDeviceData(ByVal bDataIndex As Byte) As DeviceData
         Dim bCommandValue(1) As Byte
-        bCommandValue(0) = 0
+        bCommandValue(0) = DeviceDataCmdSubCmdConstants.GetData
         bCommandValue(1) = bDataIndex
 
         Dim oDeviceData As DeviceData = Nothing
-        If (m_oGNetPlus.Query(221, bCommandValue, -1, 0, 0, 0, -1)) Then
+        If (m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommandValue, -1, 0, 0, 0, -1)) Then
             Dim oBytes As ByteBuffer = m_oGNetPlus.GetReplyValue
 
             If (Not oBytes Is Nothing) Then
@@ -104,11 +103,11 @@ Partial Public Class UM800L
         If (Not bKeys Is Nothing) Then
             Dim iKeyLength As Integer = bKeys.Length
             Dim bCommand(1 + iKeyLength) As Byte
-            bCommand(0) = 2
+            bCommand(0) = DeviceDataCmdSubCmdConstants.Unlock
             bCommand(1) = bDataIndex
-            Array.Copy(bKeys, 0, bCommand, 2, iKeyLength)
+            Array.Copy(bKeys, 0, bCommand, DEVICE_DATA_CMD_UNLOCK_KEY_OFFSET, iKeyLength)
 
-            bResult = m_oGNetPlus.Query(221, bCommand, -1, 0, 0, 0, -1)
+            bResult = m_oGNetPlus.Query(DEVICE_DATA_CMD_CODE, bCommand, -1, 0, 0, 0, -1)
         End If
 
         Return bResult
@@ -133,7 +132,7 @@ Partial Public Class UM800L
             Array.Copy(bCommands, 0, bExtraCommand, 2, iExtraCommandLength)
         End If
 
-        Return m_oGNetPlus.QueryEx(bAddress, 234, bExtraCommand, bExtraCommand.Length, 0, 0, 0, iMultiReplayTimeout)
+        Return m_oGNetPlus.QueryEx(bAddress, UM800L_EXTRA_CMD, bExtraCommand, bExtraCommand.Length, 0, 0, 0, iMultiReplayTimeout)
     End Function
 
     Public Function ExtraCommand(ByVal bExtraId As ExtraIdConstants, ByVal bCommands As Byte()) As Boolean
@@ -162,7 +161,7 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function ProtectTagPrivacy(ByVal bParams As Byte()) As ProtectTagPrivacy.ProtectTagResult
         Dim oResult As ProtectTagPrivacy.ProtectTagResult = Nothing
-        Dim bResult As Boolean = QueryWithReplyEPC(&H71, bParams, -1, 0, 0, 0)
+        Dim bResult As Boolean = QueryWithReplyEPC(UM800L_PROTECT_TAG_PRIVACY, bParams, -1, 0, 0, 0)
 
         If (bResult) Then
             bResult = False
@@ -290,7 +289,7 @@ Partial Public Class UM800L
         bParams(1) = 0
         bParams(2) = CByte(iMode And &HFF)
 
-        Return m_oGNetPlus.Query(&HF0, bParams, -1, 0, 0, 0, -1)
+        Return m_oGNetPlus.Query(UE600_CMD_TEST, bParams, -1, 0, 0, 0, -1)
     End Function
 #End Region
 
@@ -308,10 +307,10 @@ Partial Public Class UM800L
         ' address or data.
         If (0 >= iBufferLen) Then
             Dim bCommandValue(1) As Byte
-            bCommandValue(0) = 0
+            bCommandValue(0) = BLOCK_COMMAND_SUB_FUNCTION_BLOCK_BUFFER
             bCommandValue(1) = 0
 
-            oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(&H73, bCommandValue))
+            oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(BLOCK_COMMAND_CODE, bCommandValue))
         Else
             Dim iCopyByteLen, iEePromAddress As Integer
             Dim iBytePos, iCopyAvailableByteLen As Integer
@@ -331,23 +330,23 @@ Partial Public Class UM800L
                 ' The value is four header bytes plus the padded data, so a 250-byte chunk gives
                 ' 254 bytes and a 7-byte chunk gives 12.
                 Dim bCommandValue(3 + iCopyByteLen) As Byte
-                bCommandValue(0) = 0
+                bCommandValue(0) = BLOCK_COMMAND_SUB_FUNCTION_BLOCK_BUFFER
                 bCommandValue(1) = 0
-                ' Byte 1 holds MAX_EEPROM_READ_WRITE_LEN only for a full 250-byte chunk; shorter
-                ' chunks leave it 0.
+                ' Byte 1 holds the no-reply flag only for a full 250-byte chunk; shorter chunks
+                ' leave it 0.
                 If (250 = iCopyAvailableByteLen) Then
-                    bCommandValue(1) = MAX_EEPROM_READ_WRITE_LEN
+                    bCommandValue(1) = BLOCK_COMMAND_SUB_FUNCTION_NO_REPLY_FLAG
                 End If
 
                 ' The address is in words, so byte offsets 0, 250 and 500 become word addresses 0,
                 ' 125 and 250. Because the step of 250 is even, every chunk starts on a word
                 ' boundary.
-                iEePromAddress = CInt(iBytePos >> 1)
+                iEePromAddress = iBytePos >> 1
                 bCommandValue(2) = CByte((iEePromAddress >> 8) And &HFF)
                 bCommandValue(3) = CByte(iEePromAddress And &HFF)
 
                 Array.Copy(bBuffer, iBytePos, bCommandValue, 4, iCopyAvailableByteLen)
-                oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(&H73, bCommandValue))
+                oBlockBufferList.Add(New GNetPlus.GNetPlusCommand(BLOCK_COMMAND_CODE, bCommandValue))
             Next
         End If
 
@@ -503,7 +502,7 @@ Partial Public Class UM800L
             If (MakePasswordWithXEPCHeader(bParams, iParamLength, AccessPassword, EPC, m_bXEPCExternFlag)) Then
                 Dim oParamsList As New List(Of Byte)
                 oParamsList.AddRange(bParams)
-                oParamsList.Add(1)
+                oParamsList.Add(BLOCK_COMMAND_SUB_FUNCTION_BLOCK_WRITE)
                 oParamsList.Add(bOneBlockWords)
 
                 oParamsList.Add(bWriteSpacingTime)
@@ -555,7 +554,7 @@ Partial Public Class UM800L
                 Next
                 ' A failed query gives the NAK's code, mapped as LastErrorCode. A successful one starts
                 ' from UNKNOWN until a tag info reply is read.
-                If (m_oGNetPlus.Query(&H73, oParamsList.ToArray, -1, 0, 0, 0, -1)) Then
+                If (m_oGNetPlus.Query(BLOCK_COMMAND_CODE, oParamsList.ToArray, -1, 0, 0, 0, -1)) Then
 
                     iErrorCode = UM800LErrorCode.UNKNOWN
                     Dim oReplyBuffer As ReplyWithTagInfoBuffer = GetReplyWithTagInfo()
@@ -594,10 +593,6 @@ Partial Public Class UM800L
     End Function
 #End Region
 #End Region
-#End Region
-
-#Region "HP HP HP"
-
 #End Region
 
 #Region "Extra Commands"
@@ -647,12 +642,12 @@ Partial Public Class UM800L
                     ' Bit &H20 marks a locked bank and bit &H40 the end of the bank, and both are
                     ' removed from the stored bank. For example, &H63 gives bank 3, locked and at
                     ' the end of the bank.
-                    If ((bMemBank And CType(&H20, Gen2.MemBank)) <> 0) Then
+                    If ((bMemBank And CType(MEM_BANK_LOCK_FLAG, Gen2.MemBank)) <> 0) Then
                         bIsLocked = True
                         bMemBank = bMemBank And CType(&HDF, Gen2.MemBank)
                     End If
 
-                    If ((bMemBank And CType(&H40, Gen2.MemBank)) <> 0) Then
+                    If ((bMemBank And CType(MEM_BANK_END_OF_DATA_FLAG, Gen2.MemBank)) <> 0) Then
                         bIsEndOfMemBank = True
                         bMemBank = bMemBank And CType(&HBF, Gen2.MemBank)
                     End If

@@ -521,21 +521,21 @@ Partial Public Class UM800L
             If (bIsGetSupportedInfo = True) Then
                 Dim szItem As String
                 Dim iEndIndex As Integer
-                Dim iStatus As Integer
+                Dim iFieldStart As Integer
 
                 iEventIndex = 0
-                iStatus = 1
+                iFieldStart = 1
                 iTotalLen = szEvent.Length
 
-                ' InStr and Mid are 1-based, so iStatus starts at 1 and a missing comma ends the
+                ' InStr and Mid are 1-based, so iFieldStart starts at 1 and a missing comma ends the
                 ' last field at iTotalLen + 1.
-                Do While (iStatus <= iTotalLen)
-                    iEndIndex = InStr(iStatus, szEvent, ",")
+                Do While (iFieldStart <= iTotalLen)
+                    iEndIndex = InStr(iFieldStart, szEvent, ",")
                     If (iEndIndex = 0) Then
                         iEndIndex = iTotalLen + 1
                     End If
 
-                    szItem = Mid(szEvent, iStatus, iEndIndex - iStatus)
+                    szItem = Mid(szEvent, iFieldStart, iEndIndex - iFieldStart)
 
                     Select Case (iEventIndex)
                         Case 0
@@ -568,7 +568,7 @@ Partial Public Class UM800L
                     End Select
 
                     iEventIndex = (iEventIndex + 1)
-                    iStatus = (iEndIndex + 1)
+                    iFieldStart = (iEndIndex + 1)
 
                     If (bIsGetSupportedInfo = False) Then
                         Exit Do
@@ -604,12 +604,12 @@ Partial Public Class UM800L
         Try
             If (bBuffer IsNot Nothing) AndAlso
                 ((bBuffer.Length - iOffset) > 6) Then
-                Dim iPCEPCLen As Integer = CInt(bBuffer(iOffset + 5))
+                Dim iPCEPCLen As Integer = bBuffer(iOffset + 5)
                 If (iPCEPCLen > 0) Then
                     Dim bIsReadOneBank As Boolean
                     Dim iAntenna As Integer
                     Dim iRSSI As Integer
-                    Dim iFrequencyIndex As Integer
+                    Dim iFrequencyKHz As Integer
                     Dim bPCEPCs() As Byte = Nothing
                     Dim bANCs() As Byte = Nothing
                     Dim iConfigurationBits As Integer = -1
@@ -621,17 +621,17 @@ Partial Public Class UM800L
                     iRSSI = SByteToInteger(bBuffer(iOffset + 1))
                     ' The frequency is big-endian over bytes 2 to 4. Example: 0D F7 32 gives
                     ' 915250.
-                    iFrequencyIndex = (CInt(bBuffer((iOffset + 4))) Or (CInt(bBuffer(iOffset + 3)) << 8) Or (CInt(bBuffer(iOffset + 2)) << 16))
+                    iFrequencyKHz = (CInt(bBuffer((iOffset + 4))) Or (CInt(bBuffer(iOffset + 3)) << 8) Or (CInt(bBuffer(iOffset + 2)) << 16))
 
                     bIsReadOneBank = False
 
                     iOffset += 6
                     If (iPCEPCLen > 0) Then
-                        Dim iPCEPCLen2 As Integer
+                        Dim iPCEPCLenFromPC As Integer
                         Dim iANCLen As Integer = 0
                         'Get PC EPC length
                         'Update for GNetPlus DEV03
-                        iPCEPCLen2 = Gen2.GetPCEPCByteLength(bBuffer(iOffset))
+                        iPCEPCLenFromPC = Gen2.GetPCEPCByteLength(bBuffer(iOffset))
 
                         ' These are the bytes left after the declared block. Counts of 0 or 1 mean
                         ' there is no option block.
@@ -640,9 +640,9 @@ Partial Public Class UM800L
                         If (iOptionLen <= 1) Then
                             iOptionLen = 0
                         ElseIf (iOptionLen >= 3) Then
-                            Dim iTemp As Integer = bBuffer((iOffset + iPCEPCLen))
-                            If (iTemp < iOptionLen) Then
-                                iOptionLen = iTemp
+                            Dim iOptionLenByte As Integer = bBuffer((iOffset + iPCEPCLen))
+                            If (iOptionLenByte < iOptionLen) Then
+                                iOptionLen = iOptionLenByte
                             Else
                                 'Search option, ignore all EPC data.
                                 iPCEPCLen = (bBuffer.Length - iOffset)
@@ -650,26 +650,26 @@ Partial Public Class UM800L
                                     iPCEPCLen -= 1
                                 End If
 
-                                iPCEPCLen2 = (iPCEPCLen - 2)
+                                iPCEPCLenFromPC = (iPCEPCLen - 2)
                                 iOptionLen = 0
                             End If
                         End If
 
                         'ANC no more
-                        If (iPCEPCLen > iPCEPCLen2) Then
+                        If (iPCEPCLen > iPCEPCLenFromPC) Then
                             ' The declared block is longer than the PC word says, so the excess is
                             ' ANC data and the report counts as a one-bank read.
                             bIsReadOneBank = True
-                            iANCLen = (iPCEPCLen - iPCEPCLen2)
-                        ElseIf (iPCEPCLen < iPCEPCLen2) Then
+                            iANCLen = (iPCEPCLen - iPCEPCLenFromPC)
+                        ElseIf (iPCEPCLen < iPCEPCLenFromPC) Then
                             ' The declared block is shorter than the PC word says, so only the
                             ' declared bytes are taken.
-                            iPCEPCLen2 = iPCEPCLen
+                            iPCEPCLenFromPC = iPCEPCLen
                         End If
 
-                        ReDim bPCEPCs(iPCEPCLen2 - 1)
-                        Array.Copy(bBuffer, iOffset, bPCEPCs, 0, iPCEPCLen2)
-                        iOffset += iPCEPCLen2
+                        ReDim bPCEPCs(iPCEPCLenFromPC - 1)
+                        Array.Copy(bBuffer, iOffset, bPCEPCs, 0, iPCEPCLenFromPC)
+                        iOffset += iPCEPCLenFromPC
 
                         If (iANCLen > 0) Then
                             ReDim bANCs(iANCLen - 1)
@@ -708,7 +708,7 @@ Partial Public Class UM800L
                         iConfigurationBits = bBuffer(iOffset)
                     End If
 
-                    oTagInfo = NewTagInfo(iAddress, iAntenna, iRSSI, iFrequencyIndex,
+                    oTagInfo = NewTagInfo(iAddress, iAntenna, iRSSI, iFrequencyKHz,
                                           bIsReadOneBank, bPCEPCs, bANCs, oExtraData, iConfigurationBits)
                 End If
             End If
@@ -896,7 +896,7 @@ Partial Public Class UM800L
         ' The second payload byte selects the test: 0 stop, 1 continuous wave, 2 modulation, 3
         ' hopping.
         Return Me.m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST,
-                                    New Byte() {1, 0}, -1, 0, 0, 0, -1)
+                                    New Byte() {1, RADIO_TEST_MODE_STOP}, -1, 0, 0, 0, -1)
     End Function
 
     Public Function RadioTestContinuousWave(ByVal dblFrequencyMHz As Double) As Boolean
@@ -914,7 +914,7 @@ Partial Public Class UM800L
                 Case 0 To 255
                     bData = New Byte(2) {}
                     bData(0) = 1
-                    bData(1) = 1
+                    bData(1) = RADIO_TEST_MODE_CONTINUOUS_WAVE
 
                     bData(2) = CByte(iFrequencyKHzOrIndex And &HFF)
                     bRet = .m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
@@ -923,7 +923,7 @@ Partial Public Class UM800L
                     bData = New Byte(4) {}
                     Dim iFrequencyKHz As Integer = iFrequencyKHzOrIndex
                     bData(0) = 1
-                    bData(1) = 1
+                    bData(1) = RADIO_TEST_MODE_CONTINUOUS_WAVE
 
                     ' The frequency is sent big-endian in 3 bytes. Example: 915250 gives 0D F7 32.
                     ' Values outside both ranges send nothing and return False.
@@ -942,7 +942,7 @@ Partial Public Class UM800L
         Dim iFrequencyKHz As Integer = CInt(dblFrequencyMHz * 1000)
 
         bData(0) = 1
-        bData(1) = 2
+        bData(1) = RADIO_TEST_MODE_MODULATION
 
         'Set Frequency, big-endian as in RadioTestContinuousWave
         bData(2) = CByte((iFrequencyKHz And &HFF0000) >> 16)
@@ -960,7 +960,7 @@ Partial Public Class UM800L
             Select Case (iFrequencyIndex)
                 Case 0 To 255
                     bData(0) = 1
-                    bData(1) = 2
+                    bData(1) = RADIO_TEST_MODE_MODULATION
                     bData(2) = CByte((iFrequencyIndex And &HFF))
                     bRet = .m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
 
@@ -979,7 +979,7 @@ Partial Public Class UM800L
         Dim bData(1) As Byte
 
         bData(0) = 1
-        bData(1) = 3
+        bData(1) = RADIO_TEST_MODE_HOPPING
 
         Return Me.m_oGNetPlus.Query(GNetPlus.Commands.CMD_RADIOTEST, bData, -1, 0, 0, 0, -1)
     End Function

@@ -17,20 +17,20 @@ Partial Public Class UM800L
         ' Returns False on any exception. An already open port is closed first, with a 250 ms wait
         ' before the new name and settings apply.
         Dim Port As GNetPlus
-        Dim iSetting As String
+        Dim szBaudrate As String
         Dim iBaudrate As Integer
         Try
             Connect = False
 
             m_iMaxEEPRomReadWriteLen = MAX_EEPROM_READ_WRITE_LEN
 
-            iSetting = Settings
+            szBaudrate = Settings
             ' The baud rate is the first comma-separated field of Settings, e.g. "9600,n,8,1"
             ' gives 9600. Unparseable text counts as 19200.
-            Dim iPos As Integer = InStr(iSetting, ",")
-            If iPos > 0 Then iSetting = Mid(iSetting, 1, iPos - 1)
+            Dim iPos As Integer = InStr(szBaudrate, ",")
+            If iPos > 0 Then szBaudrate = Mid(szBaudrate, 1, iPos - 1)
 
-            If Not Integer.TryParse(iSetting, iBaudrate) Then iBaudrate = 19200
+            If Not Integer.TryParse(szBaudrate, iBaudrate) Then iBaudrate = 19200
 
             Port = m_oGNetPlus
             'if -1 then port is open
@@ -131,7 +131,7 @@ Partial Public Class UM800L
         Return m_oGNetPlus.EnumCommPort
     End Function
 
-#Region "8.3.New Events"
+#Region "GNetPlus Events"
     ''' <summary>
     ''' Subscriber exceptions are swallowed so they do not reach m_oGNetPlus.
     ''' </summary>
@@ -156,8 +156,8 @@ Partial Public Class UM800L
     Private Sub m_oGNetPlus_OnPortOpen(ByVal sender As Object, ByVal bIsPortOpened As Boolean) Handles m_oGNetPlus.OnPortOpen
         ' Every cached per-connection value goes back to its default on open, before
         ' IsCYTERENDevice is read below.
-        Dim IsOpen As Boolean
-        IsOpen = True
+        Dim bIsOpen As Boolean
+        bIsOpen = True
         If bIsPortOpened = True Then
             m_oCurrentTag = Nothing
             m_iMaxEEPRomReadWriteLen = MAX_EEPROM_READ_WRITE_LEN
@@ -185,13 +185,13 @@ Partial Public Class UM800L
             If Not TypeOf m_oGNetPlus.CurrentMSComm Is TCPListenerComm Then
                 If (IsCYTERENDevice = False) Then
                     m_oGNetPlus.PortOpen = False
-                    IsOpen = False
+                    bIsOpen = False
                 End If
             End If
 
         End If
 
-        If IsOpen = True Then
+        If bIsOpen = True Then
             Try
                 RaiseEvent OnPortOpen(Me, bIsPortOpened)
             Catch ex As Exception
@@ -256,41 +256,41 @@ Partial Public Class UM800L
 
 #End Region
 
-#Region "Invetory Tags"
+#Region "Inventory Tags"
 
     Public Function InventoryTags() As List(Of TagInfo)
-        Return InventoryTags(False, INVENTORY_TAG_TIMEOUT, True)
+        Return InventoryTags(False, INVENTORY_TAG_TIMEOUT, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal iWaitNextTagTimeout As Integer) As List(Of TagInfo)
-        Return InventoryTags(False, iWaitNextTagTimeout, True)
+        Return InventoryTags(False, iWaitNextTagTimeout, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bIsReplyTagWithTID As Boolean) As List(Of TagInfo)
-        Return InventoryTags(bIsReplyTagWithTID, INVENTORY_TAG_TIMEOUT, True)
+        Return InventoryTags(bIsReplyTagWithTID, INVENTORY_TAG_TIMEOUT, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bInvetoryTagMode As InvetoryTagModeConstants) As List(Of TagInfo)
-        Return InventoryTags(bInvetoryTagMode, INVENTORY_TAG_TIMEOUT, True)
+        Return InventoryTags(bInvetoryTagMode, INVENTORY_TAG_TIMEOUT, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bIsReplyTagWithTID As Boolean, ByVal iWaitNextTagTimeout As Integer) As List(Of TagInfo)
-        Return InventoryTags(bIsReplyTagWithTID, iWaitNextTagTimeout, True)
+        Return InventoryTags(bIsReplyTagWithTID, iWaitNextTagTimeout, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bInvetoryTagMode As InvetoryTagModeConstants, ByVal iWaitNextTagTimeout As Integer) As List(Of TagInfo)
-        Return InventoryTags(bInvetoryTagMode, iWaitNextTagTimeout, True)
+        Return InventoryTags(bInvetoryTagMode, iWaitNextTagTimeout, INVENTORY_TAG_RAISE_NEW_TAG_EVENT)
     End Function
 
     Public Function InventoryTags(ByVal bIsReplyTagWithTID As Boolean, ByVal iWaitNextTagTimeout As Integer, ByVal bIsRaiseNewTagEvent As Boolean) As List(Of TagInfo)
-        Dim bInvetoryMode As InvetoryTagModeConstants
+        Dim bInventoryMode As InvetoryTagModeConstants
 
-        bInvetoryMode = InvetoryTagModeConstants.EPC
+        bInventoryMode = InvetoryTagModeConstants.EPC
         ' Asking for TID switches to XEPC mode; otherwise plain EPC is used.
         If bIsReplyTagWithTID Then
-            bInvetoryMode = InvetoryTagModeConstants.XEPC
+            bInventoryMode = InvetoryTagModeConstants.XEPC
         End If
-        Return InventoryTags(bInvetoryMode, iWaitNextTagTimeout, bIsRaiseNewTagEvent)
+        Return InventoryTags(bInventoryMode, iWaitNextTagTimeout, bIsRaiseNewTagEvent)
     End Function
 
     ''' <summary>
@@ -495,11 +495,11 @@ Partial Public Class UM800L
         oResult = Nothing
         bOutputs = Nothing
         iAddress = m_oGNetPlus.CurrentAddress
-        Dim iRxBitLen As Integer
+        Dim iDataLen As Integer
         With m_oGNetPlus
             If .GetReplyValue(bOutputs, -1, 0) Then
-                If bOutputs.Length >= 3 Then iRxBitLen = bOutputs(0)
-                If 0 < iRxBitLen Then
+                If bOutputs.Length >= 3 Then iDataLen = bOutputs(0)
+                If 0 < iDataLen Then
                     Dim bEPCs() As Byte
                     Dim bTIDs() As Byte
                     Dim iUIIByteLen As Integer
@@ -520,14 +520,14 @@ Partial Public Class UM800L
                     ' When byte 0 exceeds the PC+EPC length, the excess bytes are TID data right
                     ' after the EPC. Example: byte 0 = 20 with a 14-byte PC+EPC puts 6 TID bytes
                     ' at offset 15.
-                    If iRxBitLen > iUIIByteLen Then
-                        iTIDByteCount = iRxBitLen - iUIIByteLen
+                    If iDataLen > iUIIByteLen Then
+                        iTIDByteCount = iDataLen - iUIIByteLen
                         iOffset = 1 + iUIIByteLen
                         bIsTIDExists = True
                     Else
                         ' Otherwise the byte following byte-0 bytes of EPC data holds the TID byte
                         ' count.
-                        iOffset = 1 + iRxBitLen
+                        iOffset = 1 + iDataLen
                         If iOffset < bOutputs.Length Then
                             iTIDByteCount = bOutputs(iOffset)
                             iOffset += 1
@@ -561,7 +561,7 @@ Partial Public Class UM800L
                             m_oCurrentTag = oResult
                         End If
                     Else
-                        iRxBitLen = 0
+                        iDataLen = 0
                     End If
                 End If
             End If
@@ -674,9 +674,9 @@ Partial Public Class UM800L
 
                 ReDim bParams(iLen - 1)
 
-                ' 128 is &H80. The high bit marks that password bytes follow, and the low 7 bits
-                ' are filled below with the EPC length or &H7F.
-                bParams(0) = MAX_EEPROM_READ_WRITE_LEN
+                ' The high bit marks that password bytes follow, and the low 7 bits are filled
+                ' below with the EPC length or &H7F.
+                bParams(0) = EPCLEN_PASSWORD_FLAG
 
                 Array.Copy(bPassWord, 0, bParams, 1, iPasswordLen)
             End If
@@ -688,7 +688,7 @@ Partial Public Class UM800L
             If szEPC = PREVIOUS_EPC Then
                 ' &H7F in the low 7 bits is sent instead of any EPC bytes, and m_oCurrentTag is
                 ' left as it is.
-                bParams(0) = bParams(0) Or &H7F
+                bParams(0) = bParams(0) Or EPCLEN_PREVIOUS_EPC
             Else
                 bEPC = HexToBytes(szEPC)
 
@@ -702,14 +702,14 @@ Partial Public Class UM800L
 
         End If
 
-        Dim bKeepInvent As Boolean
+        Dim bIsXEPCWithTID As Boolean
         If MakePasswordWithXEPCHeader Then
             Dim iTotalLen As Integer
             Dim bTemp As Byte
             iTotalLen = iLen
             If 0 < iEPCLen Then
                 iTotalLen += iEPCLen
-                bParams(0) = CByte(bParams(0) Or (iEPCLen And &H7F))
+                bParams(0) = CByte(bParams(0) Or (iEPCLen And EPCLEN_LENGTH_MASK))
             End If
 
             If bExternFlag <> 0 Then
@@ -724,8 +724,8 @@ Partial Public Class UM800L
                 ' (EPC length or &H7F) move to the byte after the flag. Example: a password and a
                 ' 12-byte EPC give &H8C, which becomes &HFE. It is followed by 4 password bytes,
                 ' the flag, &H0C and the 12 EPC bytes, 19 bytes in all.
-                bParams(0) = (&H80 And bTemp) Or &H7E
-                bTemp = bTemp And &H7F
+                bParams(0) = (EPCLEN_PASSWORD_FLAG And bTemp) Or EPCLEN_EXTERN_HEADER
+                bTemp = bTemp And EPCLEN_LENGTH_MASK
                 bParams(iLen) = bExternFlag
                 bParams(iLen + 1) = bTemp
                 iLen += 2
@@ -735,24 +735,23 @@ Partial Public Class UM800L
                 Array.Copy(bEPC, 0, bParams, iLen, iEPCLen)
                 iLen += iEPCLen
 
-                Dim bUIDN2Byte() As Byte
+                Dim bTIDs() As Byte
                 Dim iPCEPCLen As Integer
 
-                bUIDN2Byte = Nothing
+                bTIDs = Nothing
                 iPCEPCLen = Gen2.GetPCEPCByteLength(bEPC(0))
                 ' Bytes beyond the length GetPCEPCByteLength derives from the first byte are kept
                 ' as TID bytes in m_oCurrentTag. The full EPC, including them, is still sent.
                 If iEPCLen > iPCEPCLen Then
-                    Dim iUIDN2Len As Integer
-                    iUIDN2Len = iEPCLen - iPCEPCLen
-                    ReDim bUIDN2Byte(iUIDN2Len - 1)
-                    bKeepInvent = True
-                    Array.Copy(bEPC, iPCEPCLen, bUIDN2Byte, 0, iUIDN2Len)
+                    Dim iTIDLen As Integer
+                    iTIDLen = iEPCLen - iPCEPCLen
+                    ReDim bTIDs(iTIDLen - 1)
+                    bIsXEPCWithTID = True
+                    Array.Copy(bEPC, iPCEPCLen, bTIDs, 0, iTIDLen)
                     ReDim Preserve bEPC(iPCEPCLen - 1)
                 End If
-                ' bKeepInvent sits where SelectTagGetReplyTagInfo passes bIsTIDExists, so it is
-                ' True only when trailing TID bytes were split off.
-                m_oCurrentTag = NewTagInfo(-1, -1, Integer.MinValue, 0, bKeepInvent, bEPC, bUIDN2Byte, -1)
+                ' bIsXEPCWithTID is True only when trailing TID bytes were split off.
+                m_oCurrentTag = NewTagInfo(-1, -1, Integer.MinValue, 0, bIsXEPCWithTID, bEPC, bTIDs, -1)
             End If
         End If
     End Function
@@ -861,7 +860,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(Nothing, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(Nothing, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList
@@ -880,7 +879,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(AccessPassword, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(AccessPassword, CType(Nothing, String), New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList
@@ -896,7 +895,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(AccessPassword, EPC, New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(AccessPassword, EPC, New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList
@@ -908,7 +907,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal oTag As TagInfo, ByVal bMemBank As Gen2.MemBank) As UM800L.MultiResultList
-        Return MultiReadTag(AccessPassword, GetTagXEPC(oTag), New Gen2.MemBankData(bMemBank, 0, 0))
+        Return MultiReadTag(AccessPassword, GetTagXEPC(oTag), New Gen2.MemBankData(bMemBank, 0, READ_TO_END_OF_MEM_LENGTH))
     End Function
 
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal oTag As TagInfo, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal iWordLength As Integer) As UM800L.MultiResultList

@@ -1,8 +1,6 @@
 Option Explicit On
 Option Strict On
 
-Imports GNetLibrary
-
 
 Partial Public Class UM800L
     Inherits System.ComponentModel.Component
@@ -28,7 +26,7 @@ Partial Public Class UM800L
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal ParamArray TagMemBankList() As Gen2.MemBankData) As MultiResultList
         Dim bSuccess As Boolean = False
         Dim oResults As MultiResultList = Nothing
-        Dim iErrorCode As Integer
+        Dim iMemBankValue As Integer
         With (m_oGNetPlus)
             Dim iLen As Integer
             Dim bBuffer() As Byte
@@ -76,13 +74,13 @@ Partial Public Class UM800L
                 Dim bBankBlocks() As Byte = Nothing
                 For iIndex As Integer = 0 To .GetReplyValuesCount() - 1
                     bBuffer = Nothing
-                    bCode = &H15
+                    bCode = GNET_NAK
                     If .GetReplyValues(iIndex, bCode, bBuffer, -1, 0) AndAlso Not bBuffer Is Nothing Then
-                        If bCode = &H6 Then
+                        If bCode = GNET_ACK Then
                             If bBuffer.Length >= 5 Then
                                 iValue = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
-                                iErrorCode = bBuffer(0)
-                                If (iErrorCode And &H20) <> 0 Then
+                                iMemBankValue = bBuffer(0)
+                                If (iMemBankValue And MEM_BANK_LOCK_FLAG) <> 0 Then
                                     'Lock_XX
                                     Dim iValueLock As Integer = (CInt(bBuffer(3)) << 8) Or bBuffer(4)
                                     If iBankValue <> -1 AndAlso Not bBankBlocks Is Nothing Then
@@ -92,16 +90,16 @@ Partial Public Class UM800L
                                         iBankLength = 0
                                         bBankBlocks = Nothing
                                     End If
-                                    oResults.Add(New MultiResultItem(CType(CByte(iErrorCode), ResultMemBank), iValue, iValueLock))
+                                    oResults.Add(New MultiResultItem(CType(CByte(iMemBankValue), ResultMemBank), iValue, iValueLock))
                                 Else
                                     If Not bBuffer(0) = &H81 Then
                                         iLen = bBuffer.Length - 3
-                                        If (iBankValue And &H1F) <> (iErrorCode And &H1F) OrElse iValue <> (iBankOffset + (iBankLength >> 1)) Then
+                                        If (iBankValue And MEM_BANK_BANKS_MASK) <> (iMemBankValue And MEM_BANK_BANKS_MASK) OrElse iValue <> (iBankOffset + (iBankLength >> 1)) Then
                                             If iBankValue <> -1 AndAlso Not bBankBlocks Is Nothing Then
                                                 oResults.Add(New MultiResultItem(CType(CByte(iBankValue), ResultMemBank), iBankOffset, bBankBlocks))
                                             End If
                                             bBankBlocks = Nothing
-                                            iBankValue = iErrorCode
+                                            iBankValue = iMemBankValue
                                             iBankOffset = iValue
                                             iBankLength = 0
                                         End If
@@ -111,7 +109,7 @@ Partial Public Class UM800L
                                     End If
                                 End If
                             End If
-                        ElseIf bCode = &H15 Then
+                        ElseIf bCode = GNET_NAK Then
                             If iBankLength > 0 Then
                                 oResults.Add(New MultiResultItem(CType(CByte(iBankValue), ResultMemBank), iBankOffset, bBankBlocks))
                                 bBankBlocks = Nothing
@@ -120,7 +118,7 @@ Partial Public Class UM800L
                             End If
                             If bBuffer.Length >= 4 Then
                                 Dim iAckSize As Integer = 0
-                                iErrorCode = bBuffer(0)
+                                iMemBankValue = bBuffer(0)
                                 iValue = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
                                 Dim eErrorCode As UM800LErrorCode
                                 If bBuffer.Length >= 6 Then
@@ -130,7 +128,7 @@ Partial Public Class UM800L
                                     eErrorCode = ToUM800LErrorCode(bBuffer(3))
                                 End If
                                 If eErrorCode <> 0 Then
-                                    oResults.Add(New MultiResultItem(CType(CByte(iErrorCode), ResultMemBank), iValue, iAckSize, eErrorCode))
+                                    oResults.Add(New MultiResultItem(CType(CByte(iMemBankValue), ResultMemBank), iValue, iAckSize, eErrorCode))
                                 End If
                             ElseIf bBuffer.Length = 1 Then
                                 oResults.Add(New MultiResultItem(ToUM800LErrorCode(bBuffer(0))))
@@ -478,7 +476,7 @@ Partial Public Class UM800L
                                     oEachPackageBuffer.Add(bBuffer)
                                     ReDim bBuffer(0)
                                     iParamCount = 1
-                                    bBuffer(0) = &H7F    '表示完了
+                                    bBuffer(0) = EPCLEN_PREVIOUS_EPC    '表示完了
                                 Else
                                     ReDim Preserve bBuffer(iParamCount + iBlockLength - 1)
                                     iBlockLength -= 5
@@ -486,7 +484,7 @@ Partial Public Class UM800L
 
                                     If IsWriteCheckMode Then
                                         'Set to register and write check...
-                                        bBuffer(iParamCount) = CByte(&H80 Or oBankData.MemBank)
+                                        bBuffer(iParamCount) = CByte(MULTI_WRITE_MEM_BANK_WRITE_CHECK_FLAG Or oBankData.MemBank)
                                     Else
                                         bBuffer(iParamCount) = CByte(oBankData.MemBank)
                                     End If
@@ -508,7 +506,7 @@ Partial Public Class UM800L
                     End If
                 End If
             End If
-            Dim iErrorCode As Byte
+            Dim bReplyCode As Byte
             If bSuccess = True Then
                 Dim iLen As Integer
                 Dim oReplyResults As New MultiResultList
@@ -523,21 +521,21 @@ Partial Public Class UM800L
                             Exit For
                         End If
                     End If
-                    iErrorCode = &H15
+                    bReplyCode = GNET_NAK
                     For iIndex As Integer = 0 To iLen - 1
                         bBuffer = Nothing
-                        If .GetReplyValues(iIndex, iErrorCode, bBuffer, -1, 0) AndAlso Not bBuffer Is Nothing Then
+                        If .GetReplyValues(iIndex, bReplyCode, bBuffer, -1, 0) AndAlso Not bBuffer Is Nothing Then
                             Try
-                                If bBuffer.Length = 1 AndAlso iErrorCode = &H15 Then
+                                If bBuffer.Length = 1 AndAlso bReplyCode = GNET_NAK Then
                                     oReplyResults.Add(New MultiResultItem(ToUM800LErrorCode(bBuffer(0))))
                                 Else
                                     Dim iMemBank As Gen2.LockMemBank = CType(bBuffer(0), Gen2.LockMemBank)
                                     Dim iStartWordAddress As Integer = (CInt(bBuffer(1)) << 8) Or bBuffer(2)
                                     Dim iWordLength As Integer = (CInt(bBuffer(3)) << 8) Or bBuffer(4)
-                                    If iErrorCode = &H6 Then
+                                    If bReplyCode = GNET_ACK Then
                                         'Lock_XX
                                         If bBuffer(0) <> &H81 Then
-                                            If (iMemBank And CType(&H20, Gen2.LockMemBank)) <> 0 AndAlso (iMemBank And CType(&H1F, Gen2.LockMemBank)) = 0 Then
+                                            If (iMemBank And CType(MEM_BANK_LOCK_FLAG, Gen2.LockMemBank)) <> 0 AndAlso (iMemBank And CType(MEM_BANK_BANKS_MASK, Gen2.LockMemBank)) = 0 Then
                                                 Select Case iStartWordAddress
                                                     Case 0 To 1
                                                         iMemBank = Gen2.LockMemBank.KillPassword
@@ -717,7 +715,7 @@ Partial Public Class UM800L
 
     Public ReadOnly Property LastErrorCode() As UM800LErrorCode
         Get
-            Return ToUM800LErrorCode(CType(m_oGNetPlus.LastErrorCode, Integer), True)
+            Return ToUM800LErrorCode(m_oGNetPlus.LastErrorCode, True)
         End Get
     End Property
 

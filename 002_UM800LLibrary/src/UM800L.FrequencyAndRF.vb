@@ -54,7 +54,7 @@ Partial Public Class UM800L
 
                     If bIsFirstFrequency Then
                         bIsFirstFrequency = False
-                        bResult = OperateFrequency(UM800L.FrequencyOperationContstants.CreateFrequencyList, bSentData)
+                        bResult = OperateFrequency(UM800L.FrequencyOperationConstants.CreateFrequencyList, bSentData)
 
                         ' A count of 0 right after the first pick means the caller gave a single
                         ' channel, which is then added a second time.
@@ -64,12 +64,12 @@ Partial Public Class UM800L
                             If bResult AndAlso oTmpUHFFrequencyList.Count = 0 Then
 
                                 ' Add one more channel
-                                bResult = OperateFrequency(UM800L.FrequencyOperationContstants.AddToFrequencyList, bSentData)
+                                bResult = OperateFrequency(UM800L.FrequencyOperationConstants.AddToFrequencyList, bSentData)
                             End If
                         End If
                     Else
                         ' Add all frequencies to list
-                        bResult = bResult AndAlso OperateFrequency(UM800L.FrequencyOperationContstants.AddToFrequencyList, bSentData)
+                        bResult = bResult AndAlso OperateFrequency(UM800L.FrequencyOperationConstants.AddToFrequencyList, bSentData)
                     End If
                     bSentData = Nothing
                 Loop
@@ -78,16 +78,16 @@ Partial Public Class UM800L
                 ' EEPROM path: the channel bytes go to address 38, then the profile ID and channel
                 ' count go to 30 and 31. SetFrequencyProfile itself copies EEPROM to the register,
                 ' so the register is updated even for InEEPROM.
-                Dim bNumOfChnnels As Byte
+                Dim bNumOfChannels As Byte
 
-                bNumOfChnnels = CType(oUHFFrequencyList.Count, Byte)
+                bNumOfChannels = CType(oUHFFrequencyList.Count, Byte)
                 Dim bArrayByteList() As Byte = UHFFrequencyList.UHFFrequenciesToBytes(False, oUHFFrequencyList)
                 ' Write to EEPROM
                 bResult = SetEEPROM(38, bArrayByteList.Length, bArrayByteList, 0)
 
                 If bResult AndAlso iStoreInMemory <> UM800L.StoreInMemoryConstants.InRegisterOnly Then
                     ' Update profileid
-                    bResult = SetFrequencyProfile(bProfileID, bNumOfChnnels)
+                    bResult = SetFrequencyProfile(bProfileID, bNumOfChannels)
 
                     If bResult AndAlso iStoreInMemory = UM800L.StoreInMemoryConstants.InEEPROMAndRegister Then
                         bResult = UpdateEEPRomToRegister()
@@ -227,7 +227,7 @@ Partial Public Class UM800L
     ''' The frame is the operation code followed by bParams; e.g. six parameter bytes give a
     ''' seven-byte frame with the code at index 0.
     ''' </summary>
-    Private Function OperateFrequency(ByVal bOperation As UM800L.FrequencyOperationContstants,
+    Private Function OperateFrequency(ByVal bOperation As UM800L.FrequencyOperationConstants,
                                       Optional ByVal bParams() As Byte = Nothing) As Boolean
         Dim bSentData() As Byte
         Dim bResult As Boolean
@@ -282,7 +282,7 @@ Partial Public Class UM800L
         oArgs(4 + iWordOffset) = CType(iIdleTime >> 8 And &HFF, Byte)
 
         If iStoreInMemory = UM800L.StoreInMemoryConstants.InRegisterOnly Then
-            bResult = OperateFrequency(UM800L.FrequencyOperationContstants.SetFrequencyHoppingParameters, oArgs)
+            bResult = OperateFrequency(UM800L.FrequencyOperationConstants.SetFrequencyHoppingParameters, oArgs)
         Else
             bResult = SetEEPROM(32, oArgs.Length, oArgs, 0)
             If bResult AndAlso iStoreInMemory = UM800L.StoreInMemoryConstants.InEEPROMAndRegister Then
@@ -470,7 +470,7 @@ Partial Public Class UM800L
         End Select
 
         If bBaudrateRegister <> Nothing Then
-            bResult = SetEEPROM(16, bBaudrateRegister)
+            bResult = SetEEPROM(RegisterIDConstants.BAUDRATE, bBaudrateRegister)
 
             If bResult Then
                 bResult = UpdateEEPRomToRegister(-1, iBaudrate)
@@ -784,7 +784,7 @@ Partial Public Class UM800L
     ''' <summary>
     ''' Reads one register by address and returns the first reply byte.
     ''' </summary>
-    Private Function ReadRegister(ByVal bRegAddress As Byte, ByRef bReplayValue As Byte) As Boolean
+    Private Function ReadRegister(ByVal bRegAddress As Byte, ByRef bReplyValue As Byte) As Boolean
         Dim bResult As Boolean = False
         With m_oGNetPlus
             If .Query(UM800LLibrary.GNetPlus.GNetCommandConstants.IDS_GNET_SET, bRegAddress) Then
@@ -795,7 +795,7 @@ Partial Public Class UM800L
                 bResult = False
                 Dim bTemp() As Byte = Nothing
                 If .GetReplyValue(bTemp, -1, 0) Then
-                    bReplayValue = bTemp(0)
+                    bReplyValue = bTemp(0)
                     bResult = True
                 End If
             End If
@@ -829,7 +829,7 @@ Partial Public Class UM800L
     ''' </summary>
     Public Function GetReflectPowerGValue() As Integer
 
-        Const m_iTestFrequency As Integer = 915
+        Const iTestFrequency As Integer = 915
         Dim iPA_VRC_EN_Value As Integer
         Dim gvalue As Integer
         Dim iSecondTXA_VRC_EN_Value As Integer
@@ -852,7 +852,7 @@ Partial Public Class UM800L
         SetEEPROM(&H8000, 2, bBuff, 0)
 
         ' Test 915000
-        RadioTestContinuousWave(m_iTestFrequency)
+        RadioTestContinuousWave(iTestFrequency)
 
         ' Read register 13
         iSecondTXA_VRC_EN_Value = GetRFChipRegister(13)
@@ -871,7 +871,7 @@ Partial Public Class UM800L
                     If iPA_VRC_EN_Value = 0 AndAlso RFHPOWRREG = 17 Then
                         gvalue = 26
                         GoTo Exit_Func
-                    ElseIf iPA_VRC_EN_Value = 1 AndAlso RFHPOWRREG = GPIO_DEFAULT_MAX_PINS Then
+                    ElseIf iPA_VRC_EN_Value = 1 AndAlso RFHPOWRREG = 14 Then
                         gvalue = 50
                         GoTo Exit_Func
                     ElseIf iPA_VRC_EN_Value = 3 AndAlso RFHPOWRREG = 12 Then
@@ -995,13 +995,11 @@ Exit_Func:
     ''' </summary>
     Public Function SetRegisterValue(ByVal bRegister As Byte, ByVal bValue As Byte) As Boolean
         Dim bArgument() As Byte
-        Dim bResult As Boolean
 
         ReDim bArgument(1)
         bArgument(0) = bRegister
         bArgument(1) = bValue
-        bResult = m_oGNetPlus.Query(GNetPlus.GNetCommandConstants.IDS_GNET_CLEAR, bArgument, -1, 0, 0, 0, -1)
-        Return bResult
+        Return m_oGNetPlus.Query(GNetPlus.GNetCommandConstants.IDS_GNET_CLEAR, bArgument, -1, 0, 0, 0, -1)
     End Function
 
 #End Region
@@ -1021,7 +1019,7 @@ Exit_Func:
             With m_oGNetPlus
                 If .Query(GNetPlus.GNetCommandConstants.IDS_GNET_SET, GNetCommandArgumentTypeConstants.Register_RFPLLLCKDETSUPMUXREG) Then
                     If .GetReplyValue(bBuff, -1, 0) AndAlso bBuff IsNot Nothing AndAlso bBuff.Length >= 3 Then
-                        Dim iTemp As Integer
+                        Dim iPLLWord As Integer
                         Dim iQDiv As Integer
                         Dim iRSDiv As Integer
                         Dim iRDiv As Integer
@@ -1030,10 +1028,10 @@ Exit_Func:
                             ReDim Preserve bBuff(3)
                         End If
 
-                        iTemp = BitConverter.ToInt32(bBuff, 0) And &H7FFFFF
-                        iQDiv = iTemp And &H3FF ' R & R1
-                        iRSDiv = (iTemp >> 10) And &H3FF ' RS
-                        iRDiv = (iTemp >> 20) And 7 ' RR
+                        iPLLWord = BitConverter.ToInt32(bBuff, 0) And &H7FFFFF
+                        iQDiv = iPLLWord And &H3FF ' R & R1
+                        iRSDiv = (iPLLWord >> 10) And &H3FF ' RS
+                        iRDiv = (iPLLWord >> 20) And 7 ' RR
 
                         iRDiv = m_iUHFMainRTable(iRDiv)
 

@@ -22,7 +22,7 @@ Partial Public Class UM800L
         Dim bResult As Boolean, iStatus As Byte, Value() As Byte
         Dim j As Integer
         Dim bGetTagInfo As Boolean = False
-        If (Not (Params Is Nothing)) AndAlso ((Params(0) And &H7F) <> &H7F) Then
+        If (Not (Params Is Nothing)) AndAlso ((Params(0) And EPCLEN_LENGTH_MASK) <> EPCLEN_PREVIOUS_EPC) Then
             Me.m_oCurrentTag = Nothing
             bGetTagInfo = True
         End If
@@ -60,14 +60,14 @@ Partial Public Class UM800L
     ''' With no parameters no tag reply is expected.
     ''' </summary>
     Private Function QueryExMultiReply(ByVal bAddress As Byte, ByVal bFunction As Byte) As Boolean
-        Dim iBytes() As Byte = Nothing
-        Return Me.QueryExMultiReply(bAddress, bFunction, iBytes)
+        Dim bParams() As Byte = Nothing
+        Return Me.QueryExMultiReply(bAddress, bFunction, bParams)
     End Function
 
     Private Function QueryExMultiReply(ByVal bAddress As Byte, ByVal bFunction As Byte, ByVal Param As Byte) As Boolean
-        Dim iBytes(0 To 0) As Byte
-        iBytes(0) = Param
-        Return Me.QueryExMultiReply(bAddress, bFunction, iBytes)
+        Dim bParams(0 To 0) As Byte
+        bParams(0) = Param
+        Return Me.QueryExMultiReply(bAddress, bFunction, bParams)
     End Function
 
     Private Function QueryExMultiReply(ByVal bAddress As Byte, ByVal bFunction As Byte, ByVal Param As Short) As Boolean
@@ -126,7 +126,7 @@ Partial Public Class UM800L
     ''' the raw query result, so a False return can still leave tag data behind.
     ''' </summary>
     Public Function QueryExWithReplyEPC(ByVal bAddress As Byte, ByVal bFunction As Byte, ByVal Params() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0, Optional ByVal iTimeout As Integer = 0, Optional ByVal iReSendCmdTimeout As Integer = 0) As Boolean
-        Dim iLength2 As Integer, iLength3 As Integer
+        Dim iBlockLength As Integer, iRestLength As Integer
         ' Both buffers and the current tag are cleared first, so a failed or malformed reply never
         ' leaves the previous command's data readable.
         Me.m_oGNetPlusBitsReplyWithoutEPC.Clear()
@@ -156,46 +156,46 @@ Partial Public Class UM800L
             ' On failure the reply starts with the echoed host function byte, so parsing starts
             ' one byte later.
             If (Not bResult) Then iOffset = 1 ' HostCmd(Function) - x will set in reply(hardware/firmware issue).
-            Dim Params2() As Byte = Nothing
+            Dim bReply() As Byte = Nothing
             ' The reply must reach past iOffset so that the EPC length byte at iOffset exists.
-            If (.GetReplyValueSize > iOffset) AndAlso (.GetReplyValue(Params2, -1, 0)) Then
+            If (.GetReplyValueSize > iOffset) AndAlso (.GetReplyValue(bReply, -1, 0)) Then
                 ' The first byte is the EPC block length; zero means there is no EPC block.
-                iLength2 = Params2(iOffset) : iOffset += 1
-                If (0 < iLength2) Then
+                iBlockLength = bReply(iOffset) : iOffset += 1
+                If (0 < iBlockLength) Then
                     ' The EPC is parsed only when the whole block fits. The offset still advances
                     ' by the declared length, so a short reply leaves NewTag as Nothing.
-                    If (iOffset + iLength2 <= Params2.Length) Then
+                    If (iOffset + iBlockLength <= bReply.Length) Then
                         Dim NewValue() As Byte
-                        ReDim NewValue(0 To iLength2 - 1)
-                        Array.Copy(Params2, iOffset, NewValue, 0, iLength2)
+                        ReDim NewValue(0 To iBlockLength - 1)
+                        Array.Copy(bReply, iOffset, NewValue, 0, iBlockLength)
                         NewTag = TagInfo.Parse(NewValue, Me.m_oNewTagType)
                     End If
-                    iOffset = iOffset + iLength2
+                    iOffset = iOffset + iBlockLength
                 End If
                 ' What remains is the tag-command result. In byte form a count byte equals the
                 ' remaining length including itself, e.g. 05 AA BB CC DD gives four data bytes.
                 ' The byte form is tested first.
-                iLength3 = Params2.Length - iOffset
-                If (0 < iLength3) Then
-                    If Params2(iOffset) = iLength3 Then
-                        iOffset += 1 : iLength3 -= 1
-                        If 0 < iLength3 Then Me.m_oGNetPlusBytesReplyWithoutEPC.Append(Params2, iOffset, iLength3)
-                    ElseIf (2 <= iLength3) Then
+                iRestLength = bReply.Length - iOffset
+                If (0 < iRestLength) Then
+                    If bReply(iOffset) = iRestLength Then
+                        iOffset += 1 : iRestLength -= 1
+                        If 0 < iRestLength Then Me.m_oGNetPlusBytesReplyWithoutEPC.Append(bReply, iOffset, iRestLength)
+                    ElseIf (2 <= iRestLength) Then
                         ' In bit form a big-endian 16-bit bit count is followed by ceil(bits / 8)
                         ' bytes, e.g. 00 0C then two bytes for 12 bits. Any other length marks the
                         ' reply inconsistent.
-                        iLength2 = (CInt(Params2(iOffset)) << 8) Or Params2(iOffset + 1) : iOffset += 2
-                        iLength3 = Params2.Length - iOffset
-                        If iLength3 <> ((iLength2 + 7) >> 3) Then
-                            iLength3 = -1
+                        iBlockLength = (CInt(bReply(iOffset)) << 8) Or bReply(iOffset + 1) : iOffset += 2
+                        iRestLength = bReply.Length - iOffset
+                        If iRestLength <> ((iBlockLength + 7) >> 3) Then
+                            iRestLength = -1
                         Else
-                            Me.m_oGNetPlusBitsReplyWithoutEPC.Append(Params2, iOffset, iLength3)
+                            Me.m_oGNetPlusBitsReplyWithoutEPC.Append(bReply, iOffset, iRestLength)
                         End If
                     End If
                 End If
                 ' This is negative only after a bit-count mismatch; an empty remainder or a lone
                 ' byte still accepts the tag.
-                If (0 <= iLength3) Then
+                If (0 <= iRestLength) Then
                     Me.m_oCurrentTag = NewTag
                 End If
             End If
@@ -212,9 +212,9 @@ Partial Public Class UM800L
     ''' previous tag is kept.
     ''' </summary>
     Private Function GetReplyWithTagInfo() As ReplyWithTagInfoBuffer
-        Dim Rtb As ReplyWithTagInfoBuffer = ReplyWithTagInfoBuffer.Parse(Me.m_oGNetPlus.GetReplyValues(0), Me.m_oNewTagType)
-        If (Not Rtb Is Nothing) AndAlso (Not Rtb.Tag Is Nothing) Then Me.m_oCurrentTag = Rtb.Tag
-        Return Rtb
+        Dim oReplyBuffer As ReplyWithTagInfoBuffer = ReplyWithTagInfoBuffer.Parse(Me.m_oGNetPlus.GetReplyValues(0), Me.m_oNewTagType)
+        If (Not oReplyBuffer Is Nothing) AndAlso (Not oReplyBuffer.Tag Is Nothing) Then Me.m_oCurrentTag = oReplyBuffer.Tag
+        Return oReplyBuffer
     End Function
 
     ''' <summary>
@@ -360,14 +360,14 @@ Partial Public Class UM800L
         ' trailing zero.
         Dim bResult As Boolean = False, Params() As Byte = Nothing, iOffset As Integer = 0
         If (Not (KillPassword Is Nothing)) Then
-            Dim iTemp() As Byte = modByte.HexToBytes(KillPassword)
+            Dim bKillPassword() As Byte = modByte.HexToBytes(KillPassword)
             ' The kill password must decode to exactly four bytes. When HexToBytes yields Nothing,
             ' the command still goes out with zero password bytes.
-            If (iTemp Is Nothing) OrElse (iTemp.Length = 4) Then
+            If (bKillPassword Is Nothing) OrElse (bKillPassword.Length = 4) Then
                 bResult = MakePasswordWithXEPCHeader(Params, iOffset, AccessPassword, EPC, Me.m_bXEPCExternFlag)
                 If bResult Then
                     ReDim Preserve Params(0 To iOffset + 4)
-                    If Not (iTemp Is Nothing) Then Array.Copy(iTemp, 0, Params, iOffset, iTemp.Length)
+                    If Not (bKillPassword Is Nothing) Then Array.Copy(bKillPassword, 0, Params, iOffset, bKillPassword.Length)
                     iOffset += 5
                     bResult = Me.QueryWithReplyEPC(99, Params)
                 End If
@@ -402,10 +402,10 @@ Partial Public Class UM800L
         If bResult Then
             ' Nine bytes follow the header: E2, 00, then the seven untraceable bytes. The command
             ' is sent as function 105.
-            ReDim Preserve Params(0 To iOffset + 9 - 1)
+            ReDim Preserve Params(0 To iOffset + GEN2_UNTRACEABLE_COMMAND_BYTE_LENGTH - 1)
             Params(iOffset + 0) = &HE2 : Params(iOffset + 1) = 0
             CopyUntraceableInfoToBytes(oUntraceableInfo, Params, iOffset + 2)
-            bResult = Me.QueryWithReplyEPC(105, Params)
+            bResult = Me.QueryWithReplyEPC(GEN2_EXTRA_COMMAND_CODE, Params)
         End If
         Return bResult
     End Function
@@ -452,7 +452,7 @@ Partial Public Class UM800L
         Dim bResult As Boolean = False : iSearchTagMode = SearchTagMode.StopSearch
         ' The mode is the first reply byte. On any failure it stays StopSearch and False is
         ' returned.
-        If Me.SearchTag(CType(&HFF, SearchTagCommand), DirectCast(Nothing, Gen2.SelectTagInfo)) Then
+        If Me.SearchTag(SearchTagCommand.SearchStatus, DirectCast(Nothing, Gen2.SelectTagInfo)) Then
             Dim Value() As Byte = Nothing
             If (Me.m_oGNetPlus.GetReplyValue(Value, -1, 0)) AndAlso (Not (Value Is Nothing)) AndAlso (0 < Value.Length) Then
                 iSearchTagMode = Value(0) : bResult = True
@@ -476,19 +476,19 @@ Partial Public Class UM800L
             Case SearchTagCommand.NewSearch, SearchTagCommand.AddSearch
                 If (Not (oSelectTagInfo Is Nothing)) AndAlso (Not (oSelectTagInfo.MemBanks Is Nothing)) Then
                     ReDim Params(0 To 256 - 1)
-                    Dim i As Integer, iLength2 As Integer, iLength3 As Integer
+                    Dim i As Integer, iMaskBitLen As Integer, iMaskByteLen As Integer
                     Dim iOffset As Integer = 0
 
                     For i = 0 To oSelectTagInfo.MemBanks.Length - 1
-                        iLength2 = oSelectTagInfo.MemBanks(i).MaskBitLength
+                        iMaskBitLen = oSelectTagInfo.MemBanks(i).MaskBitLength
                         ' Mask bits are rounded up to whole bytes, e.g. 20 bits gives 3 bytes, and
                         ' each entry takes 7 plus that many bytes.
-                        iLength3 = ((iLength2 + 7) >> 3)
+                        iMaskByteLen = ((iMaskBitLen + 7) >> 3)
                         ' A zero-length mask stops the loop with iOffset at 0, so nothing more is
                         ' sent and False is returned. Packets already flushed stay sent.
-                        If iLength3 = 0 Then
+                        If iMaskByteLen = 0 Then
                             iOffset = 0 : bResult = False : Exit For
-                        ElseIf iOffset + iLength3 + 7 >= 255 Then
+                        ElseIf iOffset + iMaskByteLen + 7 >= 255 Then
                             ' Adding this entry would reach 255 bytes, so the packet built so far
                             ' is sent first and a fresh 256-byte buffer is started.
                             ReDim Preserve Params(0 To iOffset - 1)
@@ -520,11 +520,11 @@ Partial Public Class UM800L
                             Params(iOffset + 4) = (iStartBit >> 8) And &HFF
                             Params(iOffset + 5) = iStartBit And &HFF
                             ' Only the low byte of the bit length fits this field.
-                            Params(iOffset + 6) = iLength2 And &HFF
+                            Params(iOffset + 6) = iMaskBitLen And &HFF
                             iOffset += 7
                             ' MaskDatas must hold at least the rounded byte count.
-                            Array.Copy(.MaskDatas, 0, Params, iOffset, iLength3)
-                            iOffset += iLength3
+                            Array.Copy(.MaskDatas, 0, Params, iOffset, iMaskByteLen)
+                            iOffset += iMaskByteLen
                         End With
                     Next i
                     If iOffset > 0 Then
@@ -657,8 +657,7 @@ Partial Public Class UM800L
     End Function
 
     Public Function SetActiveMode(ByVal iActiveMode As ActiveMode, ByVal iTagEventType As TagEventTypeConstants) As ActiveModeSettings
-        Dim Settings As New ActiveModeSettings(iActiveMode, iTagEventType)
-        Return Me.SetActiveMode(Settings)
+        Return Me.SetActiveMode(New ActiveModeSettings(iActiveMode, iTagEventType))
     End Function
 
     Public Function GetActiveMode() As ActiveModeSettings
